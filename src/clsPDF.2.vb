@@ -494,6 +494,29 @@ PDF_FileLenERR:
         Next i
         ArrayL_FindItem = foundIdx
     End Function
+
+    ''' <summary>
+    ''' Upper bound of the array, or -1 when it was never dimensioned.
+    ''' </summary>
+    Private Function ArrayL_GetUBound(ByRef numArray() As Integer) As Integer
+        ArrayL_GetUBound = -1
+        On Error Resume Next
+        ArrayL_GetUBound = UBound(numArray)
+    End Function
+
+    ''' <summary>
+    ''' One character per byte, byteCount bytes from byteStart on. Bytes above 127 pass through
+    ''' Chr, as in PDF_FormatText_Bytes_ToString, so PDFwrite_WriteString writes the same bytes back.
+    ''' </summary>
+    Private Function ArrayB_GetString(ByRef byteArray() As Byte, ByVal byteStart As Integer, ByVal byteCount As Integer) As String
+        Dim i As Integer
+        Dim sb As New System.Text.StringBuilder(byteCount)
+
+        For i = byteStart To byteStart + byteCount - 1
+            sb.Append(Chr(byteArray(i)))
+        Next i
+        ArrayB_GetString = sb.ToString
+    End Function
     Public Function PDFfile_AddBlankPage(ByVal pdfFileName As String, ByVal outPDFfileName As String, ByVal pgWidth_Inches As Double, ByVal pgHeight_Inches As Double) As Boolean
         Dim tmpBool As Boolean
 

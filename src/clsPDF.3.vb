@@ -474,6 +474,71 @@ Partial Friend Class clsPDF
 
     End Function
 
+    ' Returns the text that follows entryName in a /Resources string, from its first non-space
+    ' character on, or "" when the entry is missing.
+    Private Function PDF_GetEntryValueFromResourcesString(ByVal resourcesString As String, ByVal entryName As String) As String
+        Dim p As Integer
+
+        If Left(entryName, 1) <> "/" Then entryName = "/" & entryName
+        p = InStr(1, resourcesString, entryName, CompareMethod.Binary)
+        If p = 0 Then Return ""
+        Return PDFstring_CleanUpWhiteSpace(Mid(resourcesString, p + Len(entryName)))
+    End Function
+
+    ' The reverse of PDFstring_BuildDictionaryString: reads "/Font <</F1 5 0 R /F2 6 0 R>>" into
+    ' names ("/F1", "/F2"), IDs and generations, or "/Font 5 0 R" into one unnamed entry.
+    Private Sub PDF_GetEntryFromResourcesString_Dictionary(ByVal resourcesString As String, ByVal entryName As String, ByRef objNames() As String, ByRef objIDs() As Integer, ByRef objGens() As Integer, ByRef objCount As Integer)
+        Dim entryValue As String
+        Dim items() As String
+        Dim n As Integer
+        Dim curName As String
+
+        objCount = 0
+        entryValue = PDF_GetEntryValueFromResourcesString(resourcesString, entryName)
+        If Left(entryValue, 2) = "<<" Then
+            entryValue = Mid(entryValue, 3, InStr(entryValue, ">>") - 3)
+            curName = "?"
+        ElseIf Val(entryValue) > 0 Then
+            curName = ""
+        Else
+            Exit Sub
+        End If
+
+        items = Split(PDFstring_CleanUpWhiteSpace(Replace(entryValue, "/", " /")), " ")
+        For n = 0 To UBound(items)
+            If Left(items(n), 1) = "/" Then
+                curName = items(n)
+            ElseIf curName <> "?" And n + 2 <= UBound(items) And Val(items(n)) > 0 Then
+                If items(n + 2) = "R" Then
+                    ReDim Preserve objNames(objCount)
+                    ReDim Preserve objIDs(objCount)
+                    ReDim Preserve objGens(objCount)
+                    objNames(objCount) = curName
+                    objIDs(objCount) = Val(items(n))
+                    objGens(objCount) = Val(items(n + 1))
+                    objCount = objCount + 1
+                    ' A direct reference is the entry's only value
+                    If curName = "" Then Exit Sub
+                    curName = "?"
+                    n = n + 2
+                End If
+            End If
+        Next n
+    End Sub
+
+    ' The reverse of PDFstring_BuildArrayString: reads "/ProcSet [/PDF /Text]" into its items.
+    Private Sub PDF_GetEntryFromResourcesString_Array(ByVal resourcesString As String, ByVal entryName As String, ByRef arrayItems() As String, ByRef arrayItemCount As Integer)
+        Dim entryValue As String
+
+        arrayItemCount = 0
+        entryValue = PDF_GetEntryValueFromResourcesString(resourcesString, entryName)
+        If Left(entryValue, 1) <> "[" Then Exit Sub
+        entryValue = Trim(PDFstring_CleanUpWhiteSpace(Replace(Mid(entryValue, 2, InStr(entryValue, "]") - 2), "/", " /")))
+        If entryValue = "" Then Exit Sub
+        arrayItems = Split(entryValue, " ")
+        arrayItemCount = UBound(arrayItems) + 1
+    End Sub
+
     Private Function PDFstring_CleanUpWhiteSpace(ByVal inpString As String) As String
 
         'Remove white space characters from the string, and substitute

@@ -255,6 +255,62 @@ Partial Friend Class clsPDF
 
         PDFwrite_AddRes_ColoredTilePatternBytes_1bit = goodWrite
     End Function
+
+    ''' <summary>
+    ''' Records a written resource under its identifier in one of the PDFwrite_*ResArray lists, so
+    ''' that PDFwrite_IsResourceIDTaken, PDFwrite_GetResourceIDMapFromOriginalName and the page
+    ''' objects find it. The requirements are the identifiers and types the resource needs on a
+    ''' page. Always adds and returns True.
+    ''' </summary>
+    Private Function PDFwrite_AddResIDMapToArray(ByRef resIDmapArray() As pdfResourceIDMap, ByRef resIDmapCount As Integer, ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String, ByVal resOriginalName As String, ByRef reqIdentifiers() As String, ByRef reqTypes() As String, ByVal reqCount As Integer) As Boolean
+        Dim i As Integer
+
+        ReDim Preserve resIDmapArray(resIDmapCount)
+        With resIDmapArray(resIDmapCount)
+            .resObjID = resID
+            .resObjGen = resGen
+            .resObjOffset = resOffset
+            .resIdentifier = resIdentifier
+            .resOriginalName = resOriginalName
+            .resRequirementCount = reqCount
+            ReDim .resRequirements(reqCount)
+            For i = 0 To reqCount - 1
+                .resRequirements(i).resIdentifier = reqIdentifiers(i)
+                .resRequirements(i).resType = reqTypes(i)
+            Next i
+        End With
+        resIDmapCount = resIDmapCount + 1
+        Return True
+    End Function
+
+    Private Function PDFwrite_AddImageResToArray(ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String, ByVal resOriginalName As String) As Boolean
+        Return PDFwrite_AddResIDMapToArray(PDFwrite_ImageResArray, PDFwrite_ImageResCount, resID, resGen, resOffset, resIdentifier, resOriginalName, Nothing, Nothing, 0)
+    End Function
+
+    Private Function PDFwrite_AddImageResToArrayEX(ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String, ByVal resOriginalName As String, ByRef reqIdentifiers() As String, ByRef reqTypes() As String, ByVal reqCount As Integer) As Boolean
+        Return PDFwrite_AddResIDMapToArray(PDFwrite_ImageResArray, PDFwrite_ImageResCount, resID, resGen, resOffset, resIdentifier, resOriginalName, reqIdentifiers, reqTypes, reqCount)
+    End Function
+
+    Private Function PDFwrite_AddFontResToArray(ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String, ByVal resOriginalName As String) As Boolean
+        Return PDFwrite_AddResIDMapToArray(PDFwrite_FontResArray, PDFwrite_FontResCount, resID, resGen, resOffset, resIdentifier, resOriginalName, Nothing, Nothing, 0)
+    End Function
+
+    Private Function PDFwrite_AddColorSpaceResToArray(ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String, ByVal resOriginalName As String) As Boolean
+        Return PDFwrite_AddResIDMapToArray(PDFwrite_CSpaceResArray, PDFwrite_CSpaceResCount, resID, resGen, resOffset, resIdentifier, resOriginalName, Nothing, Nothing, 0)
+    End Function
+
+    Private Function PDFwrite_AddFunctionResToArray(ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String, ByVal resOriginalName As String) As Boolean
+        Return PDFwrite_AddResIDMapToArray(PDFwrite_FuncResArray, PDFwrite_FuncResCount, resID, resGen, resOffset, resIdentifier, resOriginalName, Nothing, Nothing, 0)
+    End Function
+
+    ' Patterns and graphics states are recorded without an original name.
+    Private Function PDFwrite_AddPatternResToArray(ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String) As Boolean
+        Return PDFwrite_AddResIDMapToArray(PDFwrite_PatternResArray, PDFwrite_PatternResCount, resID, resGen, resOffset, resIdentifier, "", Nothing, Nothing, 0)
+    End Function
+
+    Private Function PDFwrite_AddGStateResToArray(ByVal resID As Integer, ByVal resGen As Integer, ByVal resOffset As Long, ByVal resIdentifier As String) As Boolean
+        Return PDFwrite_AddResIDMapToArray(PDFwrite_GStateResArray, PDFwrite_GStateResCount, resID, resGen, resOffset, resIdentifier, "", Nothing, Nothing, 0)
+    End Function
 #End Region
 
     ''' <summary>

@@ -44,6 +44,103 @@ Partial Friend Class clsPDF
         Return writeOK
     End Function
 
+    ' Opens a page of pageWidth x pageHeight points: writes the page object and the start of its
+    ' content stream, so that the PDFwrite_AddPageObject_* calls draw into it and PDFwrite_EndPage
+    ' closes it. With page object N the contents are N+1, and the page names N+3 and N+4 as its
+    ' resources and annotations, the numbers PDFwrite_EndPage takes after the stream length N+2.
+    Public Function PDFwrite_BeginPage(ByVal pdfFileName As String, ByVal pageWidth As Integer, ByVal pageHeight As Integer, Optional ByVal openFileNumber As Integer = -1) As Boolean
+        Dim writeOK As Boolean
+        Dim resString As String
+        Dim resID As Integer
+        Dim nextStartPos As Long
+
+        If PDFwrite_PageStreamStartOffset > 0 Then PDFwrite_EndPage(pdfFileName, openFileNumber)
+        If PDFwrite_FormStreamStartOffset > 0 Then PDFwrite_AddRes_EndFormXObject(pdfFileName, openFileNumber)
+
+        ' The new page starts with empty resource lists
+        ReDim PDFwrite_PageProcs(0) : PDFwrite_PageProcCount = 0
+        ReDim PDFwrite_PageFonts(0) : PDFwrite_PageFontCount = 0
+        ReDim PDFwrite_PageXobjs(0) : PDFwrite_PageXobjCount = 0
+        ReDim PDFwrite_PagePatterns(0) : PDFwrite_PagePatternCount = 0
+        ReDim PDFwrite_PageCSpaces(0) : PDFwrite_PageCSpaceCount = 0
+        ReDim PDFwrite_PageGStates(0) : PDFwrite_PageGStateCount = 0
+        ReDim PDFwrite_PageAnnots(0) : PDFwrite_PageAnnotCount = 0
+
+        ' Write page object, and record it as the next page
+        resID = PDFwrite_NextID
+        resString = PDF_BuildPageString(resID, 0, pageWidth, pageHeight, PDFwrite_PagesID, PDFwrite_PagesGen, (resID + 1) & " 0 R", (resID + 3) & " 0 R", (resID + 4) & " 0 R")
+        nextStartPos = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        PDFwrite_AddResToArray(pdfFileName, resID, 0, pdfFileName, nextStartPos, "/Page")
+        writeOK = PDFwrite_WriteString(pdfFileName, resString, openFileNumber)
+        ReDim Preserve PDFwrite_PageResArray(PDFwrite_PageResCount)
+        With PDFwrite_PageResArray(PDFwrite_PageResCount)
+            .resObjID = resID
+            .resObjGen = 0
+            .resObjOffset = nextStartPos
+            .resIdentifier = CStr(PDFwrite_PageResCount)
+            .resOriginalName = ""
+            .resPageNumber = PDFwrite_PageResCount
+        End With
+        PDFwrite_PageResCount = PDFwrite_PageResCount + 1
+        ' Write start of the content stream, whose length is the object written first by EndPage
+        nextStartPos = nextStartPos + Len(resString)
+        resString = PDF_BuildStreamHeaderString(resID + 1, 0, (resID + 2) & " 0 R")
+        PDFwrite_AddResToArray(pdfFileName, resID + 1, 0, pdfFileName, nextStartPos, "")
+        writeOK = PDFwrite_WriteString(pdfFileName, resString, openFileNumber) And writeOK
+        PDFwrite_PageStreamStartOffset = nextStartPos + Len(resString)
+        PDFwrite_NextID = resID + 2
+        Return writeOK
+    End Function
+
+    ' Finishes the file: the page tree under PDFwrite_PagesID, the catalog, the cross-reference
+    ' table of every recorded object and the trailer. The caller closes the file number afterwards.
+    Public Function PDFwrite_CloseFile(ByVal pdfFileName As String, Optional ByVal openFileNumber As Integer = -1) As Boolean
+        Dim writeOK As Boolean
+        Dim resString As String
+        Dim pgIDs() As Integer, pgGens() As Integer
+        Dim catalogID As Integer, i As Integer
+        Dim xrefOffsets() As Long, xrefGens() As Integer, xrefPos As Long
+
+        If PDFwrite_PageStreamStartOffset > 0 Then PDFwrite_EndPage(pdfFileName, openFileNumber)
+        If PDFwrite_FormStreamStartOffset > 0 Then PDFwrite_AddRes_EndFormXObject(pdfFileName, openFileNumber)
+
+        ' Write page tree
+        PDFwrite_GetSortedPageArrays(pgIDs, pgGens)
+        resString = PDF_BuildPagesString(PDFwrite_PagesID, PDFwrite_PagesGen, pgIDs, pgGens)
+        PDFwrite_AddResToArray(pdfFileName, PDFwrite_PagesID, PDFwrite_PagesGen, pdfFileName, PDF_FileLen(pdfFileName, openFileNumber) + 1, "/Pages")
+        writeOK = PDFwrite_WriteString(pdfFileName, resString, openFileNumber)
+        ' Write catalog
+        catalogID = PDFwrite_NextID
+        resString = PDF_BuildValueResourceString(catalogID, 0, "<</Type /Catalog" & vbLf & "/Pages " & PDFwrite_PagesID & " " & PDFwrite_PagesGen & " R" & vbLf & ">>")
+        PDFwrite_AddResToArray(pdfFileName, catalogID, 0, pdfFileName, PDF_FileLen(pdfFileName, openFileNumber) + 1, "/Catalog")
+        writeOK = PDFwrite_WriteString(pdfFileName, resString, openFileNumber) And writeOK
+        PDFwrite_NextID = PDFwrite_NextID + 1
+
+        ' One xref entry per object number; a number recorded again takes its last offset, and a
+        ' number never written (or freed, offset -1) is a free entry.
+        ReDim xrefOffsets(catalogID)
+        ReDim xrefGens(catalogID)
+        For i = 0 To PDFwrite_RES_Count - 1
+            If PDFwrite_RES_Array(i).resObjID > 0 And PDFwrite_RES_Array(i).resObjID <= catalogID Then
+                xrefOffsets(PDFwrite_RES_Array(i).resObjID) = PDFwrite_RES_Array(i).resOffset
+                xrefGens(PDFwrite_RES_Array(i).resObjID) = PDFwrite_RES_Array(i).resObjGen
+            End If
+        Next i
+        xrefPos = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        resString = "xref" & vbLf & "0 " & (catalogID + 1) & vbLf & "0000000000 65535 f " & vbLf
+        For i = 1 To catalogID
+            If xrefOffsets(i) > 0 Then
+                ' Recorded offsets count from 1, xref offsets from 0
+                resString = resString & Format(xrefOffsets(i) - 1, "0000000000") & " " & Format(xrefGens(i), "00000") & " n " & vbLf
+            Else
+                resString = resString & "0000000000 65535 f " & vbLf
+            End If
+        Next i
+        resString = resString & PDF_BuildFileTrailerString(catalogID, catalogID, 0, xrefPos)
+        writeOK = PDFwrite_WriteString(pdfFileName, resString, openFileNumber) And writeOK
+        Return writeOK
+    End Function
+
     ' To be called just after end form xobject stream
     Public Function PDFwrite_AddRes_EndFormXObject(ByVal pdfFileName As String, Optional ByVal openFileNumber As Integer = -1) As Boolean
         Dim locPos As Long, writeOK As Boolean

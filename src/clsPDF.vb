@@ -657,4 +657,135 @@ Partial Friend Class clsPDF
         PDF_BuildStreamEntry_Text = strPdfString
     End Function
 
+    '*** Creates the first lines of a PDF file
+    ' pdfVersion        - version written after "%PDF-", e.g. "1.3"
+    ' addBinaryComment  - adds a comment line of four characters above 127, which marks the file as binary
+    '*** Returns: header string
+    Private Function PDF_BuildFileHeaderString(ByVal pdfVersion As String, ByVal addBinaryComment As Boolean) As String
+        PDF_BuildFileHeaderString = "%PDF-" & pdfVersion & vbLf
+        If addBinaryComment Then PDF_BuildFileHeaderString = PDF_BuildFileHeaderString & "%" & Chr(226) & Chr(227) & Chr(207) & Chr(211) & vbLf
+    End Function
+
+    '*** Creates a TrueType Font object string (WinAnsiEncoding)
+    ' fontCharWidths      - array of character widths (in glyph units), starting at fontFirstChar
+    ' fontDescriptorObjID - object ID of the FontDescriptor object
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildFontString_TrueType(ByVal objID As Integer, ByVal objGen As Integer, ByVal fontPSname As String, ByVal fontFirstChar As Integer, ByVal fontLastChar As Integer, ByRef fontCharWidths() As Integer, ByVal fontDescriptorObjID As Integer, ByVal fontDescriptorObjGen As Integer) As String
+        Dim i As Integer, strPdfString As String
+
+        strPdfString = objID & " " & objGen & " obj" & vbLf & _
+                        "<</Type /Font" & vbLf & _
+                        "/Subtype /TrueType" & vbLf & _
+                        "/BaseFont /" & fontPSname & vbLf & _
+                        "/FirstChar " & fontFirstChar & vbLf & _
+                        "/LastChar " & fontLastChar & vbLf & _
+                        "/FontDescriptor " & fontDescriptorObjID & " " & fontDescriptorObjGen & " R" & vbLf & _
+                        "/Encoding /WinAnsiEncoding" & vbLf & _
+                        "/Widths ["
+        For i = fontFirstChar To fontLastChar
+            strPdfString = strPdfString & fontCharWidths(i - fontFirstChar) & vbLf
+        Next
+        strPdfString = strPdfString & "]" & vbLf & ">>" & vbLf & "endobj" & vbLf
+
+        PDF_BuildFontString_TrueType = strPdfString
+    End Function
+
+    '*** Creates a FontDescriptor object string for an embedded TrueType font program
+    ' fontBBoxX, fontBBoxY, fontBBoxWidth, fontBBoxHeight - lower left corner and size of the font box
+    ' fontFileObjID       - object ID of the FontFile2 stream
+    ' fontWidthClass      - 1 (ultra-condensed) to 9 (ultra-expanded)
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildFontDescriptorString(ByVal objID As Integer, ByVal objGen As Integer, ByVal fontPSname As String, ByVal fontBBoxX As Integer, ByVal fontBBoxY As Integer, ByVal fontBBoxWidth As Integer, ByVal fontBBoxHeight As Integer, ByVal fontItalicAngle As Integer, ByVal fontAscent As Integer, ByVal fontDescent As Integer, ByVal fontCapHeight As Integer, ByVal fontStemV As Integer, ByVal fontFlags As Integer, ByVal fontMaxWidth As Integer, ByVal fontAvgWidth As Integer, ByVal fontMissingWidth As Integer, ByVal fontFileObjID As Integer, ByVal fontFileObjGen As Integer, ByVal fontFamilyName As String, ByVal fontWeightClass As Integer, ByVal fontWidthClass As Integer) As String
+        Dim strStretch As String = ""
+
+        If fontWidthClass >= 1 And fontWidthClass <= 9 Then
+            strStretch = "/FontStretch /" & Choose(fontWidthClass, "UltraCondensed", "ExtraCondensed", "Condensed", "SemiCondensed", "Normal", "SemiExpanded", "Expanded", "ExtraExpanded", "UltraExpanded") & vbLf
+        End If
+
+        PDF_BuildFontDescriptorString = objID & " " & objGen & " obj" & vbLf & _
+                        "<</Type /FontDescriptor" & vbLf & _
+                        "/FontName /" & fontPSname & vbLf & _
+                        "/FontFamily (" & PDF_FormatText(fontFamilyName, Len(fontFamilyName)) & ")" & vbLf & _
+                        strStretch & _
+                        "/FontWeight " & fontWeightClass & vbLf & _
+                        "/Flags " & fontFlags & vbLf & _
+                        "/FontBBox [" & fontBBoxX & " " & fontBBoxY & " " & (fontBBoxX + fontBBoxWidth) & " " & (fontBBoxY + fontBBoxHeight) & "]" & vbLf & _
+                        "/ItalicAngle " & fontItalicAngle & vbLf & _
+                        "/Ascent " & fontAscent & vbLf & _
+                        "/Descent " & fontDescent & vbLf & _
+                        "/CapHeight " & fontCapHeight & vbLf & _
+                        "/StemV " & fontStemV & vbLf & _
+                        "/MaxWidth " & fontMaxWidth & vbLf & _
+                        "/AvgWidth " & fontAvgWidth & vbLf & _
+                        "/MissingWidth " & fontMissingWidth & vbLf & _
+                        "/FontFile2 " & fontFileObjID & " " & fontFileObjGen & " R" & vbLf & _
+                        ">>" & vbLf & "endobj" & vbLf
+    End Function
+
+    '*** Creates the CharProcs dictionary of a Type3 font: glyph name /cNNN for each character code
+    ' that has a glyph stream in charProcIDs (0 = no glyph)
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildCharProcsString(ByVal objID As Integer, ByVal objGen As Integer, ByRef charProcIDs() As Integer, ByVal charProcsObjID As Integer, ByVal fontFirstChar As Integer, ByVal fontLastChar As Integer) As String
+        Dim i As Integer, strPdfString As String
+
+        strPdfString = objID & " " & objGen & " obj" & vbLf & "<<" & vbLf
+        For i = fontFirstChar To fontLastChar
+            If charProcIDs(i) > 0 Then strPdfString = strPdfString & "/c" & i & " " & charProcIDs(i) & " 0 R" & vbLf
+        Next
+        PDF_BuildCharProcsString = strPdfString & ">>" & vbLf & "endobj" & vbLf
+    End Function
+
+    '*** Creates the Encoding object of a Type3 font, naming the same glyphs as PDF_BuildCharProcsString
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildType3EncodingString(ByVal objID As Integer, ByVal objGen As Integer, ByRef charProcIDs() As Integer, ByVal encodingObjID As Integer, ByVal fontFirstChar As Integer, ByVal fontLastChar As Integer) As String
+        Dim i As Integer, strPdfString As String
+
+        strPdfString = objID & " " & objGen & " obj" & vbLf & "<</Type /Encoding" & vbLf & "/Differences ["
+        For i = fontFirstChar To fontLastChar
+            If charProcIDs(i) > 0 Then strPdfString = strPdfString & i & " /c" & i & vbLf
+        Next
+        PDF_BuildType3EncodingString = strPdfString & "]" & vbLf & ">>" & vbLf & "endobj" & vbLf
+    End Function
+
+    '*** Creates a Link annotation that opens annotURL, over the rectangle annotX1,annotY1 - annotX2,annotY2 (in Points)
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildAnnotationString_WebLink(ByVal objID As Integer, ByVal objGen As Integer, ByVal annotX1 As Double, ByVal annotY1 As Double, ByVal annotX2 As Double, ByVal annotY2 As Double, ByVal annotURL As String) As String
+        PDF_BuildAnnotationString_WebLink = objID & " " & objGen & " obj" & vbLf & _
+                        "<</Type /Annot" & vbLf & _
+                        "/Subtype /Link" & vbLf & _
+                        "/Rect [" & PDF_FormatNumber(annotX1) & " " & PDF_FormatNumber(annotY1) & " " & PDF_FormatNumber(annotX2) & " " & PDF_FormatNumber(annotY2) & "]" & vbLf & _
+                        "/Border [0 0 0]" & vbLf & _
+                        "/A <</S /URI /URI (" & PDF_FormatText(annotURL, Len(annotURL)) & ")>>" & vbLf & _
+                        ">>" & vbLf & "endobj" & vbLf
+    End Function
+
+    '*** Creates an Indexed colour space of 256 CMYK colours whose palette is the stream paletteObjID
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildColorSpace_Indexed8bitCMYK_String(ByVal objID As Integer, ByVal objGen As Integer, ByVal paletteObjID As Integer, ByVal paletteObjGen As Integer) As String
+        PDF_BuildColorSpace_Indexed8bitCMYK_String = PDF_BuildValueResourceString(objID, objGen, "[/Indexed /DeviceCMYK 255 " & paletteObjID & " " & paletteObjGen & " R]")
+    End Function
+
+    '*** Creates an ICCBased colour space that refers to the profile stream profileObjID
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildColorSpace_ICC_String(ByVal objID As Integer, ByVal objGen As Integer, ByVal profileObjID As Integer, ByVal profileObjGen As Integer) As String
+        PDF_BuildColorSpace_ICC_String = PDF_BuildValueResourceString(objID, objGen, "[/ICCBased " & profileObjID & " " & profileObjGen & " R]")
+    End Function
+
+    '*** Creates the stream object of an ICC profile with iccNumComponents colour components (1, 3 or 4)
+    ' *** Returns: string of PDF object (full string)
+    Private Function PDF_BuildColorProfileStream_ICC_String(ByVal objID As Integer, ByVal objGen As Integer, ByRef iccBytes() As Byte, ByVal iccByteCount As Integer, ByVal iccNumComponents As Integer) As String
+        Dim strAlternate As String = "DeviceRGB"
+
+        If iccNumComponents = 1 Then strAlternate = "DeviceGray"
+        If iccNumComponents = 4 Then strAlternate = "DeviceCMYK"
+
+        PDF_BuildColorProfileStream_ICC_String = objID & " " & objGen & " obj" & vbLf & _
+                        "<</N " & iccNumComponents & vbLf & _
+                        "/Alternate /" & strAlternate & vbLf & _
+                        "/Length " & iccByteCount & ">>" & vbLf & _
+                        "stream" & vbLf & _
+                        ArrayB_GetString(iccBytes, 0, iccByteCount) & vbLf & _
+                        "endstream" & vbLf & "endobj" & vbLf
+    End Function
+
 End Class
