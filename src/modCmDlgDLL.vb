@@ -147,9 +147,9 @@ Module modCmDlgDLL
         If formResult <> System.Windows.Forms.DialogResult.Cancel Then
             ' With multiple selection all files share one folder, so the folder of FileName
             ' applies to every entry.
-            lastIndex = InStrRev(cmnOpen.FileName, "\")
+            lastIndex = Math.Max(InStrRev(cmnOpen.FileName, "\"), InStrRev(cmnOpen.FileName, IO.Path.DirectorySeparatorChar))
             ' For "C:\img\a.jpg" lastIndex is 7, giving "C:\img". For "C:\a.jpg" it is 3, giving
-            ' "C:".
+            ' "C:". For "/home/img/a.jpg" it is 10, giving "/home/img".
             retSelPath = Left(cmnOpen.FileName, lastIndex - 1)
             ' A bare drive such as "C:" gets its backslash back, so the result is "C:\", the root
             ' rather than the drive's current directory.
@@ -164,7 +164,7 @@ Module modCmDlgDLL
 
             'keep only the file names in the array, not the path
             For i = 0 To retSelFileCount - 1
-                lastIndex = InStrRev(retSelFileNames(i), "\")
+                lastIndex = Math.Max(InStrRev(retSelFileNames(i), "\"), InStrRev(retSelFileNames(i), IO.Path.DirectorySeparatorChar))
                 ' If a name has no backslash, InStrRev returns 0 and Mid from 1 keeps the whole
                 ' name.
                 retSelFileNames(i) = Mid(retSelFileNames(i), lastIndex + 1)

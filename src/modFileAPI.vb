@@ -343,9 +343,9 @@ Module modFileAPI
             'UNC Path, find 4th "\"
             dirMark = InStr(dirMark + 1, theDirName, "\")
         End If
-        ' A single level such as C:\PDF has no backslash after position 3, so the whole name is
-        ' checked.
-        If dirMark = 0 And Mid(theDirName, 3, 1) = "\" Then
+        ' A name with no backslash after position 3, such as C:\PDF or /tmp/pdf, is checked
+        ' whole.
+        If dirMark = 0 Then
             dirMark = 3
             dirMark = Len(theDirName) + 1
         End If

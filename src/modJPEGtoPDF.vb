@@ -70,9 +70,9 @@ Module modJPEGtoPDF
         For I = 0 To droppedFileCount - 1
             tmpFile = droppedFiles(I)
             tmpFile = Replace(tmpFile, Chr(34), "")
-            ' Splits at the last backslash: "C:\a\b.jpg" gives path "C:\a\" and name "b.jpg". With
-            ' no backslash the path is "" and the name is the whole string.
-            J = InStrRev(tmpFile, "\")
+            ' Splits at the last backslash or platform separator: "C:\a\b.jpg" gives path "C:\a\"
+            ' and name "b.jpg". With neither the path is "" and the name is the whole string.
+            J = Math.Max(InStrRev(tmpFile, "\"), InStrRev(tmpFile, IO.Path.DirectorySeparatorChar))
             tmpPath = Left(tmpFile, J)
             tmpFName = Mid(tmpFile, J + 1)
 
@@ -155,9 +155,9 @@ Module modJPEGtoPDF
         Dim addfile As Boolean
         Dim I As Integer, J As Integer, CHK As Integer
 
-        ' The trailing backslash keeps Tags comparable with those written by AddDroppedFiles:
-        ' "C:\img" becomes "C:\img\".
-        If Right(theFilePath, 1) <> "\" Then theFilePath = theFilePath & "\"
+        ' The trailing separator keeps Tags comparable with those written by AddDroppedFiles:
+        ' "C:\img" becomes "C:\img\", and "/home/img" "/home/img/".
+        If Right(theFilePath, 1) <> IO.Path.DirectorySeparatorChar Then theFilePath = theFilePath & IO.Path.DirectorySeparatorChar
 
         Dim imgPDFpageHeight As Double
         Dim imgHeight As Integer
@@ -352,7 +352,7 @@ Module modJPEGtoPDF
 
         ' Temporary JPEGs are written next to the executable, so that folder must be writable.
         imgPpath = My.Application.Info.DirectoryPath
-        If Right(imgPpath, 1) <> "\" Then imgPpath = imgPpath & "\"
+        If Right(imgPpath, 1) <> IO.Path.DirectorySeparatorChar Then imgPpath = imgPpath & IO.Path.DirectorySeparatorChar
 
         tClass = New clsPDF
 
@@ -690,7 +690,7 @@ Module modJPEGtoPDF
         tmpSpacer0 = vbTab & vbTab & vbTab & vbTab & vbTab
 
         imgPpath = My.Application.Info.DirectoryPath
-        If Right(imgPpath, 1) <> "\" Then imgPpath = imgPpath & "\"
+        If Right(imgPpath, 1) <> IO.Path.DirectorySeparatorChar Then imgPpath = imgPpath & IO.Path.DirectorySeparatorChar
 
         tClass = New clsPDF
 
@@ -992,8 +992,26 @@ Module modJPEGtoPDF
             Next
         End If
 
+        ' Bubbles each name down to its place, A to Z ignoring case, swapping Text, Tag and
+        ' Selected as the moves above do, so each file keeps its folder.
         If hMnuSelID = sortListAZmenu Then
+            For i = 0 To frmMulti.ListView1.Items.Count - 2
+                For j = frmMulti.ListView1.Items.Count - 1 To i + 1 Step -1
+                    If StrComp(frmMulti.ListView1.Items.Item(j).Text, frmMulti.ListView1.Items.Item(j - 1).Text, CompareMethod.Text) < 0 Then
+                        tmpFile = frmMulti.ListView1.Items.Item(j - 1).Text
+                        tmpPath = frmMulti.ListView1.Items.Item(j - 1).Tag.ToString
+                        tmpIsSelected = frmMulti.ListView1.Items.Item(j - 1).Selected
 
+                        frmMulti.ListView1.Items.Item(j - 1).Text = frmMulti.ListView1.Items.Item(j).Text
+                        frmMulti.ListView1.Items.Item(j - 1).Tag = frmMulti.ListView1.Items.Item(j).Tag
+                        frmMulti.ListView1.Items.Item(j - 1).Selected = frmMulti.ListView1.Items.Item(j).Selected
+
+                        frmMulti.ListView1.Items.Item(j).Text = tmpFile
+                        frmMulti.ListView1.Items.Item(j).Tag = tmpPath
+                        frmMulti.ListView1.Items.Item(j).Selected = tmpIsSelected
+                    End If
+                Next
+            Next
         End If
 
 
