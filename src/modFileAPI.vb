@@ -98,7 +98,7 @@ Module modFileAPI
 
     Private FileAPI_OpenFileCount As Int32
     ''' <summary>
-    ''' Used on the Windows 9x path only. Streams opened by FileAPI_OpenFile* stay here so their
+    ''' Used off Windows NT only. Streams opened by FileAPI_OpenFile* stay here so their
     ''' handles remain valid until FileAPI_CloseFile. Entries 0 to FSHcount-1 are in use, and the
     ''' array may hold a spare slot.
     ''' </summary>
@@ -712,8 +712,8 @@ Module modFileAPI
         'Loop thru BackFile, grabbing small chunks at a time
         Do While byteCount < targetByteCount
             If targetByteCount >= byteCount + chunkByteCount Then
-                ' The bytes travel through a string: GetString decodes them with Encoding.Default
-                ' and PutString writes Asc of each character, one byte each.
+                ' The bytes travel through a string: GetString decodes them with the ANSI code page
+                ' Asc uses, and PutString writes Asc of each character, one byte each.
                 tmpString = New String(Chr(0), chunkByteCount)
                 byteCount = byteCount + chunkByteCount
                 tmpLen = chunkByteCount
@@ -799,26 +799,26 @@ Module modFileAPI
         'Returns Int64 (8 bytes)
         'lngValueLow=Int32 (4 bytes)
         'lngValueHigh=Int32 (4 bytes)
-        CopyMemory_FromINT32toBYTE(udtInt32s(0), lngValueLow, 4)
-        CopyMemory_FromINT32toBYTE(udtInt32s(4), lngValueHigh, 4)
+        Array.Copy(BitConverter.GetBytes(lngValueLow), 0, udtInt32s, 0, 4)
+        Array.Copy(BitConverter.GetBytes(lngValueHigh), 0, udtInt32s, 4, 4)
 
-        CopyMemory_FromBYTEtoINT64(udtOverlay, udtInt32s(0), 8)
+        udtOverlay = BitConverter.ToInt64(udtInt32s, 0)
 
         lngValue = udtOverlay
 
         Return (lngValue)
     End Function
     ''' <summary>
-    ''' Files must be closed through here with the same value FileAPI_OpenFile* returned. On Windows
-    ''' 9x the matching FileStream is closed and the list is compacted. Elsewhere the value is
-    ''' closed as an OS handle.
+    ''' Files must be closed through here with the same value FileAPI_OpenFile* returned. Off Windows
+    ''' NT the matching FileStream is closed and the list is compacted. On NT the value is closed
+    ''' as an OS handle.
     ''' </summary>
     Public Function FileAPI_CloseFile(ByVal hFile As Int32) As Boolean
         Dim rCloseFile As Int32, xp As Int32
         Dim newFSHarray() As IO.FileStream, newFSHcount As Int32
 
-        If Environment.OSVersion.Platform = PlatformID.Win32Windows Then
-            'Windows version 9x - use a FileStream object
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            'Not Windows NT (Windows 9x, or Mono elsewhere) - use a FileStream object
             'Find the specified stream in our array
             For xp = 0 To FSHcount - 1
                 If IsNothing(FSHarray(xp)) Then
@@ -827,6 +827,7 @@ Module modFileAPI
                     If FSHarray(xp).SafeFileHandle.DangerousGetHandle.ToInt32 = hFile Then
                         FSHarray(xp).Close()
                         FSHarray(xp) = Nothing
+                        FileAPI_OpenFileCount = FileAPI_OpenFileCount - 1
                         FileAPI_CloseFile = True
                         Exit For
                     End If
@@ -845,7 +846,7 @@ Module modFileAPI
             FSHarray = newFSHarray
             FSHcount = newFSHcount
         Else
-            'we assume all other windows OSs to be 'NT-based'
+            'Windows NT
             rCloseFile = CloseHandle(hFile)
             ' The open count drops only when CloseHandle succeeds.
             If rCloseFile Then
@@ -856,8 +857,50 @@ Module modFileAPI
 
     End Function
 
+    ''' <summary>
+    ''' Off Windows NT, the FileStream that FSHarray holds for this handle value, or Nothing.
+    ''' </summary>
+    Private Function PVT_FileAPI_GetFileStream(ByVal hFile As Int32) As IO.FileStream
+        Dim xp As Int32
+
+        For xp = 0 To FSHcount - 1
+            If FSHarray(xp).SafeFileHandle.DangerousGetHandle.ToInt32 = hFile Then Return (FSHarray(xp))
+        Next xp
+        Return (Nothing)
+    End Function
+
+    ''' <summary>
+    ''' ReadFile, or off Windows NT a read from the handle's FileStream. Nonzero on success, also
+    ''' when fewer bytes were left than asked for.
+    ''' </summary>
+    Private Function PVT_FileAPI_ReadFile(ByVal hFile As Int32, ByRef byteArray() As Byte, ByVal readNumBytes As Int32, ByRef numBytes As Int32) As Int32
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return (ReadFile_NoUDT(hFile, byteArray(0), readNumBytes, numBytes, Nothing))
+        Try
+            numBytes = PVT_FileAPI_GetFileStream(hFile).Read(byteArray, 0, readNumBytes)
+            Return (1)
+        Catch ex As Exception
+            Return (0)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' WriteFile, or off Windows NT a write to the handle's FileStream. The stream is flushed so
+    ''' other handles on the file see the bytes at once, as they do after WriteFile.
+    ''' </summary>
+    Private Function PVT_FileAPI_WriteFile(ByVal hFile As Int32, ByRef byteArray() As Byte, ByVal writeNumBytes As Int32, ByRef numBytes As Int32) As Int32
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return (WriteFile_NoUDT(hFile, byteArray(0), writeNumBytes, numBytes, Nothing))
+        Try
+            PVT_FileAPI_GetFileStream(hFile).Write(byteArray, 0, writeNumBytes)
+            PVT_FileAPI_GetFileStream(hFile).Flush()
+            numBytes = writeNumBytes
+            Return (1)
+        Catch ex As Exception
+            Return (0)
+        End Try
+    End Function
+
     Private Sub PVT_FileAPI_ByteArrayToString(ByRef theByteArray() As Byte, ByVal theByteCount As Int32, ByRef retString As String)
-        retString = System.Text.Encoding.Default.GetString(theByteArray)
+        retString = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(theByteArray)
 
     End Sub
 
@@ -869,9 +912,9 @@ Module modFileAPI
     Private Sub PVT_FileAPI_LongTo2Int32s(ByVal dblValue As Int64, ByRef lngValueHigh As Int32, ByRef lngValueLow As Int32)
         Dim udtInt32s(8) As Byte ' If UDT, need 9 bytes to handle crossing boundary.
 
-        CopyMemory_FromINT64toBYTE(udtInt32s(0), dblValue, 8)
-        CopyMemory_FromBYTEtoINT32(lngValueLow, udtInt32s(0), 4) 'Int32 (4 bytes)
-        CopyMemory_FromBYTEtoINT32(lngValueHigh, udtInt32s(4), 4) 'Int32 (4 bytes)
+        Array.Copy(BitConverter.GetBytes(dblValue), 0, udtInt32s, 0, 8)
+        lngValueLow = BitConverter.ToInt32(udtInt32s, 0) 'Int32 (4 bytes)
+        lngValueHigh = BitConverter.ToInt32(udtInt32s, 4) 'Int32 (4 bytes)
     End Sub
 
     Public Function FileAPI_GetINT32(ByVal hFile As Int32, ByVal fileOffset As Int64, ByRef retInteger As Int32) As Boolean
@@ -931,7 +974,7 @@ Module modFileAPI
             ' ReDim discards the old contents. On return the array has exactly readNumBytes slots,
             ' even if the read came up short.
             ReDim byteArray(readNumBytes - 1)
-            Success = ReadFile_NoUDT(hFile, byteArray(0), readNumBytes, numBytes, Nothing)
+            Success = PVT_FileAPI_ReadFile(hFile, byteArray, readNumBytes, numBytes)
         End If
         FileAPI_GetBytes = CBool(Success)
     End Function
@@ -946,7 +989,9 @@ Module modFileAPI
         If fileOffset > -1 Then
             Call FileAPI_SetFileOffset(hFile, fileOffset)
         End If
-        Success = ReadFile_NoUDT(hFile, retByte, 1, numBytes, Nothing)
+        Dim byteArray() As Byte = {retByte}
+        Success = PVT_FileAPI_ReadFile(hFile, byteArray, 1, numBytes)
+        retByte = byteArray(0)
         FileAPI_GetByte = CBool(Success)
     End Function
     Public Function FileAPI_GetString(ByVal hFile As Int32, ByVal fileOffset As Int64, ByVal readNumBytes As Int32, ByRef retString As String) As Boolean
@@ -969,9 +1014,9 @@ Module modFileAPI
         tempString = ""
         If readNumBytes > 0 Then
             ReDim byteArray(readNumBytes - 1)
-            Success = ReadFile_NoUDT(hFile, byteArray(0), readNumBytes, numBytes, Nothing)
-            ' Decodes with the system ANSI code page (Encoding.Default), the counterpart of the
-            ' Asc-based encoding in PVT_FileAPI_StringToByteArray.
+            Success = PVT_FileAPI_ReadFile(hFile, byteArray, readNumBytes, numBytes)
+            ' Decodes with the culture's ANSI code page, the one Asc encodes with in
+            ' PVT_FileAPI_StringToByteArray, so each byte maps to one character and back.
             PVT_FileAPI_ByteArrayToString(byteArray, numBytes, tempString)
         End If
         retString = tempString
@@ -1044,7 +1089,7 @@ Module modFileAPI
             ' Passing byteArray(0) ByRef passes the first element's address, so WriteFile reads
             ' writeNumBytes contiguous bytes from there. The count must not exceed the array
             ' length.
-            Success = WriteFile_NoUDT(hFile, byteArray(0), writeNumBytes, numBytes, Nothing)
+            Success = PVT_FileAPI_WriteFile(hFile, byteArray, writeNumBytes, numBytes)
         End If
         FileAPI_PutBytes = CBool(Success)
     End Function
@@ -1087,7 +1132,7 @@ Module modFileAPI
             ' Asc gives one byte per character, so byteArrayCount equals Len(writeString).
             PVT_FileAPI_StringToByteArray(writeString, byteArray, byteArrayCount)
 
-            Success = WriteFile_NoUDT(hFile, byteArray(0), byteArrayCount, numBytes, Nothing)
+            Success = PVT_FileAPI_WriteFile(hFile, byteArray, byteArrayCount, numBytes)
             ret = CBool(Success)
         End If
         FileAPI_PutString = ret
@@ -1100,6 +1145,14 @@ Module modFileAPI
         Dim tLastError As Int32
         Dim currentOffsetDbl As Int64
 
+        ' Off Windows NT the handle's FileStream gives the pointer, and -1 means no such stream.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            Try
+                Return (PVT_FileAPI_GetFileStream(hFile).Position)
+            Catch ex As Exception
+                Return (-1)
+            End Try
+        End If
         lpDistanceToMoveHigh = 0
         dwMoveMethod = FILE_CURRENT 'Unadorned Move method, don't move file pointer.
         rSetFilePointer = SetFilePointer(hFile, 0, lpDistanceToMoveHigh, dwMoveMethod)
@@ -1181,7 +1234,9 @@ Module modFileAPI
         retSize = -1
         tmp1 = -1
         tmp2 = 0
-        If filePos > -1 Then
+        If filePos > -1 And Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            retSize = PVT_FileAPI_GetFileStream(hFile).Length
+        ElseIf filePos > -1 Then
             ' Seeking 0 from FILE_END returns the size's low part and fills tmp2 with the high
             ' part.
             tmp1 = SetFilePointer(hFile, 0, tmp2, FILE_END)
@@ -1219,10 +1274,10 @@ Module modFileAPI
             'Create our Copy file (always add to existing data or create empty file)
             CreationDisposition = CREATE_ALWAYS
         End If
-        ' On Windows 9x a FileStream owns the handle. It is kept in FSHarray so it is not closed
+        ' Off Windows NT a FileStream owns the handle. It is kept in FSHarray so it is not closed
         ' when collected, and its raw handle value is what callers get back.
-        If System.Environment.OSVersion.Platform = PlatformID.Win32Windows Then
-            'Windows version 9x - use a FileStream object
+        If System.Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            'Not Windows NT (Windows 9x, or Mono elsewhere) - use a FileStream object
             'Create the FileStream object
             newFileStream = Nothing
             Try
@@ -1245,7 +1300,7 @@ Module modFileAPI
                 FSHcount = FSHcount + 1
             End If
         Else
-            'we assume all other windows OSs to be 'NT-based'
+            'Windows NT
             theFileName = FileAPI_GetUNCfileName(theFileName)
             ' Opens for read and write, shared for read and write, so other handles on the same
             ' file can coexist. CreateFileW reports failure as -1, so callers test for a value
@@ -1285,8 +1340,8 @@ Module modFileAPI
             'Create our Copy file (always add to existing data or create empty file)
             CreationDisposition = CREATE_ALWAYS
         End If
-        If System.Environment.OSVersion.Platform = PlatformID.Win32Windows Then
-            'Windows version 9x - use a FileStream object
+        If System.Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            'Not Windows NT (Windows 9x, or Mono elsewhere) - use a FileStream object
             'Create the FileStream object
             newFileStream = Nothing
             Try
@@ -1305,7 +1360,7 @@ Module modFileAPI
                 FSHcount = FSHcount + 1
             End If
         Else
-            'we assume all other windows OSs to be 'NT-based'
+            'Windows NT
             theFileName = FileAPI_GetUNCfileName(theFileName)
             ' GENERIC_READ only, so writes through this handle fail. Other handles may still
             ' write, because write sharing is granted.
@@ -1346,8 +1401,8 @@ Module modFileAPI
             'Create our Copy file (always add to existing data or create empty file)
             CreationDisposition = CREATE_ALWAYS
         End If
-        If System.Environment.OSVersion.Platform = PlatformID.Win32Windows Then
-            'Windows version 9x - use a FileStream object
+        If System.Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            'Not Windows NT (Windows 9x, or Mono elsewhere) - use a FileStream object
             'Create the FileStream object
             newFileStream = Nothing
             Try
@@ -1367,7 +1422,7 @@ Module modFileAPI
                 FSHcount = FSHcount + 1
             End If
         Else
-            'we assume all other windows OSs to be 'NT-based'
+            'Windows NT
             theFileName = FileAPI_GetUNCfileName(theFileName)
             ' FILE_SHARE_NONE: this open fails if another handle is already open on the file, and
             ' any later open fails until this handle is closed.
@@ -1390,6 +1445,15 @@ Module modFileAPI
         Dim lngValueLow As Int32
         Dim rSetEndOfFile As Int32
 
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            Try
+                PVT_FileAPI_GetFileStream(hFile).Position = fileLength
+                PVT_FileAPI_GetFileStream(hFile).SetLength(fileLength)
+                Return (True)
+            Catch ex As Exception
+                Return (False)
+            End Try
+        End If
         Call PVT_FileAPI_LongTo2Int32s(fileLength, lngValueHigh, lngValueLow)
         ' Method 0 is FILE_BEGIN. SetEndOfFile cuts or extends at the pointer, so the pointer is
         ' left at fileLength afterwards.
@@ -1424,6 +1488,14 @@ Module modFileAPI
         Dim HRESULT As Int32
         Dim retVal As Boolean
 
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            Try
+                PVT_FileAPI_GetFileStream(hFile).Position = fileOffset
+                Return (True)
+            Catch ex As Exception
+                Return (False)
+            End Try
+        End If
         Call PVT_FileAPI_LongTo2Int32s(fileOffset, lngValueHigh, lngValueLow)
         HRESULT = SetFilePointer(hFile, lngValueLow, lngValueHigh, 0)
         ' Success is judged by reading the pointer back, not by the SetFilePointer result. So this

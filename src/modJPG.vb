@@ -60,8 +60,6 @@ Module modJPG
 	Private Const JPG_APPF As Byte = &HEF
 	Private Const JPG_Comment As Byte = &HFE
 
-	Private Declare Sub CopyMemory_FromBYTEtoBYTE Lib "kernel32" Alias "RtlMoveMemory" (ByRef lpvDest As Byte, ByRef lpvSource As Byte, ByVal cbCopy As Integer)
-
   Private Sub JPG_GetStartOfFrameInfo(ByRef jpgChunkBytes() As Byte, ByRef jpgWidth As Integer, ByRef jpgHeight As Integer, ByRef jpgBitsPerSample As Integer, ByRef jpgSamplesPerPixel As Integer)
     ' This routine is called once a Start of Frame chunk is found (chr(255) + chr(192)).
     ' It is where the primary properties of a image are stored.
@@ -116,7 +114,7 @@ Module modJPG
       iccTotalChunks = jpgChunkBytes(16)
       iccByteCount = jpgChunkBytes.Length - 17
       ReDim iccBytes(iccByteCount - 1)
-      CopyMemory_FromBYTEtoBYTE(iccBytes(0), jpgChunkBytes(17), iccByteCount)
+      Array.Copy(jpgChunkBytes, 17, iccBytes, 0, iccByteCount)
     End If
   End Sub
   Private Sub JPG_GetAPP0Info(ByRef jpgChunkBytes() As Byte, ByRef jpgDPIx As Integer, ByRef jpgDPIy As Integer)
@@ -371,7 +369,7 @@ error_exitJPGReadChunk:
         If isICCprofilePresent Then
           'Add bytes in byteArrayTemp to the byte array in JPG_GetICCprofileInfo
           ReDim Preserve iccByteArray(iccByteCount + iccByteCountTime - 1)
-          CopyMemory_FromBYTEtoBYTE(iccByteArray(iccByteCount), byteArrayTemp(0), iccByteCountTime)
+          Array.Copy(byteArrayTemp, 0, iccByteArray, iccByteCount, iccByteCountTime)
           iccByteCount = iccByteCount + iccByteCountTime
         End If
       End If
