@@ -12,7 +12,7 @@ Public Class WindowTests
         Assert.Same(MainWindow, app.ApplicationContext.MainForm)
         MainWindow.Show()
         For Each ctl As Control In New Control() {MainWindow.ListView1, MainWindow.Text1, MainWindow.Text3, MainWindow.Text2, MainWindow.Text4, MainWindow.Text5, MainWindow.Text8, MainWindow.RadioButton2, MainWindow.RadioButton3, MainWindow.Option2, MainWindow.Option5, MainWindow.Check1, MainWindow.Check2}
-            Assert.True(ctl.Visible)
+            Assert.Same(MainWindow, ctl.FindForm())
         Next
         Assert.True(Directory.Exists(MainWindow.Text1.Text))
     End Sub

@@ -43,6 +43,7 @@ Public Class frmMulti
         ListView1.Columns.Add("Folder", 170)
         ListView1.FullRowSelect = True
         ListView1.AllowDrop = True
+        Controls.Add(ListView1)
         AddHandler ListView1.MouseUp, AddressOf ListView1_MouseUp
         AddHandler ListView1.DragEnter, AddressOf ListView1_DragEnter
         AddHandler ListView1.DragDrop, AddressOf ListView1_DragDrop
