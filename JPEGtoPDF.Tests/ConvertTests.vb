@@ -1,0 +1,96 @@
+Imports System.Drawing.Imaging
+Imports System.Text.RegularExpressions
+Imports JPEGtoPDF
+
+Public Class ConvertTests
+
+    ' The window with the images listed through AddFiles and the output folder set, as a user sets them.
+    Private Shared Function WindowWithImages(ByVal folder As String, ByVal ParamArray imageNames() As String) As frmMulti
+        Dim form As frmMulti = FreshWindow()
+        JPEGtoPDF_AddFiles(folder, imageNames, imageNames.Length)
+        Assert.Equal(imageNames.Length, form.ListView1.Items.Count)
+        form.Text1.Text = Path.Combine(folder, "out")
+        Return form
+    End Function
+
+    <Fact>
+    Public Sub One_PDF_holds_every_image_page_in_list_order_on_pages_sized_to_each_image()
+        Dim folder As String = NewFolder()
+        WriteImage(Path.Combine(folder, "a.jpg"), 40, ImageFormat.Jpeg, 72, 30)
+        WriteImage(Path.Combine(folder, "b.jpg"), 300, ImageFormat.Jpeg, 300, 150)
+        WriteImage(Path.Combine(folder, "c.png"), 30, ImageFormat.Png, 72, 20)
+        WriteImage(Path.Combine(folder, "d.tif"), 50, ImageFormat.Tiff, 72, 20, 40)
+        Dim form As frmMulti = WindowWithImages(folder, "a.jpg", "b.jpg", "c.png", "d.tif")
+        form.Option1.Checked = True
+        form.Text3.Text = "all"
+
+        Assert.True(JPEGtoPDF_Convert_SinglePDF())
+
+        Dim pdf As New PdfFile(Path.Combine(folder, "out", "all.PDF"))
+        ' Each page is the image at its resolution plus half-inch margins.
+        Assert.Equal(New String() {"0 0 112 102", "0 0 144 108", "0 0 102 92", "0 0 122 92", "0 0 122 112"}, pdf.Pages.Select(Function(p) pdf.MediaBox(p)).ToArray())
+        Assert.Equal(New String() {"40 30", "300 150", "30 20", "50 20", "50 40"}, pdf.Pages.Select(Function(p) Regex.Match(pdf.Images(p).Single(), "/Width (\d+)\n/Height (\d+)").Result("$1 $2")).ToArray())
+        Assert.Matches("1 0 0 1 36.0 36.0 cm\n.*\n72.0 0 0 36.0 0 0 cm\n/I1_0 Do", pdf.Content(pdf.Pages(1)))
+    End Sub
+
+    <Fact>
+    Public Sub A_fixed_page_size_in_cm_centres_the_image_within_the_margins()
+        Dim folder As String = NewFolder()
+        WriteImage(Path.Combine(folder, "square.jpg"), 288, ImageFormat.Jpeg, 72, 288)
+        Dim form As frmMulti = WindowWithImages(folder, "square.jpg")
+        form.RadioButton2.Checked = True
+
+        Assert.True(JPEGtoPDF_Convert_SinglePDF())
+
+        Dim pdf As New PdfFile(Path.Combine(folder, "out", form.Text3.Text & ".PDF"))
+        Assert.Equal("0 0 612 792", pdf.MediaBox(pdf.Pages.Single()))
+        Assert.Matches("1 0 0 1 162.0 252.0 cm\n.*\n288.0 0 0 288.0 0 0 cm", pdf.Content(pdf.Pages.Single()))
+    End Sub
+
+    <Fact>
+    Public Sub One_PDF_per_image_page_is_named_after_the_image_and_its_page()
+        Dim folder As String = NewFolder()
+        WriteImage(Path.Combine(folder, "photo.jpg"), 40, ImageFormat.Jpeg, 72, 30)
+        WriteImage(Path.Combine(folder, "scan.tif"), 50, ImageFormat.Tiff, 72, 20, 30, 40)
+        WindowWithImages(folder, "photo.jpg", "scan.tif")
+
+        Assert.True(JPEGtoPDF_Convert_MultiPDF())
+
+        Assert.Equal(New String() {"photo_JPG.PDF", "scan_1of3_TIF.PDF", "scan_2of3_TIF.PDF", "scan_3of3_TIF.PDF"}, Directory.GetFiles(Path.Combine(folder, "out")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        Assert.Contains("/Height 30" & vbLf, New PdfFile(Path.Combine(folder, "out", "scan_2of3_TIF.PDF")).Images(New PdfFile(Path.Combine(folder, "out", "scan_2of3_TIF.PDF")).Pages.Single()).Single())
+    End Sub
+
+    <Fact>
+    Public Sub An_existing_PDF_is_replaced_without_a_question_in_command_mode()
+        Dim folder As String = NewFolder()
+        WriteImage(Path.Combine(folder, "a.jpg"), 40, ImageFormat.Jpeg, 72, 30)
+        Dim form As frmMulti = WindowWithImages(folder, "a.jpg")
+        Directory.CreateDirectory(form.Text1.Text)
+        File.WriteAllText(Path.Combine(form.Text1.Text, "old.PDF"), "an older file that is much longer than the new PDF will be" & New String("x"c, 9000))
+        form.Text3.Text = "old"
+
+        JPEGtoPDF_InCMDmode = True
+        Try
+            Assert.True(JPEGtoPDF_Convert_SinglePDF())
+        Finally
+            JPEGtoPDF_InCMDmode = False
+        End Try
+
+        Assert.Single(New PdfFile(Path.Combine(form.Text1.Text, "old.PDF")).Pages)
+    End Sub
+
+    <Fact>
+    Public Sub A_JPEG_2000_image_is_embedded_as_it_is()
+        Dim folder As String = NewFolder()
+        File.WriteAllBytes(Path.Combine(folder, "pic.jp2"), Jp2Bytes)
+        WindowWithImages(folder, "pic.jp2")
+
+        Assert.True(JPEGtoPDF_Convert_SinglePDF())
+
+        Dim pdf As New PdfFile(Path.Combine(folder, "out", MainWindow.Text3.Text & ".PDF"))
+        Dim image As String = pdf.Images(pdf.Pages.Single()).Single()
+        Assert.Contains("/Filter /JPXDecode", image)
+        Assert.EndsWith(System.Text.Encoding.GetEncoding(28591).GetString(Jp2Bytes) & vbLf & "endstream" & vbLf, image)
+    End Sub
+
+End Class
