@@ -48,6 +48,22 @@ Public Class ConvertTests
     End Sub
 
     <Fact>
+    Public Sub Shrink_and_stretch_fit_the_image_to_the_printable_area()
+        Dim folder As String = NewFolder()
+        WriteImage(Path.Combine(folder, "tall.jpg"), 100, ImageFormat.Jpeg, 72, 1000)
+        WriteImage(Path.Combine(folder, "small.jpg"), 100, ImageFormat.Jpeg, 72, 50)
+        Dim form As frmMulti = WindowWithImages(folder, "tall.jpg", "small.jpg")
+        form.Check2.Checked = True
+
+        Assert.True(JPEGtoPDF_Convert_SinglePDF())
+
+        Dim pdf As New PdfFile(Path.Combine(folder, "out", form.Text3.Text & ".PDF"))
+        ' A letter page with half-inch margins prints 540 x 720 points.
+        Assert.Contains(vbLf & "72.0 0 0 720.0 0 0 cm", pdf.Content(pdf.Pages(0)))
+        Assert.Contains(vbLf & "540.0 0 0 270.0 0 0 cm", pdf.Content(pdf.Pages(1)))
+    End Sub
+
+    <Fact>
     Public Sub One_PDF_per_image_page_is_named_after_the_image_and_its_page()
         Dim folder As String = NewFolder()
         WriteImage(Path.Combine(folder, "photo.jpg"), 40, ImageFormat.Jpeg, 72, 30)

@@ -39,9 +39,8 @@ Public Class frmMulti
 
         ListView1.SetBounds(10, 10, 400, 410)
         ListView1.View = View.Details
-        ListView1.Columns.Add("Image", 220)
-        ListView1.Columns.Add("Folder", 170)
-        ListView1.FullRowSelect = True
+        ListView1.Columns.Add("Images (right-click for the menu, or drop files here)", 395)
+        ListView1.HideSelection = False
         ListView1.AllowDrop = True
         Controls.Add(ListView1)
         AddHandler ListView1.MouseUp, AddressOf ListView1_MouseUp
@@ -55,7 +54,7 @@ Public Class frmMulti
         AddControls(grpOutput, New Label(), "Folder:", 5, 20, 45, Text1, "", 50, 17, 115, cmdBrowse, "...", 170, 16, 30, New Label(), "PDF file:", 5, 52, 45, Text3, "Images", 50, 49, 150)
         AddControls(grpUnits, RadioButton1, "inches", 5, 17, 65, RadioButton2, "cm", 75, 17, 60, RadioButton3, "mm", 140, 17, 60)
         AddControls(grpSize, Option1, "Page sized to each image", 5, 17, 200, Option2, "Fixed page size:", 5, 42, 200, New Label(), "Width:", 5, 74, 40, Text2, "8.5", 45, 71, 55, New Label(), "Height:", 105, 74, 45, Text4, "11", 150, 71, 55)
-        AddControls(grpMargins, New Label(), "Top:", 5, 20, 45, Text5, "0.5", 50, 17, 50, New Label(), "Bottom:", 105, 20, 45, Text6, "0.5", 150, 17, 50, New Label(), "Left:", 5, 48, 45, Text7, "0.5", 50, 45, 50, New Label(), "Right:", 105, 48, 45, Text8, "0.5", 150, 45, 50)
+        AddControls(grpMargins, New Label(), "Top:", 5, 20, 45, Text5, "0.5", 50, 17, 50, New Label(), "Bottom:", 103, 20, 50, Text6, "0.5", 155, 17, 45, New Label(), "Left:", 5, 48, 45, Text7, "0.5", 50, 45, 50, New Label(), "Right:", 103, 48, 50, Text8, "0.5", 155, 45, 45)
         AddControls(grpPlace, Check1, "Shrink to printable area", 5, 17, 200, Check2, "Stretch to printable area", 5, 40, 200, Option4, "At top left margin", 5, 66, 200, Option5, "Centred", 5, 90, 200)
         RadioButton1.Checked = True
         Option2.Checked = True

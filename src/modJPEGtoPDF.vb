@@ -512,7 +512,7 @@ Module modJPEGtoPDF
                             End If
 
                             If imgRenderedHeight > tmpPrintableHeight Then
-                                imgRenderedHeight = tmpDocHeight
+                                imgRenderedHeight = tmpPrintableHeight
                                 imgRenderedWidth = imgRenderedHeight * (imgWidth / imgHeight)
                             End If
                         End If
@@ -527,7 +527,7 @@ Module modJPEGtoPDF
                             End If
 
                             If imgRenderedHeight > tmpPrintableHeight Then
-                                imgRenderedHeight = tmpDocHeight
+                                imgRenderedHeight = tmpPrintableHeight
                                 imgRenderedWidth = imgRenderedHeight * (imgWidth / imgHeight)
                             End If
                         End If
@@ -842,7 +842,7 @@ Module modJPEGtoPDF
                         End If
 
                         If imgRenderedHeight > tmpPrintableHeight Then
-                            imgRenderedHeight = tmpDocHeight
+                            imgRenderedHeight = tmpPrintableHeight
                             imgRenderedWidth = imgRenderedHeight * (imgWidth / imgHeight)
                         End If
                     End If
@@ -855,7 +855,7 @@ Module modJPEGtoPDF
                         End If
 
                         If imgRenderedHeight > tmpPrintableHeight Then
-                            imgRenderedHeight = tmpDocHeight
+                            imgRenderedHeight = tmpPrintableHeight
                             imgRenderedWidth = imgRenderedHeight * (imgWidth / imgHeight)
                         End If
 
