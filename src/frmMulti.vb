@@ -89,19 +89,11 @@ Public Class frmMulti
         If folderName <> "" Then Text1.Text = folderName
     End Sub
 
-    Private Sub cmdSinglePDF_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdSinglePDF.Click
-        If JPEGtoPDF_Convert_SinglePDF() Then
-            MsgBox("Done: the PDF file is in " & Text1.Text, vbInformation, "JPEG to PDF")
+    Private Sub Convert_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdSinglePDF.Click, cmdMultiPDF.Click
+        If If(sender Is cmdSinglePDF, JPEGtoPDF_Convert_SinglePDF(), JPEGtoPDF_Convert_MultiPDF()) Then
+            MsgBox("Done: the PDF is in " & Text1.Text, vbInformation, "JPEG to PDF")
         Else
-            MsgBox("The PDF file could not be written.", vbExclamation, "JPEG to PDF")
-        End If
-    End Sub
-
-    Private Sub cmdMultiPDF_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdMultiPDF.Click
-        If JPEGtoPDF_Convert_MultiPDF() Then
-            MsgBox("Done: the PDF files are in " & Text1.Text, vbInformation, "JPEG to PDF")
-        Else
-            MsgBox("Some PDF files could not be written.", vbExclamation, "JPEG to PDF")
+            MsgBox("Not every PDF file could be written.", vbExclamation, "JPEG to PDF")
         End If
     End Sub
 
