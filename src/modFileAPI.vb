@@ -890,8 +890,9 @@ Module modFileAPI
     Private Function PVT_FileAPI_WriteFile(ByVal hFile As Int32, ByRef byteArray() As Byte, ByVal writeNumBytes As Int32, ByRef numBytes As Int32) As Int32
         If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return (WriteFile_NoUDT(hFile, byteArray(0), writeNumBytes, numBytes, Nothing))
         Try
-            PVT_FileAPI_GetFileStream(hFile).Write(byteArray, 0, writeNumBytes)
-            PVT_FileAPI_GetFileStream(hFile).Flush()
+            Dim theStream As IO.FileStream = PVT_FileAPI_GetFileStream(hFile)
+            theStream.Write(byteArray, 0, writeNumBytes)
+            theStream.Flush()
             numBytes = writeNumBytes
             Return (1)
         Catch ex As Exception
