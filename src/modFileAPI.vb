@@ -362,8 +362,8 @@ Module modFileAPI
                 End If
             Catch ex As Exception
             End Try
-            'Try the next directory
-            dirMark = InStr(dirMark + 1, theDirName, "\")
+            'Try the next directory, then the full name (the appended "\" marks its end)
+            dirMark = InStr(dirMark + 1, theDirName & "\", "\")
         Loop Until dirMark = 0
         ' The result only reports whether the full path exists at the end.
         retVal = System.IO.Directory.Exists(theDirName)
@@ -497,9 +497,9 @@ Module modFileAPI
         Dim dayVal As Int32
 
         If FileAPI_FileExists(theFileName) Then
-            ' CStr of a Date follows the current culture. The parsing below needs the month first
-            ' and "/" between the parts.
-            retDateStr = CStr(FileDateTime(theFileName))
+            ' The invariant culture writes the month first and "/" between the parts, as the
+            ' parsing below needs, whatever the current culture.
+            retDateStr = FileDateTime(theFileName).ToString(Globalization.CultureInfo.InvariantCulture)
             '--------------------------------------------
             'One formatting of the DateTime yields
             '02/24/1999 10:08:11 PM
@@ -510,6 +510,8 @@ Module modFileAPI
                 retDateStr = Left(retDateStr, oneSlashMark - 1)
             End If
         End If
+        ' A missing file gives an empty string, as in FileAPI_GetFileModTime.
+        If retDateStr = "" Then Return (retDateStr)
         oneSlashMark = InStr(1, retDateStr, "/")
         monthVal = CType(Val(Left(retDateStr, oneSlashMark - 1)), Int32)
         oneSlashMark = oneSlashMark + 1
@@ -589,7 +591,7 @@ Module modFileAPI
                 retFileName = fullPathAndPattern
             End If
         End If
-        If retFileName = "" Then
+        If retFileName = "" And starMark > 0 Then
             Dim FileList(0) As String
             ' Directory.GetFiles returns full paths in no guaranteed order; only the name is kept
             ' below.
@@ -671,7 +673,7 @@ Module modFileAPI
         BackFile = FileAPI_GetUNCfileName(BackFile)
         FrontFileNum = FileAPI_OpenFile(FrontFile, False)
         FileAPI_AppendFileWithFile = False
-        If FrontFileNum = 0 Then
+        If FrontFileNum < 1 Then
             'Cant open front file, Call Error
             FileAPI_AppendFileWithFile = False
             Exit Function
@@ -687,7 +689,7 @@ Module modFileAPI
         End If
         ' The front file is closed before giving up when the back file cannot be opened.
         BackFileNum = FileAPI_OpenFile(BackFile, False)
-        If BackFileNum = 0 Then
+        If BackFileNum < 1 Then
             'Cant open back file, Call Error
             Call FileAPI_CloseFile(FrontFileNum)
             FileAPI_AppendFileWithFile = False
@@ -901,7 +903,7 @@ Module modFileAPI
     End Function
 
     Private Sub PVT_FileAPI_ByteArrayToString(ByRef theByteArray() As Byte, ByVal theByteCount As Int32, ByRef retString As String)
-        retString = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(theByteArray)
+        retString = System.Text.Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(theByteArray, 0, theByteCount)
 
     End Sub
 
@@ -1309,7 +1311,7 @@ Module modFileAPI
             retHandle = CreateFileW_NoUDT(theFileName, GENERIC_READ Or GENERIC_WRITE, FILE_SHARE_READ Or FILE_SHARE_WRITE, lpSecurityAttributes(0), CreationDisposition, 0, 0)
         End If
 
-        If retHandle Then
+        If retHandle > 0 Then
             FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         End If
 
@@ -1368,7 +1370,7 @@ Module modFileAPI
             retHandle = CreateFileW_NoUDT(theFileName, GENERIC_READ, FILE_SHARE_READ Or FILE_SHARE_WRITE, lpSecurityAttributes(0), CreationDisposition, 0, 0)
         End If
 
-        If retHandle Then
+        If retHandle > 0 Then
             FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         End If
 
@@ -1430,7 +1432,7 @@ Module modFileAPI
             retHandle = CreateFileW_NoUDT(theFileName, GENERIC_READ Or GENERIC_WRITE, FILE_SHARE_NONE, lpSecurityAttributes(0), CreationDisposition, 0, 0)
         End If
 
-        If retHandle Then
+        If retHandle > 0 Then
             FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
         End If
 
@@ -1640,6 +1642,10 @@ Module modFileAPI
                 'EOLstring immediate, string has 0 length
                 retLineStr = retLineStr & ""
                 Exit Do
+            ElseIf offsetCounter + byteCount >= theFileStream.Length Then
+                'EOLstring not found before the end of the stream, the rest is the line
+                retLineStr = retLineStr & inpStr
+                Exit Do
             Else
                 'EOLstring not found
                 retLineStr = retLineStr & Left(inpStr, byteCount - EOL_Length + 1)
@@ -1730,7 +1736,7 @@ Module modFileAPI
     Public Function FileStream_IsEOF(ByVal theFileStream As IO.FileStream) As Boolean
 
         If IsNothing(theFileStream) = True Then
-            Err.Raise(vbObjectError + 513, "Error in FileNum_IsEOF.  StreamName=" & theFileStream.Name)
+            Err.Raise(vbObjectError + 513, "Error in FileNum_IsEOF.  Stream is Nothing")
             Exit Function
         Else
             FileStream_IsEOF = (theFileStream.Position >= theFileStream.Length)
@@ -2185,7 +2191,9 @@ Module modFileAPI
             multDivModifier = theFileSize / (1024L * 1024 * 1024 * (1024))
             shortMods = " TB"
         End If
-        If multDivModifier < 10 Then
+        If shortMods = " bytes" Then
+            'Whole bytes, formatted above
+        ElseIf multDivModifier < 10 Then
             'A single digit precedes decimal
             retFileTypeStr = Format(multDivModifier, "###,##0.00") & shortMods
         ElseIf multDivModifier < 100 Then
@@ -2258,6 +2266,7 @@ Module modFileAPI
             End If
             theStream.Position = fileOffset
             theStream.Write(byteArray, 0, byteArray.Length)
+            retVal = True
         End If
         Return (retVal)
     End Function
@@ -2300,8 +2309,8 @@ Module modFileAPI
         inpStr = ""
         byteCount = 4000
         Do While offsetCounter <= inpFLen
-            If byteCount > theStream.Capacity - offsetCounter Then
-                byteCount = CType(theStream.Capacity - offsetCounter, Int32)
+            If byteCount > theStream.Length - offsetCounter Then
+                byteCount = CType(theStream.Length - offsetCounter, Int32)
             End If
             ReDim byteArray(byteCount - 1)
             theStream.Position = offsetCounter
@@ -2315,6 +2324,10 @@ Module modFileAPI
             ElseIf tmpInstr = 1 Then
                 'EOLstring immediate, string has 0 length
                 retLineStr = retLineStr & ""
+                Exit Do
+            ElseIf offsetCounter + byteCount >= theStream.Length Then
+                'EOLstring not found before the end of the stream, the rest is the line
+                retLineStr = retLineStr & inpStr
                 Exit Do
             Else
                 'EOLstring not found
@@ -2460,7 +2473,12 @@ Module modFileAPI
         ' Now start the main loop
         '---------------------------
         fsItIsCfs1 = New IO.FileStream(inpFileName1, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
-        fsItIsCfs2 = New IO.FileStream(inpFileName2, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
+        Try
+            fsItIsCfs2 = New IO.FileStream(inpFileName2, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
+        Catch ex As Exception
+            fsItIsCfs1.Close()
+            Throw
+        End Try
         byteCount = 1280 * 100
         ReDim byteArray(byteCount - 1)
         ReDim byteArray2(byteCount - 1)
@@ -2564,7 +2582,7 @@ Module modFileAPI
         attrHidden = CBool((tempAttrib And System.IO.FileAttributes.Hidden) = System.IO.FileAttributes.Hidden)
         attrSystem = CBool((tempAttrib And System.IO.FileAttributes.System) = System.IO.FileAttributes.System)
         attrDirectory = CBool((tempAttrib And System.IO.FileAttributes.Directory) = System.IO.FileAttributes.Directory)
-
+        File_GetAttributes = True
     End Function
 
     Public Function File_GetLongFileName(ByVal theFileName As String) As String
@@ -2602,8 +2620,8 @@ Module modFileAPI
         retOpenWithProg = ""
         ' Two lookups: the extension key, including its dot, names a ProgID, and that ProgID's
         ' shell\open\command default value holds the command line.
-        retOpenWithProg = Microsoft.Win32.Registry.GetValue("HKEY_CLASSES_ROOT\" & regExtName, "", "").ToString
-        regOpenWithKey = Microsoft.Win32.Registry.GetValue("HKEY_CLASSES_ROOT\" & retOpenWithProg & "\shell\open\command", "", "").ToString
+        retOpenWithProg = CStr(Microsoft.Win32.Registry.GetValue("HKEY_CLASSES_ROOT\" & regExtName, "", ""))
+        regOpenWithKey = CStr(Microsoft.Win32.Registry.GetValue("HKEY_CLASSES_ROOT\" & retOpenWithProg & "\shell\open\command", "", ""))
         '-----------------------------------------------------------------------------------------------------------------
         'After the program name there is a space followed by the file name parameter;
         ' strip the " %1" part and the quotes
@@ -2628,7 +2646,8 @@ Module modFileAPI
         If attrReadOnly Then tempAttrib = tempAttrib Or System.IO.FileAttributes.ReadOnly
         If attrHidden Then tempAttrib = tempAttrib Or System.IO.FileAttributes.Hidden
         If attrSystem Then tempAttrib = tempAttrib Or System.IO.FileAttributes.System
-
+        dirInfo.Attributes = tempAttrib
+        File_SetAttributes = True
     End Function
 
     Public Function Dir_GetFileArray(ByVal theDirName As String, ByVal searchPattern As String, ByRef retFileNameArray() As String, _
