@@ -22,7 +22,6 @@ Partial Friend Class clsPDF
             Exit Function
         End If
 
-        pdfFontRotation = -pdfFontRotation
         transformRotateStr = ""
         If pdfFontRotation Then
             ' With rotation, the position goes into the cm before BT so the text turns about its
@@ -520,12 +519,17 @@ PDF_FileLenERR:
     Public Function PDFfile_AddBlankPage(ByVal pdfFileName As String, ByVal outPDFfileName As String, ByVal pgWidth_Inches As Double, ByVal pgHeight_Inches As Double) As Boolean
         Dim tmpBool As Boolean
 
-        tmpBool = PDFwrite_AppendExistingFile(pdfFileName)
+        ' The page is added to a copy written as outPDFfileName; the same name adds it in place.
+        If pdfFileName = outPDFfileName Then
+            tmpBool = PDFwrite_AppendExistingFile(pdfFileName)
+        Else
+            tmpBool = PDFwrite_CreateFileFromExistingFile(pdfFileName, outPDFfileName)
+        End If
         ' Inches are converted at 72 points each, so 8.5 × 11 gives 612 × 792. Only the result of
         ' closing the file is returned.
-        tmpBool = PDFwrite_BeginPage(pdfFileName, CInt(pgWidth_Inches * 72), CInt(pgHeight_Inches * 72), -1)
-        tmpBool = PDFwrite_EndPage(pdfFileName, -1)
-        tmpBool = PDFwrite_CloseFile(pdfFileName, -1)
+        tmpBool = PDFwrite_BeginPage(outPDFfileName, CInt(pgWidth_Inches * 72), CInt(pgHeight_Inches * 72), -1)
+        tmpBool = PDFwrite_EndPage(outPDFfileName, -1)
+        tmpBool = PDFwrite_CloseFile(outPDFfileName, -1)
         PDFfile_AddBlankPage = tmpBool
     End Function
 
@@ -770,14 +774,16 @@ PDFread_GetMostUsefulFontOffsetERR:
         Dim pdfFontWidthsStr As String
         Dim pdfFontWidthsVals() As String
         Dim arrLen As Integer
+        Dim widthCount As Integer
 
         pdfFontWidthsStr = PDFread_GetResourceItemValue(pdfFileName, pdfFontOffset, "/Widths", openFileNumber)
         pdfFontWidthsVals = Split(pdfFontWidthsStr, " ")
 
         Call PDFread_GetFontInfo_StartAndEnd(pdfFileName, pdfFontOffset, pdfCharFirst, pdfCharLast, openFileNumber)
         i = -1
-        ' The array runs to LastChar, and widths are stored at FirstChar + i. Indexes below
-        ' FirstChar stay 0. The function always returns -1.
+        ' The array runs to LastChar, and widths are stored at FirstChar + widthCount, the count
+        ' read so far, so empty pieces left by extra spaces move nothing. Indexes below FirstChar
+        ' stay 0. The function always returns -1.
         ReDim pdfCharWidths(pdfCharLast)
         arrLen = -1
         ' If UBound fails, arrLen stays -1 and the loop is skipped.
@@ -787,7 +793,8 @@ PDFread_GetMostUsefulFontOffsetERR:
         For i = 0 To arrLen
             pdfFontWidthsVals(i) = Trim(pdfFontWidthsVals(i))
             If Len(pdfFontWidthsVals(i)) Then
-                pdfCharWidths(i + pdfCharFirst) = Val(pdfFontWidthsVals(i))
+                pdfCharWidths(widthCount + pdfCharFirst) = Val(pdfFontWidthsVals(i))
+                widthCount = widthCount + 1
             End If
         Next i
 

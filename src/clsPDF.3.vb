@@ -48,7 +48,7 @@ Partial Friend Class clsPDF
         Call PDFread_GetFontInfo_StartAndEnd(pdfFileName, pdfFontOffset, pdfCharFirst, pdfCharLast, openFileNumber)
 
         'Fill cwidths array as best we can:
-        ItemCount = -1
+        ItemCount = 0
         ' Widths are indexed by character code from 0 to LastChar. Codes below FirstChar stay 0,
         ' and entries that fall outside the array are dropped below.
         ReDim pdfCharWidths(Math.Max(pdfCharLast, -1))
@@ -64,12 +64,13 @@ Partial Friend Class clsPDF
         For i = 0 To n
             strWidths(i) = Trim(strWidths(i))
             If Len(strWidths(i)) Then
-                ' Entry i of /Widths belongs to character code FirstChar + i. With FirstChar 32,
-                ' entry 0 is the space character.
-                charIndex = i + pdfCharFirst
+                ' ItemCount counts the widths read so far, so empty pieces left by extra spaces
+                ' move nothing. With FirstChar 32, the first width is the space character.
+                charIndex = ItemCount + pdfCharFirst
                 If charIndex >= 0 And charIndex <= UBound(pdfCharWidths) Then
                     pdfCharWidths(charIndex) = Val(strWidths(i)) * Scalr
                 End If
+                ItemCount = ItemCount + 1
             End If
         Next
 
@@ -594,6 +595,7 @@ Partial Friend Class clsPDF
         Next
 
         'Careful that we're not leaving trailing spaces:
+        If p > 1 AndAlso Mid(bufOut, p - 1, 1) = " " Then p = p - 1
         bufOut = Left(bufOut, p - 1)
 
         PDFstring_CleanUpWhiteSpace = bufOut
@@ -653,9 +655,6 @@ Partial Friend Class clsPDF
             End If
         Next n
 
-        ' The result of the write above is replaced here, so this always returns True once an ID
-        ' is given.
-        PDFwrite_AddPageObject_ImageRef = True
     End Function
 
     Public Function PDFwrite_AddPageObject_FormXObject(ByVal pdfFileName As String, _
@@ -709,6 +708,7 @@ Partial Friend Class clsPDF
             ' An annotation is only recorded for the page; nothing is written to the content
             ' stream.
             Call ArraySsorted_AddItem(PDFwrite_PageAnnots, PDFwrite_PageAnnotCount, pdfAnnotID)
+            PDFwrite_AddPageObject_Annotation = True
         End If
 
     End Function
@@ -773,7 +773,6 @@ Partial Friend Class clsPDF
             End If
         Next n
 
-        PDFwrite_AddPageObject_ImageRef_1bit = True
     End Function
 
 

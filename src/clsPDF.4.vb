@@ -864,7 +864,7 @@ Partial Friend Class clsPDF
                     & "<</Type /XObject" & vbLf _
                     & "/Subtype /Form" & vbLf _
                     & "/Group " & gs_objID & " " & gs_objgen & " R" & vbLf _
-                    & "/BBox [0 0 " & grpBox_Width & " " & grpBox_Height & "]" & vbLf _
+                    & "/BBox [0 0 " & PDF_FormatNumber(grpBox_Width) & " " & PDF_FormatNumber(grpBox_Height) & "]" & vbLf _
                     & "/Length " & stringLength & vbLf _
                     & ">>" & vbLf _
                     & "stream" & vbLf _

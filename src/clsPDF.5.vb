@@ -61,7 +61,7 @@ Partial Friend Class clsPDF
 
         thisResObjId = PDFwrite_NextID
         thisResObjGen = 0
-        thisResOrigName = ""
+        thisResOrigName = pdfImageID
         If PDFwrite_IsResourceOriginalNameTaken(thisResOrigName) Then
             ' image has been processed already - only add another name for it
             Dim resMap As pdfResourceIDMap
@@ -77,8 +77,8 @@ Partial Friend Class clsPDF
         flag = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
         flag = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
         flag = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
-        flag = PDFwrite_WriteString(pdfFileName, imgData, pdfOpenFileNumber)
-        flag = PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
+        flag = flag And PDFwrite_WriteString(pdfFileName, imgData, pdfOpenFileNumber)
+        flag = flag And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1
         Return flag
@@ -136,9 +136,9 @@ Partial Friend Class clsPDF
         flag = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
         flag = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
         For j = 0 To tifChunkCount - 1
-            flag = PDFwrite_WriteBytesFromFile(pdfFileName, tifFileName, tifChunkOffsetArray(j), tifChunkSizeArray(j), pdfOpenFileNumber, -1)
+            flag = flag And PDFwrite_WriteBytesFromFile(pdfFileName, tifFileName, tifChunkOffsetArray(j), tifChunkSizeArray(j), pdfOpenFileNumber, -1)
         Next j
-        flag = PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
+        flag = flag And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1
         Return flag
@@ -215,6 +215,9 @@ PDFread_ParseChunk_01:
 
         If loopPos <= fileLen Then GoTo PDFread_ParseChunk_01
 
+        ' no line break up to the end of the file
+        PDFfile_FindNextEOLpos = -1
+
     End Function
 
     Public Function PDFfile_FindNextStopPos(ByVal pdfFileName As String, ByVal currPos As Long, ByVal openFileNumber As Integer) As Long
@@ -247,7 +250,7 @@ PDFread_ParseChunk_01:
 
         ' white space last char
         Dim wspLastChar As Integer
-        Dim wspLastCharPos As Integer
+        Dim wspLastCharPos As Long
 
         If loopPos > fileLen Then
             PDFfile_FindNextStopPos = -1
@@ -326,7 +329,7 @@ PDFread_ParseChunk_02:
 
             If PDFread_SpaceChars(fns_PrevBufr(j)) Then
                 wspLastChar = fns_PrevBufr(j)
-                wspLastCharPos = j
+                wspLastCharPos = loopPos + j
             Else
                 If PDFread_DelimiterChars(fns_PrevBufr(j)) Then
                     'stop pos is the char AFTER whitespace OR actual delim. char
@@ -369,9 +372,9 @@ PDFread_ParseChunk_Stop:
 
         If PDFfile_FindNextStopPos = -1 Then
             If wspLastChar <> -1 Then
-                ' end of data is terminating space char or delimiter posiion
-                'terminating newline
-                PDFfile_FindNextStopPos = loopPos + wspLastCharPos
+                ' end of data is terminating space char or delimiter posiion, kept as a file
+                ' position because loopPos has moved past its chunk by now
+                PDFfile_FindNextStopPos = wspLastCharPos
             End If
         End If
 

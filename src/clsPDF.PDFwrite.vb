@@ -25,7 +25,7 @@ Partial Friend Class clsPDF
         ' When the name is already known, colorSpaceID is mapped onto the existing object and
         ' nothing new is written.
         If PDFwrite_IsResourceOriginalNameTaken(resName) Then
-            Dim pdfResMap As clsPDF.pdfResourceIDMap = PDFwrite_GetResourceIDMapFromOriginalName(resName, PDFwrite_ImageResArray, PDFwrite_ImageResCount)
+            Dim pdfResMap As clsPDF.pdfResourceIDMap = PDFwrite_GetResourceIDMapFromOriginalName(resName, PDFwrite_CSpaceResArray, PDFwrite_CSpaceResCount)
             PDFwrite_AddColorSpaceResToArray(pdfResMap.resObjID, pdfResMap.resObjGen, pdfResMap.resObjOffset, colorSpaceID, resName)
             Return True
         End If
@@ -230,8 +230,7 @@ Partial Friend Class clsPDF
         resString = resString & "/BitsPerComponent 1" & vbLf
         resString = resString & "/Width " & tifWidth & vbLf
         resString = resString & "/Height " & tifHeight & vbLf
-        ' /Length comes from tifImageByteCount, so it must equal the number of bytes
-        ' PDFwrite_WriteBytes writes from tifImageBytes.
+        ' /Length comes from tifImageByteCount, and that many bytes of tifImageBytes are written.
         resString = resString & "/Length " & tifImageByteCount & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
@@ -240,7 +239,7 @@ Partial Friend Class clsPDF
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
-        writeBool = PDFwrite_WriteBytes(pdfFilename, tifImageBytes, pdfOpenFileNumber)
+        writeBool = PDFwrite_WriteString(pdfFilename, ArrayB_GetString(tifImageBytes, 0, tifImageByteCount), pdfOpenFileNumber)
         writeBool = PDFwrite_WriteString(pdfFilename, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1
@@ -441,8 +440,7 @@ Partial Friend Class clsPDF
         ' With /ImageMask true, /Decode [1 0] makes 1 bits paint the current fill color and 0 bits
         ' leave the page unchanged.
         resString = resString & "/Decode [1 0]" & vbLf
-        ' /Length comes from bmpImageByteCount, so it must equal the bytes PDFwrite_WriteBytes
-        ' writes from bmpImageBytes.
+        ' /Length comes from bmpImageByteCount, and that many bytes of bmpImageBytes are written.
         resString = resString & "/Length " & bmpImageByteCount & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
@@ -451,7 +449,7 @@ Partial Friend Class clsPDF
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
-        writeBool = PDFwrite_WriteBytes(pdfFilename, bmpImageBytes, pdfOpenFileNumber)
+        writeBool = PDFwrite_WriteString(pdfFilename, ArrayB_GetString(bmpImageBytes, 0, bmpImageByteCount), pdfOpenFileNumber)
         writeBool = PDFwrite_WriteString(pdfFilename, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1

@@ -196,7 +196,7 @@ Partial Friend Class clsPDF
         strFormXObject = strFormXObject & "<</Type /XObject" & vbLf
         strFormXObject = strFormXObject & "/Subtype /Form" & vbLf
         strFormXObject = strFormXObject & "/Group " & intResObjID & " " & intResObjGen & " R" & vbLf
-        strFormXObject = strFormXObject & "/BBox [0 0 " & grpBox_Width & " " & grpBox_Height & "]" & vbLf
+        strFormXObject = strFormXObject & "/BBox [0 0 " & PDF_FormatNumber(grpBox_Width) & " " & PDF_FormatNumber(grpBox_Height) & "]" & vbLf
         ' The length of the content written between stream and endstream.
         strFormXObject = strFormXObject & "/Length " & intGrpContentLen & vbLf
         strFormXObject = strFormXObject & ">>" & vbLf
@@ -684,7 +684,7 @@ Partial Friend Class clsPDF
         blnReturnValue = PDFwrite_WriteString(pdfFileName, pdfResObjHeader, pdfOpenFileNumber)
 
         ' write image data
-        blnReturnValue = PDFwrite_WriteBytes(pdfFileName, jpegImageBytes, pdfOpenFileNumber)
+        blnReturnValue = PDFwrite_WriteString(pdfFileName, ArrayB_GetString(jpegImageBytes, 0, jpegImageByteCount), pdfOpenFileNumber)
 
         ' write out the Resource Footer
         blnReturnValue = PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
@@ -884,7 +884,7 @@ Partial Friend Class clsPDF
         If PDFwrite_IsResourceOriginalNameTaken(strResReqName) = True Then
             ' the Resource has already been added to the Page
             Dim prsmap As pdfResourceIDMap
-            prsmap = PDFwrite_GetResourceIDMapFromOriginalName(strResReqName, PDFwrite_ImageResArray, PDFwrite_ImageResCount)
+            prsmap = PDFwrite_GetResourceIDMapFromOriginalName(strResReqName, PDFwrite_CSpaceResArray, PDFwrite_CSpaceResCount)
             ' add the existing Resource
             blnReturnValue = PDFwrite_AddColorSpaceResToArray(prsmap.resObjID, prsmap.resObjGen, prsmap.resObjOffset, colorSpaceID, strResReqName)
             PDFwrite_AddRes_ColorSpace_Separation = True
@@ -969,7 +969,7 @@ Partial Friend Class clsPDF
         If PDFwrite_IsResourceOriginalNameTaken(strResReqName) = True Then
             ' the Resource has already been added to the Page
             Dim prsmap As pdfResourceIDMap
-            prsmap = PDFwrite_GetResourceIDMapFromOriginalName(strResReqName, PDFwrite_ImageResArray, PDFwrite_ImageResCount)
+            prsmap = PDFwrite_GetResourceIDMapFromOriginalName(strResReqName, PDFwrite_CSpaceResArray, PDFwrite_CSpaceResCount)
             ' add the existing Resource
             blnReturnValue = PDFwrite_AddColorSpaceResToArray(prsmap.resObjID, prsmap.resObjGen, prsmap.resObjOffset, colorSpaceID, strResReqName)
             PDFwrite_AddRes_ColorSpace_ICC = True

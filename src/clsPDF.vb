@@ -357,7 +357,7 @@ Partial Friend Class clsPDF
         patternHeightStr = PDF_FormatNumber(patternHeight)
 
         'XObject stream layer 1
-        patInlineStrL1 = "q" & vbLf & patternWidthStr & " 0 0 " & patternHeightStr & " 0 0 cm" & vbLf & "BI" & vbLf & vbLf & "/W " & rasterColumns & vbLf & "/H " & rasterRows & vbLf & "/CS G" & vbLf & "/BPC 8" & vbLf & "/D [255 0]" & vbLf & "ID" & vbLf
+        patInlineStrL1 = "q" & vbLf & patternWidthStr & " 0 0 " & patternHeightStr & " 0 0 cm" & vbLf & "BI" & vbLf & vbLf & "/W " & rasterColumns & vbLf & "/H " & rasterRows & vbLf & "/CS G" & vbLf & "/BPC 8" & vbLf & "/D [1 0]" & vbLf & "ID" & vbLf
 
         'XObject stream layer 3
         patInlineStrL3 = vbLf & "EI" & vbLf & "Q" & vbLf
@@ -406,12 +406,12 @@ Partial Friend Class clsPDF
 
         lineColorStr = ""
         defaultCSstr = ""
-        ' Only a non-black value emits an rg operator, and it is set back to 0 0 0 after S, so
-        ' later entries start from black.
+        ' Only a non-black value emits an RG (stroking colour) operator, and it is set back to
+        ' 0 0 0 after S, so later entries start from black.
         If lineRed <> 0 Or lineGreen <> 0 Or lineBlue <> 0 Then
             'Convert RGB values (0-255) to PDF color components (0-1)
-            lineColorStr = PDF_FormatNumber(lineRed / 255) & " " & PDF_FormatNumber(lineGreen / 255) & " " & PDF_FormatNumber(lineBlue / 255) & " rg" & vbLf
-            defaultCSstr = "0 0 0 rg" & vbLf
+            lineColorStr = PDF_FormatNumber(lineRed / 255) & " " & PDF_FormatNumber(lineGreen / 255) & " " & PDF_FormatNumber(lineBlue / 255) & " RG" & vbLf
+            defaultCSstr = "0 0 0 RG" & vbLf
         End If
 
         ' Neither the line width nor the butt cap (0 J) is wrapped in q/Q, so both stay in force
@@ -611,9 +611,7 @@ Partial Friend Class clsPDF
 
         fontRotationStr = ""
         If pdfFontRotation <> 0 Then
-            'Font rotation specified; invert the angle for output as sin(-x)=-sin(x) and cos(-x)=cos(x)
-            pdfFontRotation = 0 - pdfFontRotation
-
+            'Font rotation specified; the matrix built turns counter-clockwise for a positive angle
             fontRotationStr = PDF_BuildStreamEntryEx_SetTransformRotation(pdfFontRotation)
         End If
 
