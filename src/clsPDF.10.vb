@@ -43,15 +43,14 @@ Partial Friend Class clsPDF
         'Relevant to PDF 1.4:
         If overprintBlendMode <> "" Then tempstring = tempstring & "/BM /" & overprintBlendMode & vbLf
         Dim numString As String
-        ' /CA is written only when stroking overprint is on, so the stroking opacity argument is
-        ' ignored otherwise.
-        If overprintStroking Then
+        ' /CA is written only for an opacity below 100, the case that raises the file to PDF 1.4.
+        If opacityStroking0to100 < 100.0F Then
             ' Opacity is scaled from 0–100 to the PDF range 0–1. Example: 50 becomes 0.5.
             numString = PDF_FormatNumber(opacityStroking0to100 / 100)
             tempstring = tempstring & "/CA " & numString & vbLf
         End If
-        ' /ca follows the non-stroking overprint flag in the same way.
-        If overprintNonStroking Then
+        ' /ca follows the non-stroking opacity in the same way.
+        If opacityNonStroking0to100 < 100.0F Then
             numString = PDF_FormatNumber(opacityNonStroking0to100 / 100)
             tempstring = tempstring & "/ca " & numString & vbLf
         End If
@@ -174,7 +173,7 @@ Partial Friend Class clsPDF
         PDFread_RES_Array = New PDFResource(0) {}
         PDFread_RES_Count = 0
         ' The name is set before reading, so a later call with the same name, compared
-        ' case-insensitively, returns True without reloading.
+        ' case-insensitively, returns True without reloading. A failed load clears it again.
         PDFread_RES_CurrentFN = pdfFileName
 
         Dim i As Integer
@@ -206,6 +205,7 @@ Partial Friend Class clsPDF
         ' least 1.
         If pdfXrefOffset < 1 Then
             If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
+            PDFread_RES_CurrentFN = ""
             Return False
         End If
 
@@ -332,6 +332,7 @@ Asdf:
 
 L3:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
+        PDFread_RES_CurrentFN = ""
         Return False
     End Function
     Private Function PDFread_GetXrefInfo(ByVal pdfFileName As String, ByVal xrefOffset As Integer, ByRef objIDarray() As Integer, ByRef objGenArray() As Integer, ByRef objOffsetArray() As Integer, ByRef objCount As Integer, ByRef highestObjID As Integer, ByRef firstXrefOffset As Integer, Optional ByVal openFileNumber As Integer = -1) As Boolean

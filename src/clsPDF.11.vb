@@ -519,6 +519,7 @@ Partial Class clsPDF
             For i = 0 To PDFwrite_PageXobjCount - 1
                 pgImageIDs(i) = PDFwrite_PageXobjs(i)
             Next i
+            pgImageCount = PDFwrite_PageXobjCount
             PDFwrite_GetCurrentPageImages = True
         End If
 
@@ -662,7 +663,7 @@ Partial Class clsPDF
                 ' Left does not change the result.
                 If (Val(Left(objRefString, ndxFirst)) > 0) Then
                     objID = Val(Left(objRefString, ndxFirst))
-                    objGen = Val(Mid(objRefString, ndxFirst + 2, ndxSecond - ndxFirst))
+                    objGen = Val(Mid(objRefString, ndxFirst + 1, ndxSecond - ndxFirst))
                 End If
             End If
         End If

@@ -53,7 +53,7 @@ Partial Friend Class clsPDF
             parsingString = PDFfile_ReadItem(pdfFileName, currentOffset, pdfOpenFileNumber)
             ' Collection stops at the closing bracket, the next name or endobj.
             If StrComp(parsingString, "]", CompareMethod.Binary) = 0 Then Exit Do
-            If StrComp(parsingString, "/", CompareMethod.Binary) = 0 Then Exit Do
+            If StrComp(Left(parsingString, 1), "/", CompareMethod.Binary) = 0 Then Exit Do
             If StrComp(parsingString, "endobj", CompareMethod.Text) = 0 Then Exit Do
             ' Only a token with a positive numeric value starts an entry; "[", "R" and other words
             ' give Val 0 and are passed over. The gen is read right after the ID, so gen 0 is
@@ -691,7 +691,8 @@ Partial Friend Class clsPDF
         If resolveReference And isReference Then
             pdfResRef = PDFwrite_FindResource(pdfFileName, refID, refGen, pdfOpenFileNumber)
             parentResOffset = pdfResRef.resOffset
-            resultValue = PDFwrite_GetResourceItemValue(pdfFileName, parentResOffset, "", pdfOpenFileNumber, resolveReference, checkParent)
+            ' A target missing from the list (offset -1) leaves the "ID gen R" text.
+            If parentResOffset > 0 Then resultValue = PDFwrite_GetResourceItemValue(pdfFileName, parentResOffset, "", pdfOpenFileNumber, resolveReference, checkParent)
         End If
 
         If resultValue = "" Then
@@ -1104,11 +1105,14 @@ PDFread_GetResourceRequirements_Exit:
                 If resultString = "(" Then boolIntext = True
                 If resultString = ")" And boolIntext Then boolIntext = False
                 ChkOffset = PDFfile_FindNextStopPos(pdfFileName, ChkOffset, pdfOpenFileNumber)
-            Loop
+            Loop Until ChkOffset < 1
             ' The span runs from the first element through the closing bracket token; e.g. first
-            ' element at 101 and "]" at 106 give 106 - 101 + 1 = 6 characters.
-            parsingString = New String(" "c, ChkOffset - stringLen + Len(resultString))
-            Call FileNum_Binary_GetString(pdfOpenFileNumber, stringLen, -1, parsingString)
+            ' element at 101 and "]" at 106 give 106 - 101 + 1 = 6 characters. An array left open
+            ' at the end of the file keeps the items read.
+            If ChkOffset > 0 Then
+                parsingString = New String(" "c, ChkOffset - stringLen + Len(resultString))
+                Call FileNum_Binary_GetString(pdfOpenFileNumber, stringLen, -1, parsingString)
+            End If
         End If
 
         PDFread_GetResourceValue = parsingString

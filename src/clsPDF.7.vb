@@ -46,10 +46,13 @@ Partial Friend Class clsPDF
                 If sRet = "(" Then bTemp = True
                 If sRet = ")" And bTemp = True Then bTemp = False
                 i = PDFfile_FindNextStopPos(pdfFileName, i, fn)
-            Loop
-            '...now read the raw text of the array...
-            sTest = New String(" "c, CInt(i - lTmp + Len(sRet)))
-            FileNum_Binary_GetString(fn, lTmp, -1, sTest)
+            Loop Until i < 1
+            '...now read the raw text of the array (one left open at the end of the file keeps
+            'the items read)...
+            If i > 0 Then
+                sTest = New String(" "c, CInt(i - lTmp + Len(sRet)))
+                FileNum_Binary_GetString(fn, lTmp, -1, sTest)
+            End If
         End If
 
         PDFwrite_GetResourceValue = sTest
@@ -156,9 +159,10 @@ Partial Friend Class clsPDF
 
         Do
             lOffset = PDFfile_FindNextStopPos(pdfFileName, lOffset, fn)
+            If lOffset < 1 Then Exit Do
             sTest = PDFfile_ReadItem(pdfFileName, lOffset, fn)
-            ' Keys are compared ignoring case, so "/Pages" and "/Names" match. Scanning stops only
-            ' at "endobj".
+            ' Keys are compared ignoring case, so "/Pages" and "/Names" match. Scanning stops at
+            ' "endobj" or at the end of the file.
             If StrComp(sTest, "/pages", CompareMethod.Text) = 0 Then
                 '...read the ID and gen...
                 lOffset = PDFfile_FindNextStopPos(pdfFileName, lOffset, fn)
@@ -178,9 +182,9 @@ Partial Friend Class clsPDF
 
         FileNum_Close(fn)
 
-        ' True only when both the page-tree ID and generation read as nonzero. The names entry
-        ' never affects the result.
-        If pagetreeID = 0 Or pagetreeGen = 0 Then
+        ' True only when a nonzero page-tree ID was read; its generation is usually 0. The names
+        ' entry never affects the result.
+        If pagetreeID = 0 Then
             PDFread_GetRootInfo = False
         Else
             PDFread_GetRootInfo = True
@@ -289,7 +293,7 @@ Partial Friend Class clsPDF
         End If
 
         strObjDef = PDF_BuildStreamEntry_Text(pdfText, lLen,
-            txtX, txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, txtHscale, 0)
+            txtX, txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, txtHscale, txtAdditionalSpaceWidth_Points)
         PDFwrite_AddPageObject_Text = PDFwrite_WriteString(pdfFileName, strObjDef, openFileNumber)
 
         'ID should be placed in list of page fonts if not already there...
@@ -337,7 +341,7 @@ Partial Friend Class clsPDF
         ' Alignment is trimmed and upper-cased, so "c" or " R " are accepted. Any value other than
         ' C or R means left alignment.
         txtAlignment = UCase(Trim(txtAlignment))
-        If startXpos = -1 Then startXpos = 0
+        If startXpos = -1 Then startXpos = txtX
 
         'NOTE: For font-wrap: starting from beginning, insert breaks at first 'break
         '       char' before operative-max. The widths must reflect only what is '
@@ -434,6 +438,17 @@ Partial Friend Class clsPDF
                         Exit For
                     End If
                 Next this
+                If lineStart <= start Then
+                    '...no break char on this line, so it breaks before the char that does not fit
+                    '(a char wider than wrapWidth takes a line of its own)...
+                    line = Mid(pdfText, lineStart, Math.Max(start - lineStart, 1))
+                    ReDim Preserve txtArray(txtArrayCount)
+                    txtArray(txtArrayCount) = line
+                    txtArrayCount = txtArrayCount + 1
+                    lineWidth = 0
+                    lineStart = lineStart + Len(line)
+                    start = lineStart - 1
+                End If
             Else
                 '...currentWidth + thisChar.Width <= operativeMax so we don't need to do
                 'anything at all but check if it's the last char and process it to the
@@ -483,6 +498,7 @@ Partial Friend Class clsPDF
             ' Each line is placed lower by lineIncrement. With txtY = 700 and lineIncrement = 14,
             ' the lines sit at 700, 686, 672 and so on.
             txtY = txtY - lineIncrement
+            txtX = startXpos
         Next i
 
         ' bRet is overwritten on every line, so only the result of the last line's write is
@@ -692,6 +708,7 @@ Partial Friend Class clsPDF
         If pdfFontOffset < 1 Then
             pdfFontOffset = PDFread_GetMostUsefulFontOffset(pdfFontFileName, fnIn)
             If pdfFontOffset < 1 Then
+                If openFontFileNumber < 1 Then FileNum_Close(fnIn)
                 PDFwrite_AddRes_FontFromPDFfile = False
                 Exit Function
             End If

@@ -221,15 +221,15 @@ Partial Friend Class clsPDF
 
         count = 0
         ' This is an insertion sort of indexes by object ID, ascending. For example, IDs 5, 3, 9
-        ' give the order 1, 0, 2. Objects with ID 0 are passed over.
+        ' give the order 1, 0, 2. Objects with ID 0 are placed after all others.
         For i = 0 To maxIndex
-            If pdfResArray(i).resObjID = 0 Then GoTo NextIteration
+            If pdfResArray(i).resObjID = 0 Then orderArray(i) = i : GoTo NextIteration
 
             curID = pdfResArray(i).resObjID
             toMove = 0
             For j = i - 1 To 0 Step -1
                 index = pdfResArray(orderArray(j)).resObjID
-                If index < curID Then
+                If index <> 0 And index < curID Then
                     toMove = j + 1 : Exit For
                 End If
             Next j
@@ -419,6 +419,8 @@ NextIteration:
 
         If numPagesToDelete < 1 Then Return True
         If startPage > PDFwrite_PageResCount - 1 Or startPage < 0 Then Return False
+        ' Only the pages from startPage to the last one can be deleted.
+        If numPagesToDelete > PDFwrite_PageResCount - startPage Then numPagesToDelete = PDFwrite_PageResCount - startPage
 
         ' To make sure we delete pages starting with the lowest page num first
         For i = PDFwrite_PageResCount - 1 To 0 Step -1
