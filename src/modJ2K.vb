@@ -74,6 +74,9 @@ Module modJ2K
             'Get Chunk Type
             J2Kfile_ReadChunk(j2kFileName, j2kOffsetPosition, j2kChunkLength, j2kChunkType, iFile)
 
+            'the file ended first (past the end the chunk reads as zeros)
+            If j2kOffsetPosition > FileNum_GetFileSize(iFile) Then GoTo J2Kread_GetImageInfo_ErrorHandler
+
             'Get Info Based on Chunk Type
             If j2kChunkType = J2K_ChunkType_SIZ Then
 
@@ -208,9 +211,9 @@ J2Kfile_ReadChunk_ErrorHandler:
         j2kBitsPerComponent = 0 'make sure this is set below or 0 will be returned.
         For iComp = 0 To j2kNumComponents - 1
 
-            'Get Pixel Depth And Component Depth
-            j2kBitsPerPixel = j2kBitsPerPixel + (j2kChunkBytes(40 + (iComp * 3)) + 1)
-            j2kBitsPerComponent = j2kChunkBytes(40 + (iComp * 3)) + 1
+            'Get Pixel Depth And Component Depth (bit 7 of the depth byte marks signed values)
+            j2kBitsPerPixel = j2kBitsPerPixel + ((j2kChunkBytes(40 + (iComp * 3)) And &H7F) + 1)
+            j2kBitsPerComponent = (j2kChunkBytes(40 + (iComp * 3)) And &H7F) + 1
 
         Next iComp
 

@@ -47,7 +47,7 @@ Module modJB2
     Public Const JB2_SEGTYPE_IMLHR As Byte = &H17
     Public Const JB2_SEGTYPE_INGR As Byte = &H24
     Public Const JB2_SEGTYPE_IMGR As Byte = &H26
-    Public Const JB2_SEGTYPE_IMLGR As Byte = &H25
+    Public Const JB2_SEGTYPE_IMLGR As Byte = &H27
     Public Const JB2_SEGTYPE_INGRR As Byte = &H28
     Public Const JB2_SEGTYPE_IMGRR As Byte = &H2A
     Public Const JB2_SEGTYPE_IMLGRR As Byte = &H2B
@@ -87,9 +87,9 @@ Module modJB2
         ' Bytes of data:
         ' 1       ID String 0x97          
         ' 2-7     ID String 0x4A42325PCFF 
-        ' 8       Bit 0: File organisation type. 1 = Random Access, 0 = Sequential.
+        ' 8       Bit 0: File organisation type. 1 = Sequential, 0 = Random Access.
         '             Bits 1-7:  Reserved   0
-        ' 9 	 If Bit 1 in 8th byte says only 1 page in file then No of Pages is omitted here
+        ' 9 	 If Bit 1 in 8th byte says the number of pages is unknown then No of Pages is omitted here
         '          ELSE No of Pages  4 byte int.
 
         'open file for binary access (first fail-point)
@@ -105,7 +105,7 @@ Module modJB2
         'if ID string not found, then is not Jb2 file.
         If jb2Header <> jb2FileHeader Then GoTo JB2read_GetImageInfo_ErrorHandler
 
-        'Bit 0: File organisation type. 1 = Random Access, 0 = Sequential.
+        'Bit 0: File organisation type. 1 = Sequential, 0 = Random Access.
         '--Bits 1-7:  Reserved   0
 
         'Nb: Don't forget that the bit 1s and 0s are backwards in a byte. 
@@ -118,14 +118,40 @@ Module modJB2
         jb2HeaderBytes(0) = CShort(jb2HeaderBytes(0)) - shOrganisation
         jb2HeaderBytes(0) = CShort(jb2HeaderBytes(0)) / 2
 
-        'Read in all segments
+        'the first segment follows the 9-byte file header and the 4-byte number of pages,
+        'which is left out when the number of pages is unknown (bit 1, now bit 0)
+        jb2SegmentOffset = jb2SegmentOffset + 9
+        If jb2HeaderBytes(0) Mod 2 = 0 Then jb2SegmentOffset = jb2SegmentOffset + 4
+
+        'Read in all segments (each header followed by its data, as a sequential file has them)
+        'until the page information segment or the end of the file
         Do
 
             JB2file_ReadSegment(jb2FileName, jb2SegmentOffset, jb2SegmentLength, jb2SegmentType, iFile)
 
+            If jb2SegmentType = JB2_SEGTYPE_PGINF Then
+
+                'its data follows the 11-byte segment header: width, height, then the
+                'horizontal and vertical resolution in pixels per metre (0 if unknown)
+                ReDim jb2HeaderBytes(15)
+                FileNum_Binary_GetBytes((iFile), jb2SegmentOffset + 11, -1, jb2HeaderBytes)
+                jb2Width = JB2_4BytesToLONG(jb2HeaderBytes(0), jb2HeaderBytes(1), jb2HeaderBytes(2), jb2HeaderBytes(3))
+                jb2Height = JB2_4BytesToLONG(jb2HeaderBytes(4), jb2HeaderBytes(5), jb2HeaderBytes(6), jb2HeaderBytes(7))
+                jb2DPIx = CInt(JB2_4BytesToLONG(jb2HeaderBytes(8), jb2HeaderBytes(9), jb2HeaderBytes(10), jb2HeaderBytes(11)) / 39.3700787)
+                jb2DPIy = CInt(JB2_4BytesToLONG(jb2HeaderBytes(12), jb2HeaderBytes(13), jb2HeaderBytes(14), jb2HeaderBytes(15)) / 39.3700787)
+
+                'close the file
+                FileNum_Close((iFile))
+
+                JB2read_GetImageInfo = True
+
+                Exit Function
+
+            End If
+
             jb2SegmentOffset = jb2SegmentOffset + jb2SegmentLength
 
-        Loop
+        Loop Until jb2SegmentOffset > FileNum_GetFileSize(iFile)
 
 JB2read_GetImageInfo_ErrorHandler:
 
@@ -170,12 +196,12 @@ JB2read_GetImageInfo_ErrorHandler:
 
         'Extract data from header
         jb2SegmentFlags = JB2_4BytesToLONG(jb2SegmentHeader(0), jb2SegmentHeader(1), jb2SegmentHeader(2), jb2SegmentHeader(3))
-        jb2SegmentType = jb2SegmentHeader(4)
+        jb2SegmentType = jb2SegmentHeader(4) And &H3F 'bits 0-5; bits 6-7 are flags
         jb2SegmentPageNumber = jb2SegmentHeader(5)
 
         'get data length
         jb2SegmentDataLength = JB2_4BytesToLONG(jb2SegmentHeader(7), jb2SegmentHeader(8), jb2SegmentHeader(9), jb2SegmentHeader(10))
-        jb2SegmentLength = jb2SegmentDataLength + 7 'add 7 bytes for header
+        jb2SegmentLength = jb2SegmentDataLength + 11 'add 11 bytes for header
 
         If openFileNumber = -1 Then
             'close the file

@@ -117,11 +117,11 @@ JP2file_ReadChunk_ErrorHandler:
         denomV = JP2_4BytesToLONG(0, 0, tempData(10), tempData(11))
         numH = JP2_4BytesToLONG(0, 0, tempData(12), tempData(13))
         denomH = JP2_4BytesToLONG(0, 0, tempData(14), tempData(15))
-        expV = tempData(16) : If expV > 127 Then expV = (expV And &H7F) * -1
-        expH = tempData(17) : If expH > 127 Then expH = (expH And &H7F) * -1
+        expV = tempData(16) : If expV > 127 Then expV = expV - 256
+        expH = tempData(17) : If expH > 127 Then expH = expH - 256
 
-        jp2DPIx = CInt(((numV / denomV * 10 ^ expV) / 39.3700787))
-        jp2DPIy = CInt(((numH / denomH * 10 ^ expH) / 39.3700787))
+        jp2DPIx = CInt(((numH / denomH * 10 ^ expH) / 39.3700787))
+        jp2DPIy = CInt(((numV / denomV * 10 ^ expV) / 39.3700787))
 
     End Sub
 
@@ -182,7 +182,7 @@ JP2file_ReadChunk_ErrorHandler:
 
             If jp2ChunkType = JP2_ChunkType_CodeStream Then
 
-                J2Kread_GetImageInfo(jp2FileName, jp2Width, jp2Height, ij2kDPIx, ij2kDPIy, jp2BitsPerPixel, jp2BitsPerComponent, iOffsetPosition + 8)
+                If Not J2Kread_GetImageInfo(jp2FileName, jp2Width, jp2Height, ij2kDPIx, ij2kDPIy, jp2BitsPerPixel, jp2BitsPerComponent, iOffsetPosition + 8) Then GoTo JP2read_GetImageInfo_ErrorHandler
 
                 'Break Loop - Jp2c Is Last Sequenced Box
                 If jp2DPIx = 0 Then jp2DPIx = ij2kDPIx
@@ -191,6 +191,10 @@ JP2file_ReadChunk_ErrorHandler:
                 Exit Do
 
             End If
+
+            'a box of length 0 runs to the end of the file, and past the end the length reads as 0:
+            'either way no code-stream box follows
+            If jp2ChunkLength = 0 Then GoTo JP2read_GetImageInfo_ErrorHandler
 
             'increment offset for next read
             iOffsetPosition = iOffsetPosition + jp2ChunkLength

@@ -87,8 +87,8 @@ Module modJPG
     Next ncnt
     If héderName = "ICC_PROFILE" Then
       iccProfilePresent = True
-      iccChunkNum = jpgChunkBytes(15)
-      iccTotalChunks = jpgChunkBytes(16)
+      iccChunkNum = jpgChunkBytes(16)
+      iccTotalChunks = jpgChunkBytes(17)
     End If
   End Sub
   Private Sub JPG_GetAPP2Info_ICCdata(ByRef jpgChunkBytes() As Byte, ByRef iccProfilePresent As Boolean, ByRef iccChunkNum As Integer, ByRef iccTotalChunks As Integer, ByRef iccBytes() As Byte, ByRef iccByteCount As Integer)
@@ -110,11 +110,11 @@ Module modJPG
     Next ncnt
     If héderName = "ICC_PROFILE" Then
       iccProfilePresent = True
-      iccChunkNum = jpgChunkBytes(15)
-      iccTotalChunks = jpgChunkBytes(16)
-      iccByteCount = jpgChunkBytes.Length - 17
+      iccChunkNum = jpgChunkBytes(16)
+      iccTotalChunks = jpgChunkBytes(17)
+      iccByteCount = jpgChunkBytes.Length - 18
       ReDim iccBytes(iccByteCount - 1)
-      Array.Copy(jpgChunkBytes, 17, iccBytes, 0, iccByteCount)
+      Array.Copy(jpgChunkBytes, 18, iccBytes, 0, iccByteCount)
     End If
   End Sub
   Private Sub JPG_GetAPP0Info(ByRef jpgChunkBytes() As Byte, ByRef jpgDPIx As Integer, ByRef jpgDPIy As Integer)
@@ -199,6 +199,8 @@ Module modJPG
 
     Do
       JPGfile_ReadChunk(jpgFileName, jpgChunkOffset, jpgChunkLength, jpgChunkType, jpgFileNum)
+      ' The file ended first (past the end the chunk reads as zeros)
+      If jpgChunkOffset > FileNum_GetFileSize(jpgFileNum) Then GoTo error_exitGetImageInfo
 
       If jpgChunkType = JPG_EndOfImage Or jpgChunkType = JPG_StartOfScan Then 'These two chunk types end the search
         Exit Do
@@ -357,6 +359,8 @@ error_exitJPGReadChunk:
     ' Loop through file until EOF, Start of Scan or ICC profile found
     Do
       JPGfile_ReadChunk(jpgFileName, jpgChunkOffset, jpgChunkLength, jpgChunkType, jpgFileNum)
+      ' The file ended first (past the end the chunk reads as zeros)
+      If jpgChunkOffset > FileNum_GetFileSize(jpgFileNum) Then GoTo error_exitGetImageInfo
 
       If jpgChunkType = JPG_EndOfImage Or jpgChunkType = JPG_StartOfScan Then Exit Do
 
