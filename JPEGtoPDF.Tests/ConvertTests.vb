@@ -109,4 +109,87 @@ Public Class ConvertTests
         Assert.EndsWith(System.Text.Encoding.GetEncoding(28591).GetString(Jp2Bytes) & vbLf & "endstream" & vbLf, image)
     End Sub
 
+    <Fact>
+    Public Sub A_folder_dropped_in_command_mode_leaves_command_mode_on()
+        Dim folder As String = NewFolder()
+        Dim inner As String = Path.Combine(folder, "scans")
+        Directory.CreateDirectory(inner)
+        WriteImage(Path.Combine(inner, "x.jpg"), 40, ImageFormat.Jpeg, 72, 30)
+        Dim form As frmMulti = FreshWindow()
+        form.Text1.Text = folder
+        form.Text3.Text = "old"
+        File.WriteAllText(Path.Combine(folder, "old.PDF"), "an older file")
+        Dim converted As Boolean
+
+        JPEGtoPDF_InCMDmode = True
+        Try
+            RaiseControlEvent(form.ListView1, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {inner}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+            Assert.Empty(AnswerDialogs(ClickButton("No"), Sub() converted = JPEGtoPDF_Convert_SinglePDF()))
+        Finally
+            JPEGtoPDF_InCMDmode = False
+        End Try
+
+        Assert.True(converted)
+        Assert.Single(New PdfFile(Path.Combine(folder, "old.PDF")).Pages)
+    End Sub
+
+    <Fact>
+    Public Sub A_converted_PNG_or_TIFF_can_be_saved_over_afterwards()
+        Dim folder As String = NewFolder()
+        WriteImage(Path.Combine(folder, "c.png"), 30, ImageFormat.Png, 72, 20)
+        WriteImage(Path.Combine(folder, "d.tif"), 50, ImageFormat.Tiff, 72, 20, 40)
+        WindowWithImages(folder, "c.png", "d.tif")
+
+        Assert.True(JPEGtoPDF_Convert_SinglePDF())
+
+        For Each image As String In New String() {"c.png", "d.tif"}
+            File.WriteAllBytes(Path.Combine(folder, image), File.ReadAllBytes(Path.Combine(folder, image)))
+        Next
+    End Sub
+
+    ' Lists JPEG pictures under these names (a ".gif" is listed by its existence alone), then
+    ' writes text over those named unreadable, as if they were replaced after being listed.
+    Private Shared Sub ListImagesThenSpoil(ByVal folder As String, ByVal imageNames() As String, ByVal ParamArray unreadable() As String)
+        For Each image As String In imageNames
+            WriteImage(Path.Combine(folder, image), 40, ImageFormat.Jpeg, 72, 30)
+        Next
+        WindowWithImages(folder, imageNames)
+        For Each image As String In unreadable
+            File.WriteAllText(Path.Combine(folder, image), "not an image")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub One_PDF_per_image_answered_No_at_an_unreadable_image_stops_and_leaves_no_file_behind_or_open()
+        Dim openFiles As Integer = FileNum_GetOpenFileCount()
+
+        For Each unreadable As String In New String() {"a.gif", "a.jpg"}
+            Dim folder As String = NewFolder()
+            ListImagesThenSpoil(folder, New String() {unreadable, "b.jpg"}, unreadable)
+
+            Assert.Equal(New String() {"Error Converting Image"}, AnswerDialogs(ClickButton("No"), Sub() JPEGtoPDF_Convert_MultiPDF()).ToArray())
+
+            Assert.Empty(Directory.GetFiles(Path.Combine(folder, "out")))
+            Assert.Equal(openFiles, FileNum_GetOpenFileCount())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub One_PDF_per_image_answered_Yes_at_unreadable_images_writes_only_the_readable_ones()
+        Dim folder As String = NewFolder()
+        ListImagesThenSpoil(folder, New String() {"a.jpg", "b.gif", "c.jpg", "d.jpg"}, "b.gif", "c.jpg")
+        Dim openFiles As Integer = FileNum_GetOpenFileCount()
+        Dim converted As Boolean
+
+        Assert.Equal(New String() {"Error Converting Image", "Error Converting Image"}, AnswerDialogs(ClickButton("Yes"), Sub() converted = JPEGtoPDF_Convert_MultiPDF()).ToArray())
+
+        Assert.True(converted)
+        Assert.Equal(openFiles, FileNum_GetOpenFileCount())
+        Assert.Equal(New String() {"a_JPG.PDF", "d_JPG.PDF"}, Directory.GetFiles(Path.Combine(folder, "out")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        For Each written As String In Directory.GetFiles(Path.Combine(folder, "out"))
+            Dim pdf As New PdfFile(written)
+            Assert.Contains("/Width 40" & vbLf, pdf.Images(pdf.Pages.Single()).Single())
+        Next
+    End Sub
+
 End Class

@@ -61,4 +61,49 @@ Public Class WindowTests
         Assert.Equal("8.5", form.Text2.Text)
     End Sub
 
+    ' Types the name into the file dialog's name box and clicks the button of that caption.
+    Private Shared Function ChooseFile(ByVal fileName As String, ByVal caption As String) As Action(Of Form)
+        Return Sub(dialog)
+                   dialog.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                   ClickButton(caption)(dialog)
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub The_file_dialogs_take_a_pattern_ending_in_a_separator_and_give_the_chosen_file()
+        Dim owner As Form = FreshWindow()
+        Dim folder As String = NewFolder()
+        WriteImage(Path.Combine(folder, "a.jpg"), 40, ImageFormat.Jpeg, 72, 30)
+        Dim chosenFile As String = "", chosen As Boolean, selPath As String = "", selNames() As String = Nothing, selCount As Integer
+
+        AnswerDialogs(ChooseFile("a.jpg", "Open"), Sub() chosenFile = CmDlgDLL_ShowOpen_SingleFile("Images", "*.jpg|", owner, folder), 500)
+        Assert.Equal(Path.Combine(folder, "a.jpg"), chosenFile)
+        AnswerDialogs(ChooseFile("a.jpg", "Open"), Sub() chosen = CmDlgDLL_ShowOpen("Images", "*.jpg|", owner, selPath, selNames, selCount, True, folder), 500)
+        Assert.True(chosen)
+        Assert.Equal(New String() {folder, "a.jpg"}, New String() {selPath, selNames.Single()})
+        AnswerDialogs(ChooseFile("b.pdf", "Save"), Sub() chosenFile = CmDlgDLL_ShowSave("PDF files", "*.pdf|", owner, folder, "b.pdf", False), 500)
+        Assert.Equal(Path.Combine(folder, "b.pdf"), chosenFile)
+
+        chosen = False
+        AnswerDialogs(ChooseFile("a.jpg", "Open"), Sub() chosen = CmDlgDLL_ShowOpenEx(New String() {"Images"}, New String() {"*.jpg"}, owner, selPath, selNames, selCount, True, folder), 500)
+        Assert.True(chosen)
+        Assert.Equal(New String() {folder, "a.jpg"}, New String() {selPath, selNames.Single()})
+    End Sub
+
+    <Fact>
+    Public Sub The_font_dialog_offers_underline_unless_style_selection_is_disabled()
+        Dim owner As Form = FreshWindow()
+        Dim fontName As String = "", fontSize As Double, bold As Boolean, italic As Boolean, underline As Boolean, strike As Boolean, fontColor As Integer
+        Dim underlineWhereOffered As Action(Of Form) = Sub(dialog)
+                                                           Dim underlined As CheckBox = dialog.Controls.OfType(Of GroupBox).Single(Function(g) g.Text = "Effects").Controls.OfType(Of CheckBox).Single(Function(c) c.Text = "Underlined")
+                                                           If underlined.Visible Then underlined.Checked = True
+                                                           ClickButton("OK")(dialog)
+                                                       End Sub
+
+        AnswerDialogs(underlineWhereOffered, Sub() Assert.True(CmDlgDLL_ShowFont(owner, fontName, fontSize, bold, italic, underline, strike, fontColor)))
+        Assert.True(underline)
+        AnswerDialogs(underlineWhereOffered, Sub() Assert.True(CmDlgDLL_ShowFont(owner, fontName, fontSize, bold, italic, underline, strike, fontColor, True)))
+        Assert.False(underline)
+    End Sub
+
 End Class

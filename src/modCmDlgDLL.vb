@@ -43,7 +43,7 @@ Module modCmDlgDLL
 
         cmnFont = New System.Windows.Forms.FontDialog()
         cmnFont.FontMustExist = True
-        cmnFont.ShowEffects = disableStyleSelection 'no strike through and underline selections
+        cmnFont.ShowEffects = Not disableStyleSelection 'no strike through and underline selections when disabled
 
         ' On cancel the ByRef outputs are left unchanged, so callers must check the return value
         ' before using them.
@@ -81,10 +81,10 @@ Module modCmDlgDLL
         cmnOpen = New System.Windows.Forms.OpenFileDialog()
         ' Filter needs "description|pattern" pairs, e.g. "JPEG files|*.jpg;*.jpeg". An odd number
         ' of parts makes the Filter setter throw ArgumentException.
-        sPattern = sFileType & "|" & sFilePattern
         If Right(sFilePattern, 1) = "|" Then
             sFilePattern = Left(sFilePattern, Len(sFilePattern) - 1)
         End If
+        sPattern = sFileType & "|" & sFilePattern
         With cmnOpen
             .AddExtension = True
             .CheckFileExists = True
@@ -128,10 +128,10 @@ Module modCmDlgDLL
         retSelFileCount = 0
 
         cmnOpen = New System.Windows.Forms.OpenFileDialog()
-        sPattern = sFileType & "|" & sFilePattern
         If Right(sFilePattern, 1) = "|" Then
             sFilePattern = Left(sFilePattern, Len(sFilePattern) - 1)
         End If
+        sPattern = sFileType & "|" & sFilePattern
         With cmnOpen
             .AddExtension = True
             .CheckFileExists = True
@@ -296,7 +296,7 @@ Module modCmDlgDLL
         If formResult <> System.Windows.Forms.DialogResult.Cancel Then
             ' The folder comes from the first file, with the same drive-root handling as in
             ' CmDlgDLL_ShowOpen, e.g. "D:\x.png" gives "D:\".
-            lastIndex = InStrRev(cmnOpen.FileName, "\")
+            lastIndex = Math.Max(InStrRev(cmnOpen.FileName, "\"), InStrRev(cmnOpen.FileName, IO.Path.DirectorySeparatorChar))
             retSelPath = Left(cmnOpen.FileName, lastIndex - 1)
             If Right(retSelPath, 1) = ":" Then
                 retSelPath = retSelPath & "\"
@@ -307,7 +307,7 @@ Module modCmDlgDLL
 
             'keep only the file names in the array, not the path
             For i = 0 To retSelFileCount - 1
-                lastIndex = InStrRev(retSelFileNames(i), "\")
+                lastIndex = Math.Max(InStrRev(retSelFileNames(i), "\"), InStrRev(retSelFileNames(i), IO.Path.DirectorySeparatorChar))
                 retSelFileNames(i) = Mid(retSelFileNames(i), lastIndex + 1)
             Next
 
@@ -365,10 +365,10 @@ Module modCmDlgDLL
         cmnSave = New System.Windows.Forms.SaveFileDialog()
         ' The save dialog uses the same single "description|pattern" pair format as the open
         ' dialog.
-        sPattern = sFileType & "|" & sFilePattern
         If Right(sFilePattern, 1) = "|" Then
             sFilePattern = Left(sFilePattern, Len(sFilePattern) - 1)
         End If
+        sPattern = sFileType & "|" & sFilePattern
         With cmnSave
             ' AddExtension appends the active filter's extension when the typed name has none.
             .AddExtension = True

@@ -66,6 +66,7 @@ Module modJPEGtoPDF
 
         Dim addfile As Boolean = False
         Dim i3 As Integer
+        Dim wasCMDmode As Boolean
 
         For I = 0 To droppedFileCount - 1
             tmpFile = droppedFiles(I)
@@ -94,7 +95,8 @@ Module modJPEGtoPDF
                     Dim strArrayCnt As Integer
                     strArrayCnt = 0
                     ' The flag is set so that unreadable files inside the folder raise no message
-                    ' box; it is set back to False afterwards.
+                    ' box; it is set back to what it was afterwards.
+                    wasCMDmode = JPEGtoPDF_InCMDmode
                     JPEGtoPDF_InCMDmode = True
                     ' Directory.GetFiles returns full paths, so the recursive call splits them
                     ' again just like dropped paths.
@@ -103,7 +105,7 @@ Module modJPEGtoPDF
 
                     strArray = System.IO.Directory.GetDirectories(tmpFile)
                     JPEGtoPDF_AddDroppedFiles(strArray, strArray.Length)
-                    JPEGtoPDF_InCMDmode = False
+                    JPEGtoPDF_InCMDmode = wasCMDmode
                 Else
                     J = InStrRev(tmpFile, ".")
                     If J <> 0 Then
@@ -781,9 +783,10 @@ Module modJPEGtoPDF
                             imgRead = JPEGtoPDF_ConvertImage(imgSrcPath & imgFname, imgPpath & CStr(tmpFPos) & "_Temp.JPG", ffOnTop)
 
                             If imgRead = False Then
-                                ' On "No", the partly written PDF is closed and deleted so no
-                                ' half-built file is left behind.
-                                If MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image") <> vbYes Then
+                                ' On "No", the partly written PDF is finished here and, after the
+                                ' page loop, closed and deleted so no half-built file is left behind.
+                                DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
+                                If DoneMessage <> vbYes Then
                                     imgRead = tClass.PDFwrite_EndPage(tmpPDFfilePath, tmpPdfFileHandle)
                                     imgRead = tClass.PDFwrite_CloseFile(tmpPDFfilePath, tmpPdfFileHandle)
                                     FileAPI_DeleteFile(imgPpath & CStr(tmpFPos) & "_Temp.JPG")
@@ -802,6 +805,14 @@ Module modJPEGtoPDF
                             End If
 
                     End Select
+
+                    ' An image that could not be read or added gets no page: its unfinished PDF is
+                    ' closed and deleted, and the next page goes on.
+                    If imgRead = False Then
+                        FileNum_Close(tmpPdfFileHandle)
+                        FileAPI_DeleteFile(tmpPDFfilePath)
+                        Continue For
+                    End If
 
                     If imgDPI_X < 2 Then imgDPI_X = 72
                     If imgDPI_Y < 2 Then imgDPI_Y = 72
@@ -888,6 +899,13 @@ Module modJPEGtoPDF
                 If DoneMessage <> vbYes Then Exit For
             End If
 
+            ' A "No" leaves the page loop with that page's PDF still open and unfinished: it is
+            ' closed and deleted, and the remaining images are not converted.
+            If DoneMessage <> vbYes Then
+                FileNum_Close(tmpPdfFileHandle)
+                FileAPI_DeleteFile(tmpPDFfilePath)
+                Exit For
+            End If
         Next imgIndex
 
         tClass = Nothing
@@ -1313,6 +1331,11 @@ Module modJPEGtoPDF
 
         iPageCount = img.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page)
 
+        img.Dispose()
+        fs1.Close()
+        oPDFStream.Close()
+        fs1.Dispose()
+        oPDFStream.Dispose()
         Return iPageCount
 
     End Function
