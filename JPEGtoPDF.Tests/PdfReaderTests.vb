@@ -11,11 +11,9 @@ Public Class PdfReaderTests
     ' Starts a PDF of one page per JPEG, as JPEGtoPDF_Convert_SinglePDF does, and leaves the last
     ' page open for the caller to add to and close.
     Private Shared Function StartPdf(ByVal pdfName As String, ByRef fileNumber As Integer, ByVal ParamArray jpegNames() As String) As clsPDF
-        Dim writer As New clsPDF()
+        Dim writer As clsPDF = CreatePdf(pdfName, fileNumber)
         Dim w, h, dpiX, dpiY, bitsPerPixel, bitsPerComponent As Integer, icc As Boolean
 
-        Assert.True(writer.PDFwrite_CreateFile(pdfName, "1.3"))
-        FileNum_OpenBINARY(pdfName, fileNumber)
         For i As Integer = 0 To jpegNames.Length - 1
             Assert.True(JPGread_GetImageInfo(jpegNames(i), w, h, dpiX, dpiY, bitsPerPixel, bitsPerComponent, icc, 1))
             Assert.True(writer.PDFwrite_AddRes_Jpeg(pdfName, jpegNames(i), w, h, bitsPerComponent, bitsPerPixel, "I" & i, fileNumber))
@@ -25,11 +23,6 @@ Public Class PdfReaderTests
         Next
         Return writer
     End Function
-
-    Private Shared Sub ClosePdf(ByVal writer As clsPDF, ByVal pdfName As String, ByVal fileNumber As Integer)
-        Assert.True(writer.PDFwrite_CloseFile(pdfName, fileNumber))
-        FileNum_Close(fileNumber)
-    End Sub
 
     <Fact>
     Public Sub The_open_page_lists_its_images_and_deleting_past_the_last_page_keeps_the_pages_before()
@@ -54,11 +47,9 @@ Public Class PdfReaderTests
     <Fact>
     Public Sub A_graphics_state_without_overprint_keeps_its_opacity()
         Dim pdfName As String = Path.Combine(NewFolder(), "gs.pdf")
-        Dim writer As New clsPDF()
         Dim fileNumber As Integer
+        Dim writer As clsPDF = CreatePdf(pdfName, fileNumber)
 
-        Assert.True(writer.PDFwrite_CreateFile(pdfName, "1.3"))
-        FileNum_OpenBINARY(pdfName, fileNumber)
         Assert.True(writer.PDFwrite_AddRes_ExtGState(pdfName, "GS1", False, False, False, "", 50, 25, fileNumber))
         ClosePdf(writer, pdfName, fileNumber)
 
@@ -71,13 +62,11 @@ Public Class PdfReaderTests
     <Fact>
     Public Sub Wrapped_text_breaks_a_word_longer_than_the_line_and_writes_all_of_it()
         Dim pdfName As String = Path.Combine(NewFolder(), "wrap.pdf")
-        Dim writer As New clsPDF()
         Dim fileNumber, lineCount As Integer, lastLineWidth As Double
         Dim widths(255) As Integer
         For i As Integer = 0 To 255 : widths(i) = 500 : Next
+        Dim writer As clsPDF = CreatePdf(pdfName, fileNumber)
 
-        Assert.True(writer.PDFwrite_CreateFile(pdfName, "1.3"))
-        FileNum_OpenBINARY(pdfName, fileNumber)
         Assert.True(writer.PDFwrite_AddRes_Type1Font(pdfName, "Helvetica", "F1", fileNumber))
         Assert.True(writer.PDFwrite_BeginPage(pdfName, 100, 100, fileNumber))
         ' 10 points of 500 units give 5 points a letter, so four fit in a 20 point line

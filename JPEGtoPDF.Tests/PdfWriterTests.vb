@@ -5,12 +5,10 @@ Public Class PdfWriterTests
 
     ' Writes one page per JPEG through clsPDF as JPEGtoPDF_Convert_SinglePDF does.
     Private Shared Function WritePdf(ByVal pdfName As String, ByVal ParamArray jpegNames() As String) As Boolean
-        Dim writer As New clsPDF()
         Dim fileNumber As Integer
+        Dim writer As clsPDF = CreatePdf(pdfName, fileNumber)
         Dim w, h, dpiX, dpiY, bitsPerPixel, bitsPerComponent As Integer, icc As Boolean
 
-        Assert.True(writer.PDFwrite_CreateFile(pdfName, "1.3"))
-        FileNum_OpenBINARY(pdfName, fileNumber)
         For i As Integer = 0 To jpegNames.Length - 1
             Assert.True(JPGread_GetImageInfo(jpegNames(i), w, h, dpiX, dpiY, bitsPerPixel, bitsPerComponent, icc, 1))
             Assert.True(writer.PDFwrite_AddRes_Jpeg(pdfName, jpegNames(i), w, h, bitsPerComponent, bitsPerPixel, "I" & i, fileNumber))
@@ -51,11 +49,9 @@ Public Class PdfWriterTests
     <Fact>
     Public Sub A_coloured_line_is_stroked_in_its_colour_and_turned_text_runs_counter_clockwise()
         Dim pdfName As String = Path.Combine(NewFolder(), "drawn.pdf")
-        Dim writer As New clsPDF()
         Dim fileNumber As Integer
+        Dim writer As clsPDF = CreatePdf(pdfName, fileNumber)
 
-        Assert.True(writer.PDFwrite_CreateFile(pdfName, "1.3"))
-        FileNum_OpenBINARY(pdfName, fileNumber)
         Assert.True(writer.PDFwrite_AddRes_Type1Font(pdfName, "Helvetica", "F1", fileNumber))
         Assert.True(writer.PDFwrite_BeginPage(pdfName, 200, 200, fileNumber))
         Assert.True(writer.PDFwrite_AddPageObject_Line(pdfName, 10, 10, 190, 10, 2, 255, 0, 0, fileNumber))
@@ -63,8 +59,7 @@ Public Class PdfWriterTests
         Assert.True(writer.PDFwrite_AddPageObject_Text_Bytes(pdfName, New Byte() {85, 112}, 2, 120, 100, "F1", 12, 90, 0, 0, 0, 100, 0, 0, fileNumber))
         Assert.True(writer.PDFwrite_AddPageObject_Line(pdfName, 10, 20, 190, 20, 1, 0, 0, 0, fileNumber))
         Assert.True(writer.PDFwrite_EndPage(pdfName, fileNumber))
-        Assert.True(writer.PDFwrite_CloseFile(pdfName, fileNumber))
-        FileNum_Close(fileNumber)
+        ClosePdf(writer, pdfName, fileNumber)
 
         Dim pdf As New PdfFile(pdfName)
         Dim content As String = pdf.Content(pdf.Pages.Single())
@@ -78,12 +73,10 @@ Public Class PdfWriterTests
     <Fact>
     Public Sub Resources_keep_their_own_images_their_grey_range_and_a_placed_link()
         Dim pdfName As String = Path.Combine(NewFolder(), "resources.pdf")
-        Dim writer As New clsPDF()
         Dim fileNumber As Integer
         Dim grey() As Byte = {0, 128, 255, 64}
+        Dim writer As clsPDF = CreatePdf(pdfName, fileNumber)
 
-        Assert.True(writer.PDFwrite_CreateFile(pdfName, "1.3"))
-        FileNum_OpenBINARY(pdfName, fileNumber)
         Assert.True(writer.PDFwrite_AddRes_ImageDataS_Group4(pdfName, "abc", 3, 8, 2, "G0", fileNumber))
         Assert.True(writer.PDFwrite_AddRes_ImageDataS_Group4(pdfName, "defgh", 5, 16, 4, "G1", fileNumber))
         Assert.True(writer.PDFwrite_AddRes_ColoredTilePatternBytes_8bitGrey(pdfName, "P1", 0, 0, 0, grey, 4, 2, 2, 10, 10, 10, 10, 0, 0, fileNumber))
@@ -94,8 +87,7 @@ Public Class PdfWriterTests
         Assert.True(writer.PDFwrite_AddPageObject_ColoredPatternRect(pdfName, 0, 0, 20, 20, "P1", fileNumber))
         Assert.True(writer.PDFwrite_AddPageObject_Annotation(pdfName, "L1", fileNumber))
         Assert.True(writer.PDFwrite_EndPage(pdfName, fileNumber))
-        Assert.True(writer.PDFwrite_CloseFile(pdfName, fileNumber))
-        FileNum_Close(fileNumber)
+        ClosePdf(writer, pdfName, fileNumber)
 
         Dim pdf As New PdfFile(pdfName)
         Dim page As String = pdf.Pages.Single()
@@ -112,18 +104,16 @@ Public Class PdfWriterTests
     <Fact>
     Public Sub Group_boxes_keep_a_decimal_point_where_the_culture_uses_a_comma()
         Dim pdfName As String = Path.Combine(NewFolder(), "groups.pdf")
-        Dim writer As New clsPDF()
+        Dim writer As clsPDF = Nothing
         Dim fileNumber As Integer
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Assert.True(writer.PDFwrite_CreateFile(pdfName, "1.4"))
-            FileNum_OpenBINARY(pdfName, fileNumber)
+            writer = CreatePdf(pdfName, fileNumber, "1.4")
             Assert.True(writer.PDFwrite_AddRes_TransparencyGroup(pdfName, "T1", New String() {}, 0, 100.5, 50.25, "GS1", fileNumber))
             Assert.True(writer.PDFwrite_AddRes_TransparencyGroupEX(pdfName, "T2", New String() {}, New Double() {}, New Double() {}, New Double() {}, New Double() {}, 0, 20.75, 10.5, "GS1", fileNumber))
-            Assert.True(writer.PDFwrite_CloseFile(pdfName, fileNumber))
-            FileNum_Close(fileNumber)
+            ClosePdf(writer, pdfName, fileNumber)
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
