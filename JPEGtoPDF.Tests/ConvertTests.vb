@@ -4,15 +4,6 @@ Imports JPEGtoPDF
 
 Public Class ConvertTests
 
-    ' The window with the images listed through AddFiles and the output folder set, as a user sets them.
-    Private Shared Function WindowWithImages(ByVal folder As String, ByVal ParamArray imageNames() As String) As frmMulti
-        Dim form As frmMulti = FreshWindow()
-        JPEGtoPDF_AddFiles(folder, imageNames, imageNames.Length)
-        Assert.Equal(imageNames.Length, form.ListView1.Items.Count)
-        form.Text1.Text = Path.Combine(folder, "out")
-        Return form
-    End Function
-
     <Fact>
     Public Sub One_PDF_holds_every_image_page_in_list_order_on_pages_sized_to_each_image()
         Dim folder As String = NewFolder()
