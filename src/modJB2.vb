@@ -98,7 +98,7 @@ Module modJB2
         On Error GoTo 0
 
         'ID Strings at the start of file
-        jb2FileHeader = Chr(&H97) & "JB2" & vbCrLf & Chr(&H1A) & Chr(&HA)
+        jb2FileHeader = Chr(&H97) & "JB2" & vbCrLf & Chr(&H1A) & vbLf
         jb2Header = Space$(8)
         FileNum_Binary_GetString((iFile), jb2Offset, -1, jb2Header)
 
