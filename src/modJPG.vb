@@ -73,7 +73,7 @@ Module modJPG
     ' It tests if the ICC profile is present.  If it is, the chunk number and
     ' total chunks are retrieved.
     Dim ncnt As Integer             ' Standard counter variable
-    Dim héderName As String         ' Stores the APP2 header
+    Dim headerName As String        ' Stores the APP2 header
     Dim ByteReadLimit As Integer    ' The limit for bytes to read in chunk
 
     iccProfilePresent = False
@@ -81,11 +81,11 @@ Module modJPG
     If jpgChunkBytes.Length - 4 < 11 Then
       ByteReadLimit = jpgChunkBytes.Length - 1
     End If
-    héderName = ""
+    headerName = ""
     For ncnt = 4 To ByteReadLimit
-      héderName = héderName & Chr(jpgChunkBytes(ncnt))
+      headerName = headerName & Chr(jpgChunkBytes(ncnt))
     Next ncnt
-    If héderName = "ICC_PROFILE" Then
+    If headerName = "ICC_PROFILE" Then
       iccProfilePresent = True
       iccChunkNum = jpgChunkBytes(16)
       iccTotalChunks = jpgChunkBytes(17)
@@ -96,7 +96,7 @@ Module modJPG
     ' It tests if the ICC profile is present.  If it is, the chunk number and
     ' total chunks are retrieved. Also, the ICC profile binary data is retrieved.
     Dim ncnt As Integer             ' Standard counter variable
-    Dim héderName As String         ' Stores the APP2 header
+    Dim headerName As String        ' Stores the APP2 header
     Dim ByteReadLimit As Integer    ' The limit for bytes to read in chunk
 
     iccProfilePresent = False
@@ -104,11 +104,11 @@ Module modJPG
     If jpgChunkBytes.Length - 4 < 11 Then
       ByteReadLimit = jpgChunkBytes.Length - 1
     End If
-    héderName = ""
+    headerName = ""
     For ncnt = 4 To ByteReadLimit
-      héderName = héderName & Chr(jpgChunkBytes(ncnt))
+      headerName = headerName & Chr(jpgChunkBytes(ncnt))
     Next ncnt
-    If héderName = "ICC_PROFILE" Then
+    If headerName = "ICC_PROFILE" Then
       iccProfilePresent = True
       iccChunkNum = jpgChunkBytes(16)
       iccTotalChunks = jpgChunkBytes(17)
@@ -329,7 +329,7 @@ error_exitJPGReadChunk:
     Dim iccChunkNum As Integer          'The current ICC chunk number
     Dim iccTotalChunks As Integer       'The total number of chunks containing the ICC profile
     Dim isICCprofilePresent As Boolean  'True if the ICC profile is present
-    Dim iccByteCountTime As Integer     'Number of ICC bytes in each chunk iteration
+    Dim iccByteCountTemp As Integer     'Number of ICC bytes in each chunk iteration
     Dim jpgBytes() As Byte
     Dim jpgTest As Integer              'Test variable for chunk identifier
     Dim jpgChunkOffset As Long
@@ -368,13 +368,13 @@ error_exitJPGReadChunk:
       If jpgChunkType = JPG_APP2 Then
         ReDim jpgChunkBytes(jpgChunkLength - 1)
         FileNum_Binary_GetBytes(jpgFileNum, jpgChunkOffset, -1, jpgChunkBytes)
-        JPG_GetAPP2Info_ICCdata(jpgChunkBytes, isICCprofilePresent, iccChunkNum, iccTotalChunks, byteArrayTemp, iccByteCountTime)
+        JPG_GetAPP2Info_ICCdata(jpgChunkBytes, isICCprofilePresent, iccChunkNum, iccTotalChunks, byteArrayTemp, iccByteCountTemp)
 
         If isICCprofilePresent Then
           'Add bytes in byteArrayTemp to the byte array in JPG_GetICCprofileInfo
-          ReDim Preserve iccByteArray(iccByteCount + iccByteCountTime - 1)
-          Array.Copy(byteArrayTemp, 0, iccByteArray, iccByteCount, iccByteCountTime)
-          iccByteCount = iccByteCount + iccByteCountTime
+          ReDim Preserve iccByteArray(iccByteCount + iccByteCountTemp - 1)
+          Array.Copy(byteArrayTemp, 0, iccByteArray, iccByteCount, iccByteCountTemp)
+          iccByteCount = iccByteCount + iccByteCountTemp
         End If
       End If
 
