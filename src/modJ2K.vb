@@ -148,7 +148,7 @@ J2Kread_GetImageInfo_ErrorHandler:
     Private Function J2Kfile_ReadChunk(ByVal j2kFileName As String, ByVal j2kChunkOffset As Long, ByRef j2kChunkLength As Integer, ByRef j2kChunkType As Byte, Optional ByVal openFileNumber As Integer = -1) As Boolean
 
         Dim iFile As Integer
-        Dim j2kHeadertBytes(3) As Byte
+        Dim j2kHeaderBytes(3) As Byte
 
         If openFileNumber = -1 Then
             'open the file for binary access
@@ -161,8 +161,8 @@ J2Kread_GetImageInfo_ErrorHandler:
         End If
 
         'get chunk info
-        FileNum_Binary_GetBytes((iFile), j2kChunkOffset, -1, j2kHeadertBytes)
-        j2kChunkType = j2kHeadertBytes(1)
+        FileNum_Binary_GetBytes((iFile), j2kChunkOffset, -1, j2kHeaderBytes)
+        j2kChunkType = j2kHeaderBytes(1)
 
         'determine chunk length
         If j2kChunkType = J2K_ChunkType_SOC Then
@@ -170,7 +170,7 @@ J2Kread_GetImageInfo_ErrorHandler:
             j2kChunkLength = 2
         Else
             'all other markers have data
-            j2kChunkLength = J2K_4BytesToLONG(0, 0, j2kHeadertBytes(2), j2kHeadertBytes(3)) + 2
+            j2kChunkLength = J2K_4BytesToLONG(0, 0, j2kHeaderBytes(2), j2kHeaderBytes(3)) + 2
         End If
 
         If openFileNumber = -1 Then
