@@ -30,7 +30,7 @@ Module modJP2
     Private Const JP2_ChunkType_ImageHeader As String = "ihdr"
     Private Const JP2_ChunkType_BitsPerComponent As String = "bpcc"
     Private Const JP2_ChunkType_ColorSpec As String = "colr"
-    Private Const JP2_ChunkType_PaletteBox As String = "pbox"
+    Private Const JP2_ChunkType_PaletteBox As String = "pclr"
     Private Const JP2_ChunkType_CaptureResolution As String = "resc"
     Private Const JP2_ChunkType_DefaultResolution As String = "resd"
     Private Const JP2_ChunkType_FragmentTable As String = "ftbl"
