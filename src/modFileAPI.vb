@@ -685,7 +685,7 @@ Module modFileAPI
             FrontFileNextOffset = FileAPI_GetFileSize(FrontFileNum)
         Else
             'Assume caller knows what He Is doing
-            FrontFileNextOffset = CType(FrontFileAppendOffset, Int64)
+            FrontFileNextOffset = FrontFileAppendOffset
         End If
         ' The front file is closed before giving up when the back file cannot be opened.
         BackFileNum = FileAPI_OpenFile(BackFile, False)
@@ -703,7 +703,7 @@ Module modFileAPI
             BackFileLastByte = FileAPI_GetFileSize(BackFileNum) - 1
         End If
 
-        Dim BackFileNextOffset As Int64 = CType(BackFileFirstByte, Int64)
+        Dim BackFileNextOffset As Int64 = BackFileFirstByte
         Dim targetByteCount As Int64
         Dim chunkByteCount As Int32
         ' The range is inclusive: bytes 0 to 99 give a count of 100.
@@ -1616,7 +1616,7 @@ Module modFileAPI
         If inpFoffset < 0 Then
             inpFoffset = FileStream_GetCurrentOffset(theFileStream)
         End If
-        If inpFLen < 1 Then inpFLen = CType(theFileStream.Length, Int64)
+        If inpFLen < 1 Then inpFLen = theFileStream.Length
         EOL_Length = Len(EOLstring)
         tmpRetVal = True
 
@@ -2150,7 +2150,7 @@ Module modFileAPI
         Catch ex As Exception
 
         End Try
-        FileAPI_DeleteFile = Not CBool(IO.File.Exists(theFileName))
+        FileAPI_DeleteFile = Not IO.File.Exists(theFileName)
     End Function
     Public Function FileAPI_GetFileSizeString(ByVal theFileSize As Int64) As String
         '==========================================
@@ -2577,11 +2577,11 @@ Module modFileAPI
         dirInfo = New System.IO.FileInfo(theFileName)
         tempAttrib = dirInfo.Attributes
 
-        attrArchive = CBool((tempAttrib And System.IO.FileAttributes.Archive) = System.IO.FileAttributes.Archive)
-        attrReadOnly = CBool((tempAttrib And System.IO.FileAttributes.ReadOnly) = System.IO.FileAttributes.ReadOnly)
-        attrHidden = CBool((tempAttrib And System.IO.FileAttributes.Hidden) = System.IO.FileAttributes.Hidden)
-        attrSystem = CBool((tempAttrib And System.IO.FileAttributes.System) = System.IO.FileAttributes.System)
-        attrDirectory = CBool((tempAttrib And System.IO.FileAttributes.Directory) = System.IO.FileAttributes.Directory)
+        attrArchive = ((tempAttrib And System.IO.FileAttributes.Archive) = System.IO.FileAttributes.Archive)
+        attrReadOnly = ((tempAttrib And System.IO.FileAttributes.ReadOnly) = System.IO.FileAttributes.ReadOnly)
+        attrHidden = ((tempAttrib And System.IO.FileAttributes.Hidden) = System.IO.FileAttributes.Hidden)
+        attrSystem = ((tempAttrib And System.IO.FileAttributes.System) = System.IO.FileAttributes.System)
+        attrDirectory = ((tempAttrib And System.IO.FileAttributes.Directory) = System.IO.FileAttributes.Directory)
         File_GetAttributes = True
     End Function
 
