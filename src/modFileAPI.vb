@@ -106,20 +106,12 @@ Module modFileAPI
     Private FSHcount As Int32 = 0
 
     Public Function TempFile_GetTempPath() As String
-        Dim retPath As String
-
-        retPath = System.IO.Path.GetTempPath()
-
-        Return (retPath)
+        Return (System.IO.Path.GetTempPath())
     End Function
     Public Function TempFile_GetTempFile() As String
-        Dim retFileName As String
-
         ' Path.GetTempFileName creates an empty file with that name, so the caller owns it and
         ' must delete it.
-        retFileName = System.IO.Path.GetTempFileName()
-
-        Return (retFileName)
+        Return (System.IO.Path.GetTempFileName())
     End Function
 
     Public Function File_MoveFile(ByVal inpFile As String, ByVal dstFile As String, ByVal overwriteFile As Boolean) As Boolean
@@ -549,14 +541,10 @@ Module modFileAPI
         '=======================================================================
         ' Purpose is to see if a specified file exists.
         '=======================================================================
-        Dim retVal As Boolean = IO.File.Exists(theFileName)
-
-        Return (retVal)
+        Return (IO.File.Exists(theFileName))
     End Function
     Public Function FileAPI_FolderExists(ByVal theFileName As String) As Boolean
-        Dim retVal As Boolean = System.IO.Directory.Exists(theFileName)
-
-        Return (retVal)
+        Return (System.IO.Directory.Exists(theFileName))
     End Function
 
     Public Function FileAPI_FindFirstFileInDir(ByVal fullPathAndPattern As String) As String
@@ -649,8 +637,7 @@ Module modFileAPI
         ' First byte 0 becomes -1 and is clamped to 0. Last byte -1 becomes -2 and still means end
         ' of file. An append offset of -1 becomes 0, then -1, which appends at the end. First 1
         ' and last 10 copy the first ten bytes.
-        Dim retVal As Boolean = FileAPI_AppendFileWithFile(FrontFile, BackFile, BackFileFirstByte - 1, BackFileLastByte - 1, FrontFileAppendOffset - 1)
-        Return (retVal)
+        Return (FileAPI_AppendFileWithFile(FrontFile, BackFile, BackFileFirstByte - 1, BackFileLastByte - 1, FrontFileAppendOffset - 1))
     End Function
 
     Public Function FileAPI_AppendFileWithFile(ByVal FrontFile As String, ByVal BackFile As String, Optional ByVal BackFileFirstByte As Int64 = 0, Optional ByVal BackFileLastByte As Int64 = -1, Optional ByVal FrontFileAppendOffset As Int64 = -1) As Boolean
@@ -794,8 +781,6 @@ Module modFileAPI
         ' The MSB is the SIGN bit.
         '================================================================
 
-        Dim lngValue As Int64
-        Dim udtOverlay As Int64
         Dim udtInt32s(8) As Byte ' If UDT, need 9 bytes to handle crossing boundary.
 
         'Returns Int64 (8 bytes)
@@ -804,11 +789,7 @@ Module modFileAPI
         Array.Copy(BitConverter.GetBytes(lngValueLow), 0, udtInt32s, 0, 4)
         Array.Copy(BitConverter.GetBytes(lngValueHigh), 0, udtInt32s, 4, 4)
 
-        udtOverlay = BitConverter.ToInt64(udtInt32s, 0)
-
-        lngValue = udtOverlay
-
-        Return (lngValue)
+        Return (BitConverter.ToInt64(udtInt32s, 0))
     End Function
     ''' <summary>
     ''' Files must be closed through here with the same value FileAPI_OpenFile* returned. Off Windows
@@ -1119,10 +1100,9 @@ Module modFileAPI
         Dim ret As Boolean = False
         Dim byteArrayCount As Int32
         Dim numBytes As Int32
-        Dim retVal As Boolean
         If fileOffset > -1 Then
             'Set the desired location in the underlying file
-            retVal = FileAPI_SetFileOffset(hFile, fileOffset)
+            Call FileAPI_SetFileOffset(hFile, fileOffset)
         End If
 
         ' An empty string writes nothing and reports True, but the pointer has already been moved
@@ -1488,7 +1468,6 @@ Module modFileAPI
         '=============================================================================
         Dim lngValueHigh As Int32
         Dim lngValueLow As Int32
-        Dim HRESULT As Int32
         Dim retVal As Boolean
 
         If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
@@ -1500,7 +1479,7 @@ Module modFileAPI
             End Try
         End If
         Call PVT_FileAPI_LongTo2Int32s(fileOffset, lngValueHigh, lngValueLow)
-        HRESULT = SetFilePointer(hFile, lngValueLow, lngValueHigh, 0)
+        Call SetFilePointer(hFile, lngValueLow, lngValueHigh, 0)
         ' Success is judged by reading the pointer back, not by the SetFilePointer result. So this
         ' fails whenever the pointer cannot be read back.
         If FileAPI_GetCurrentOffset(hFile) = fileOffset Then
@@ -1555,10 +1534,7 @@ Module modFileAPI
         '========================================================================================
         'Same as FileAPI_MarkFileSparse but uses Filenumber
         '========================================================================================
-        Dim retVal As Boolean
-
-        retVal = FileAPI_MarkFileSparse(theFileNumber)
-        FileNum_MarkFileSparse = retVal
+        FileNum_MarkFileSparse = FileAPI_MarkFileSparse(theFileNumber)
     End Function
     Public Function FileNum_Binary_GetLineString(ByVal theFileNumber As Int32, ByVal fileOffset As Int64, ByRef retString As String) As Boolean
         ' FileNum_ offsets are 1-based. A negative one is replaced by the current position, also
@@ -1859,7 +1835,6 @@ Module modFileAPI
 
         Dim retVal As Boolean = False
         Dim flen As Int64
-        Dim retBool As Boolean
 
         ' Opens with OPEN_EXISTING, so appending needs an existing file. FileNum_OpenOUTPUT would
         ' truncate it instead.
@@ -1868,7 +1843,7 @@ Module modFileAPI
 
         flen = FileAPI_GetFileSize(retFileNumber) 'Insure pointer is at END_OF_FILE
         ' A size of 100 gives 1-based offset 101, which is 0-based 100, right after the last byte.
-        retBool = FileNum_SetCurrentOffset(retFileNumber, flen + 1)
+        Call FileNum_SetCurrentOffset(retFileNumber, flen + 1)
 
         FileNum_OpenOUTPUT_APPEND = retVal
 
@@ -2034,13 +2009,11 @@ Module modFileAPI
 
     Public Function FileNum_GetFileSize(ByVal theFileNumber As Int32) As Int64
         Dim retValue As Int64
-        Dim retLen As Int64 = -1
 
         If theFileNumber < 1 Then
             Err.Raise(vbObjectError + 513, "Error in FileNum_GetFileSize.  FileNum=" & theFileNumber)
         Else
-            retLen = FileAPI_GetFileSize(theFileNumber)
-            retValue = retLen
+            retValue = FileAPI_GetFileSize(theFileNumber)
         End If
 
         Return (retValue)
@@ -2051,7 +2024,7 @@ Module modFileAPI
         ' Returns the file size rounded up to a
         '  whole number of clusters on the drive
         '==========================================
-        Dim clusterSize As Int32, retFileSize As Int64
+        Dim clusterSize As Int32
         Dim bytesPerSector As Int32
         Dim sectorsPerCluster As Int32, totalNumClusters As Int32, numFreeClusters As Int32
         ' Rounds up to whole clusters of the drive named by the first letter. With 4,096-byte
@@ -2062,15 +2035,13 @@ Module modFileAPI
         If theFileSize Mod clusterSize <> 0 Then
             theFileSize = theFileSize + clusterSize - theFileSize Mod clusterSize
         End If
-        retFileSize = theFileSize
 
-        Return (retFileSize)
+        Return (theFileSize)
     End Function
 
     Public Function FileAPI_GetFileType(ByVal theFileName As String) As String
-        Dim retTypeStr As String
         Dim shFileInfo() As Byte
-        Dim retSHoutput As IntPtr, tempDispType As String
+        Dim tempDispType As String
 
         theFileName = theFileName & Chr(0)
         ReDim shFileInfo(0)
@@ -2078,12 +2049,11 @@ Module modFileAPI
         ' SHGFI_USEFILEATTRIBUTES makes the shell answer from the name alone, so the file need not
         ' exist and the type comes from its extension. SHGFI_TYPENAME fills the 80-byte type name
         ' field.
-        retSHoutput = SHGetFileInfo_NoUDT(theFileName, 0, shFileInfo(0), SHFILEINFO_UDTsize, SHGFI_TYPENAME Or SHGFI_USEFILEATTRIBUTES)
+        Call SHGetFileInfo_NoUDT(theFileName, 0, shFileInfo(0), SHFILEINFO_UDTsize, SHGFI_TYPENAME Or SHGFI_USEFILEATTRIBUTES)
         tempDispType = ""
         Call UDT_GetSHFILEINFO_Info(shFileInfo, 0, 0, 0, "", tempDispType)
 
-        retTypeStr = tempDispType
-        Return (retTypeStr)
+        Return (tempDispType)
     End Function
 
     Public Function FileStream_GetCurrentOffset(ByVal theFileStream As IO.FileStream) As Int64
@@ -2129,16 +2099,11 @@ Module modFileAPI
     End Function
 
     Public Function FileAPI_GetOpenFileCount() As Int32
-        Dim retCount As Int32
-        retCount = FileAPI_OpenFileCount
-        FileAPI_GetOpenFileCount = retCount
+        FileAPI_GetOpenFileCount = FileAPI_OpenFileCount
     End Function
 
     Public Function FileNum_GetOpenFileCount() As Int32
-        Dim retCount As Int32
-
-        retCount = FileAPI_GetOpenFileCount()
-        FileNum_GetOpenFileCount = retCount
+        FileNum_GetOpenFileCount = FileAPI_GetOpenFileCount()
     End Function
 
     Public Function FileAPI_DeleteFile(ByVal theFileName As String) As Boolean
@@ -2383,7 +2348,6 @@ Module modFileAPI
         Dim retVal As Boolean, zerosCount As Int64, fsItIsCfs As System.IO.FileStream
         Dim byteChunkArraySize As Int32, lastTimeDidDoEvents As Int32
         Dim copyByte As Byte
-        Dim retBool As Boolean
         Dim myDrive As System.IO.DriveInfo = New System.IO.DriveInfo(Left(newFileName, 1) & ":")
         Dim retDriveString As String = myDrive.DriveFormat.ToString()
 
@@ -2403,9 +2367,9 @@ Module modFileAPI
             zerosCount = 0
             ' OUTPUT creates the file or truncates it. The file is given its full length before
             ' being marked sparse, so any range that is not written reads as zeros.
-            retBool = FileNum_OpenOUTPUT(newFileName, newFileHandle)
-            retBool = FileNum_SetFileSize(newFileHandle, fsItIsCfs.Length)
-            retBool = FileNum_MarkFileSparse(newFileHandle)
+            Call FileNum_OpenOUTPUT(newFileName, newFileHandle)
+            Call FileNum_SetFileSize(newFileHandle, fsItIsCfs.Length)
+            Call FileNum_MarkFileSparse(newFileHandle)
 
             filePos = 1
 
@@ -2530,7 +2494,6 @@ Module modFileAPI
     Public Function File_GetDateModified(ByVal theFileName As String) As String
         Dim dateModified As String
         Dim tempDT As DateTime
-        Dim dtStr As String
         Dim openFile As System.IO.FileInfo
         dateModified = ""
 
@@ -2539,8 +2502,7 @@ Module modFileAPI
             ' Uses UTC, unlike FileAPI_GetFileModDate, which formats local time. The format is
             ' MM-DD-YYYY and does not depend on the culture.
             tempDT = openFile.LastWriteTimeUtc
-            dtStr = Format(tempDT.Month, "00") & "-" & Format(tempDT.Day, "00") & "-" & tempDT.Year
-            dateModified = dtStr
+            dateModified = Format(tempDT.Month, "00") & "-" & Format(tempDT.Day, "00") & "-" & tempDT.Year
         Catch ex As Exception
 
         End Try
@@ -2551,7 +2513,6 @@ Module modFileAPI
     Public Function File_GetTimeModified(ByVal theFileName As String) As String
         Dim timeModified As String
         Dim tempDT As DateTime
-        Dim dtStr As String
         Dim openFile As System.IO.FileInfo
         timeModified = ""
 
@@ -2559,8 +2520,7 @@ Module modFileAPI
             openFile = New System.IO.FileInfo(theFileName)
             ' Uses UTC, as 24-hour HH:MM:SS.
             tempDT = openFile.LastWriteTimeUtc
-            dtStr = Format(tempDT.Hour, "00") & ":" & Format(tempDT.Minute, "00") & ":" & Format(tempDT.Second, "00")
-            timeModified = dtStr
+            timeModified = Format(tempDT.Hour, "00") & ":" & Format(tempDT.Minute, "00") & ":" & Format(tempDT.Second, "00")
         Catch ex As Exception
 
         End Try
