@@ -625,7 +625,7 @@ Module modFileAPI
     End Function
 
     Private Sub UDT_InitWIN32_FIND_DATA(ByRef udtBytes() As Byte)
-        ReDim udtBytes(318 - 1)
+        ReDim udtBytes(WIN32_FIND_DATA_UDTsize - 1)
     End Sub
 
     Public Function FileNum_AppendFileWithFile(ByVal FrontFile As String, ByVal BackFile As String, Optional ByVal BackFileFirstByte As Int64 = 0, Optional ByVal BackFileLastByte As Int64 = -1, Optional ByVal FrontFileAppendOffset As Int64 = -1) As Boolean
@@ -1438,9 +1438,9 @@ Module modFileAPI
             End Try
         End If
         Call PVT_FileAPI_LongTo2Int32s(fileLength, lngValueHigh, lngValueLow)
-        ' Method 0 is FILE_BEGIN. SetEndOfFile cuts or extends at the pointer, so the pointer is
+        ' SetEndOfFile cuts or extends at the pointer, so the pointer is
         ' left at fileLength afterwards.
-        Call SetFilePointer(hFile, lngValueLow, lngValueHigh, 0)
+        Call SetFilePointer(hFile, lngValueLow, lngValueHigh, FILE_BEGIN)
         rSetEndOfFile = SetEndOfFile(hFile)
         FileAPI_SetFileSize = CBool(rSetEndOfFile)
     End Function
@@ -1479,7 +1479,7 @@ Module modFileAPI
             End Try
         End If
         Call PVT_FileAPI_LongTo2Int32s(fileOffset, lngValueHigh, lngValueLow)
-        Call SetFilePointer(hFile, lngValueLow, lngValueHigh, 0)
+        Call SetFilePointer(hFile, lngValueLow, lngValueHigh, FILE_BEGIN)
         ' Success is judged by reading the pointer back, not by the SetFilePointer result. So this
         ' fails whenever the pointer cannot be read back.
         If FileAPI_GetCurrentOffset(hFile) = fileOffset Then
@@ -1504,8 +1504,8 @@ Module modFileAPI
     ''' a handle that child processes do not inherit.
     ''' </summary>
     Private Sub UDT_InitSECURITY_ATTRIBUTES(ByRef udtBytes() As Byte)
-        ReDim udtBytes(12 - 1)
-        udtBytes(0) = 12 'SECURITY_ATTRIBUTES_UDTsize
+        ReDim udtBytes(SECURITY_ATTRIBUTES_UDTsize - 1)
+        udtBytes(0) = SECURITY_ATTRIBUTES_UDTsize
     End Sub
     Public Function FileAPI_MarkFileSparse(ByVal hFile As Int32) As Boolean
         '==========================================================================
@@ -2182,7 +2182,7 @@ Module modFileAPI
         '272-351 szTypeName       As String * 80 scalar 80 length
         'End Type
         '-----------------------------------------
-        ReDim udtBytes(352 - 1) 'SHFILEINFO_UDTsize=352
+        ReDim udtBytes(SHFILEINFO_UDTsize - 1) 'SHFILEINFO_UDTsize=352
     End Sub
 
     ''' <summary>
@@ -2309,11 +2309,11 @@ Module modFileAPI
     ' ******************* NO ROUTINES HAVE BEEN TESTED BELOW THIS LINE ***********************
     '==========================================================================================
     Private Sub UDT_InitOVERLAPPED(ByRef udtBytes() As Byte)
-        ReDim udtBytes(20 - 1) 'OVERLAPPED_UDTsize=20
+        ReDim udtBytes(OVERLAPPED_UDTsize - 1) 'OVERLAPPED_UDTsize=20
     End Sub
 
     Private Sub UDT_InitFILEZERODATAINFO(ByRef udtBytes() As Byte)
-        ReDim udtBytes(16 - 1) 'FILEZERODATAINFO_UDTsize=Int64(8) Int64(8)
+        ReDim udtBytes(FILEZERODATAINFO_UDTsize - 1) 'FILEZERODATAINFO_UDTsize=Int64(8) Int64(8)
     End Sub
 
     ''' <summary>
