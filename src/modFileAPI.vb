@@ -180,7 +180,7 @@ Module modFileAPI
         ' Byte(1) = Low byte
         '=======================================================
         Dim tmpBytes(3) As Byte
-        Dim Value1 As Int32
+        Dim retValue As Int32
         Dim maxInteger As Double
 
         ' When not reversed, tmpBytes is filled least significant byte first, which is the order
@@ -198,19 +198,19 @@ Module modFileAPI
             tmpBytes(3) = ByteLow
         End If
 
-        ' Copies exactly four bytes starting at tmpBytes(0) into Value1, so the array must hold
+        ' Copies exactly four bytes starting at tmpBytes(0) into retValue, so the array must hold
         ' four bytes from that element on.
-        CopyMemory_FromBYTEtoINT32(Value1, tmpBytes(0), 4)
+        CopyMemory_FromBYTEtoINT32(retValue, tmpBytes(0), 4)
         ' With NumBitsForSIGN n above zero, values above 2^(n-1)-1 are folded negative by
         ' subtracting 2^n. For n=16, 65535 becomes -1 and 32767 stays 32767. Zero or less keeps
         ' the raw Int32, whose top bit already gives the sign.
         If Not NumBitsForSIGN <= 0 Then
             maxInteger = (Math.Pow(2, NumBitsForSIGN - 1)) - 1
-            If Value1 > maxInteger Then
-                Value1 = CType(Value1 - Math.Pow(2, NumBitsForSIGN), Int32)
+            If retValue > maxInteger Then
+                retValue = CType(retValue - Math.Pow(2, NumBitsForSIGN), Int32)
             End If
         End If
-        FileAPI_4BytesToLONG = Value1
+        FileAPI_4BytesToLONG = retValue
 
     End Function
 
@@ -543,8 +543,8 @@ Module modFileAPI
         '=======================================================================
         Return (IO.File.Exists(theFileName))
     End Function
-    Public Function FileAPI_FolderExists(ByVal theFileName As String) As Boolean
-        Return (System.IO.Directory.Exists(theFileName))
+    Public Function FileAPI_FolderExists(ByVal theDirName As String) As Boolean
+        Return (System.IO.Directory.Exists(theDirName))
     End Function
 
     Public Function FileAPI_FindFirstFileInDir(ByVal fullPathAndPattern As String) As String
@@ -650,12 +650,12 @@ Module modFileAPI
 
         Dim byteCount As Int64
         Dim tmpString As String
-        Dim tmpLen As Int32, byteMark As Int32
+        Dim tmpLen As Int32, chunksSinceDoEvents As Int32
         Dim FrontFileNum As Int32, BackFileNum As Int32
         Dim FrontFileNextOffset As Int64
 
         byteCount = 0
-        byteMark = 0
+        chunksSinceDoEvents = 0
         FrontFile = FileAPI_GetUNCfileName(FrontFile)
         BackFile = FileAPI_GetUNCfileName(BackFile)
         FrontFileNum = FileAPI_OpenFile(FrontFile, False)
@@ -717,11 +717,11 @@ Module modFileAPI
             End If
             FrontFileNextOffset = FrontFileNextOffset + tmpLen
             BackFileNextOffset = BackFileNextOffset + tmpLen
-            byteMark = byteMark + 1
+            chunksSinceDoEvents = chunksSinceDoEvents + 1
             ' Lets the UI process messages every 51 pieces, about 1.7 MB. Event handlers that run
             ' here can reach this module's shared state while both files are open.
-            If byteMark > 50 Then
-                byteMark = 0
+            If chunksSinceDoEvents > 50 Then
+                chunksSinceDoEvents = 0
                 System.Windows.Forms.Application.DoEvents()
             End If
         Loop
@@ -893,10 +893,10 @@ Module modFileAPI
     ''' 705,032,704. Values whose low 32 bits reach 2^31 give a negative low part, which
     ''' SetFilePointer reads as unsigned because a high part is passed.
     ''' </summary>
-    Private Sub PVT_FileAPI_LongTo2Int32s(ByVal dblValue As Int64, ByRef lngValueHigh As Int32, ByRef lngValueLow As Int32)
+    Private Sub PVT_FileAPI_LongTo2Int32s(ByVal lngValue As Int64, ByRef lngValueHigh As Int32, ByRef lngValueLow As Int32)
         Dim udtInt32s(8) As Byte ' If UDT, need 9 bytes to handle crossing boundary.
 
-        Array.Copy(BitConverter.GetBytes(dblValue), 0, udtInt32s, 0, 8)
+        Array.Copy(BitConverter.GetBytes(lngValue), 0, udtInt32s, 0, 8)
         lngValueLow = BitConverter.ToInt32(udtInt32s, 0) 'Int32 (4 bytes)
         lngValueHigh = BitConverter.ToInt32(udtInt32s, 4) 'Int32 (4 bytes)
     End Sub
@@ -911,7 +911,7 @@ Module modFileAPI
         ' If fileOffset is in sequence, may be omitted.
         '===========================================================
         Dim Success As Int32
-        Dim tempInt1 As Int32
+        Dim numBytes As Int32
 
         ' A negative offset reads from the current pointer, so sequential reads skip the seek.
         If fileOffset > -1 Then
@@ -920,7 +920,7 @@ Module modFileAPI
         Dim byteArray(0) As Byte
         byteArray = New Byte(4 - 1) {}
 
-        Success = ReadFile_NoUDT(hFile, byteArray(0), 4, tempInt1, Nothing)
+        Success = ReadFile_NoUDT(hFile, byteArray(0), 4, numBytes, Nothing)
         ' Both trailing arguments are Nothing, which arrive as 0 and False. So no sign folding is
         ' done, and byteArray(0) becomes the most significant byte. File bytes 00 00 01 02
         ' therefore give 258.
@@ -1126,7 +1126,7 @@ Module modFileAPI
         Dim dwMoveMethod As Int32
         Dim rSetFilePointer As Int32
         Dim tLastError As Int32
-        Dim currentOffsetDbl As Int64
+        Dim currentOffset As Int64
 
         ' Off Windows NT the handle's FileStream gives the pointer, and -1 means no such stream.
         If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
@@ -1146,13 +1146,13 @@ Module modFileAPI
             tLastError = GetLastError
         End If
         ' -1 is the error value for callers. FileAPI_GetFileSize tests for it before seeking.
-        currentOffsetDbl = -1 '-1 = Error, actual -ve offset impossible
+        currentOffset = -1 '-1 = Error, actual -ve offset impossible
         If tLastError = 0 Then
             ' Joins the updated high part with the returned low part. For example, high 1 and low
             ' -1 give 8,589,934,591.
-            currentOffsetDbl = PVT_FileAPI_2Int32sToLong(lpDistanceToMoveHigh, rSetFilePointer)
+            currentOffset = PVT_FileAPI_2Int32sToLong(lpDistanceToMoveHigh, rSetFilePointer)
         End If
-        FileAPI_GetCurrentOffset = currentOffsetDbl
+        FileAPI_GetCurrentOffset = currentOffset
     End Function
 
     Public Function FileAPI_ReadLineFromBinaryFile(ByVal hFile As Int32, ByVal inpFoffset As Int64, ByVal inpFLen As Int64, ByVal EOLstring As String, ByRef retLineStr As String) As Boolean
@@ -1206,7 +1206,7 @@ Module modFileAPI
         FileAPI_ReadLineFromBinaryFile = tmpRetVal
     End Function
     Public Function FileAPI_GetFileSize(ByVal hFile As Int32) As Int64
-        Dim tmp1 As Int32, tmp2 As Int32
+        Dim sizeLow As Int32, sizeHigh As Int32
         Dim retSize As Int64
         Dim filePos As Int64
 
@@ -1215,15 +1215,15 @@ Module modFileAPI
         ' is not moved.
         filePos = FileAPI_GetCurrentOffset(hFile)
         retSize = -1
-        tmp1 = -1
-        tmp2 = 0
+        sizeLow = -1
+        sizeHigh = 0
         If filePos > -1 And Environment.OSVersion.Platform <> PlatformID.Win32NT Then
             retSize = PVT_FileAPI_GetFileStream(hFile).Length
         ElseIf filePos > -1 Then
-            ' Seeking 0 from FILE_END returns the size's low part and fills tmp2 with the high
+            ' Seeking 0 from FILE_END returns the size's low part and fills sizeHigh with the high
             ' part.
-            tmp1 = SetFilePointer(hFile, 0, tmp2, FILE_END)
-            retSize = PVT_FileAPI_2Int32sToLong(tmp2, tmp1)
+            sizeLow = SetFilePointer(hFile, 0, sizeHigh, FILE_END)
+            retSize = PVT_FileAPI_2Int32sToLong(sizeHigh, sizeLow)
             Call FileAPI_SetFileOffset(hFile, filePos)
         End If
         FileAPI_GetFileSize = retSize
@@ -2125,51 +2125,51 @@ Module modFileAPI
         '  x.xx MB
         '  x.xx GB
         '==========================================
-        Dim retFileTypeStr As String = ""
-        Dim multDivModifier As Double
-        Dim shortMods As String
+        Dim retSizeStr As String = ""
+        Dim scaledSize As Double
+        Dim unitStr As String
 
         ' Units step by 1024. For example, 1,536 gives 1.50 KB, 15,360 gives 15.0 KB and 512,000
         ' gives 500 KB. The bounds from GB up use 1024L so the products are Int64; in Int32 they
         ' would overflow.
-        multDivModifier = 0
-        shortMods = ""
+        scaledSize = 0
+        unitStr = ""
         If theFileSize < 1024 Then
             '0 Byte < theFileSize <= 1023 Byte
-            multDivModifier = theFileSize
-            shortMods = " bytes"
-            retFileTypeStr = Format(multDivModifier, "###,##0") & " bytes"
+            scaledSize = theFileSize
+            unitStr = " bytes"
+            retSizeStr = Format(scaledSize, "###,##0") & " bytes"
         ElseIf theFileSize < 1024 * 1024 Then
             '1 kB < theFileSize <= 1023 KB
-            multDivModifier = theFileSize / (1024)
-            shortMods = " KB"
+            scaledSize = theFileSize / (1024)
+            unitStr = " KB"
         ElseIf theFileSize < 1024 * 1024 * 1024 Then
             '1 MB < theFileSize <= 1023 MB
-            multDivModifier = theFileSize / (1024 * 1024)
-            shortMods = " MB"
+            scaledSize = theFileSize / (1024 * 1024)
+            unitStr = " MB"
         ElseIf theFileSize < 1024L * 1024 * 1024 * (1024) Then
             '1 GB < theFileSize <= 1023 GB
-            multDivModifier = theFileSize / (1024 * 1024 * 1024)
-            shortMods = " GB"
+            scaledSize = theFileSize / (1024 * 1024 * 1024)
+            unitStr = " GB"
         ElseIf theFileSize < 1024L * 1024 * 1024 * 1024 * (1024) Then
             '1 TB < theFileSize <= 1023 TB
-            multDivModifier = theFileSize / (1024L * 1024 * 1024 * (1024))
-            shortMods = " TB"
+            scaledSize = theFileSize / (1024L * 1024 * 1024 * (1024))
+            unitStr = " TB"
         End If
-        If shortMods = " bytes" Then
+        If unitStr = " bytes" Then
             'Whole bytes, formatted above
-        ElseIf multDivModifier < 10 Then
+        ElseIf scaledSize < 10 Then
             'A single digit precedes decimal
-            retFileTypeStr = Format(multDivModifier, "###,##0.00") & shortMods
-        ElseIf multDivModifier < 100 Then
+            retSizeStr = Format(scaledSize, "###,##0.00") & unitStr
+        ElseIf scaledSize < 100 Then
             'Two digits precede decimal
-            retFileTypeStr = Format(multDivModifier, "###,##0.0") & shortMods
+            retSizeStr = Format(scaledSize, "###,##0.0") & unitStr
         Else
             'Three digits precede decimal.  No decimal places floating display second digit
-            retFileTypeStr = Format(multDivModifier, "###,##0") & shortMods
+            retSizeStr = Format(scaledSize, "###,##0") & unitStr
         End If
 
-        Return (retFileTypeStr)
+        Return (retSizeStr)
     End Function
     Private Sub UDT_InitSHFILEINFO(ByRef udtBytes() As Byte)
         '-----------------------------------------
@@ -2345,7 +2345,7 @@ Module modFileAPI
         Dim newFileHandle As Int32
         Dim byteArray() As Byte
         Dim filePos As Int64, chunkTestNextIndex As Int32
-        Dim retVal As Boolean, zerosCount As Int64, fsItIsCfs As System.IO.FileStream
+        Dim retVal As Boolean, zerosCount As Int64, inpFileStream As System.IO.FileStream
         Dim byteChunkArraySize As Int32, lastTimeDidDoEvents As Int32
         Dim copyByte As Byte
         Dim myDrive As System.IO.DriveInfo = New System.IO.DriveInfo(Left(newFileName, 1) & ":")
@@ -2359,7 +2359,7 @@ Module modFileAPI
             '---------------------------
             ' Now start the main loop
             '---------------------------
-            fsItIsCfs = New System.IO.FileStream(inpFileName, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
+            inpFileStream = New System.IO.FileStream(inpFileName, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
             ' Both the chunk size and the sparse threshold are 128,000 bytes.
             byteChunkArraySize = 1280 * 100
             ReDim byteArray(byteChunkArraySize - 1)
@@ -2368,14 +2368,14 @@ Module modFileAPI
             ' OUTPUT creates the file or truncates it. The file is given its full length before
             ' being marked sparse, so any range that is not written reads as zeros.
             Call FileNum_OpenOUTPUT(newFileName, newFileHandle)
-            Call FileNum_SetFileSize(newFileHandle, fsItIsCfs.Length)
+            Call FileNum_SetFileSize(newFileHandle, inpFileStream.Length)
             Call FileNum_MarkFileSparse(newFileHandle)
 
             filePos = 1
 
             Do
                 ' FileStream positions are 0-based and filePos is 1-based, hence the minus one.
-                fsItIsCfs.Position = filePos - 1
+                inpFileStream.Position = filePos - 1
                 zerosCount = 0
                 ' Counts zero bytes from filePos chunk by chunk and stops at the first nonzero
                 ' byte, which exits this inner loop.
@@ -2385,12 +2385,12 @@ Module modFileAPI
                         System.Windows.Forms.Application.DoEvents()
                         lastTimeDidDoEvents = 0
                     End If
-                    If fsItIsCfs.Position >= fsItIsCfs.Length - 1 Then Exit Do
-                    If fsItIsCfs.Position + 1 + byteChunkArraySize >= fsItIsCfs.Length Then
-                        byteChunkArraySize = CType((fsItIsCfs.Length - (fsItIsCfs.Position + 1)) + 1, Int32)
+                    If inpFileStream.Position >= inpFileStream.Length - 1 Then Exit Do
+                    If inpFileStream.Position + 1 + byteChunkArraySize >= inpFileStream.Length Then
+                        byteChunkArraySize = CType((inpFileStream.Length - (inpFileStream.Position + 1)) + 1, Int32)
                         ReDim byteArray(byteChunkArraySize - 1)
                     End If
-                    fsItIsCfs.Read(byteArray, 0, byteChunkArraySize)
+                    inpFileStream.Read(byteArray, 0, byteChunkArraySize)
                     For chunkTestNextIndex = 0 To byteChunkArraySize - 1
                         If byteArray(chunkTestNextIndex) <> 0 Then
                             Exit Do
@@ -2409,14 +2409,14 @@ Module modFileAPI
                     Call FileNum_Binary_PutBytes(newFileHandle, filePos, byteArray)
                     filePos = filePos + byteChunkArraySize
                 End If
-            Loop While filePos <= fsItIsCfs.Length
+            Loop While filePos <= inpFileStream.Length
             ' The final byte is copied on its own: Length - 1 here is 0-based and Length in the
             ' FileNum call is 1-based, and both name the last byte.
-            fsItIsCfs.Position = fsItIsCfs.Length - 1 'zero-based byte counter
-            copyByte = CType(fsItIsCfs.ReadByte, Byte)
-            Call FileNum_Binary_PutByte(newFileHandle, fsItIsCfs.Length, copyByte)
-            fsItIsCfs.Close()
-            fsItIsCfs.Dispose()
+            inpFileStream.Position = inpFileStream.Length - 1 'zero-based byte counter
+            copyByte = CType(inpFileStream.ReadByte, Byte)
+            Call FileNum_Binary_PutByte(newFileHandle, inpFileStream.Length, copyByte)
+            inpFileStream.Close()
+            inpFileStream.Dispose()
             Call FileNum_Close(newFileHandle)
             retVal = True
         End If
@@ -2431,16 +2431,16 @@ Module modFileAPI
     Public Function File_CompareWithFile(ByVal inpFileName1 As String, ByVal inpFileName2 As String) As Boolean
         Dim byteArray() As Byte, byteArray2() As Byte, byteCount As Int32
         Dim filePos As Int64, chunkTestNextIndex As Int32
-        Dim retVal As Boolean, fsItIsCfs1 As IO.FileStream, fsItIsCfs2 As IO.FileStream
+        Dim retVal As Boolean, inpFileStream1 As IO.FileStream, inpFileStream2 As IO.FileStream
 
         '---------------------------
         ' Now start the main loop
         '---------------------------
-        fsItIsCfs1 = New IO.FileStream(inpFileName1, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
+        inpFileStream1 = New IO.FileStream(inpFileName1, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
         Try
-            fsItIsCfs2 = New IO.FileStream(inpFileName2, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
+            inpFileStream2 = New IO.FileStream(inpFileName2, IO.FileMode.Open, IO.FileAccess.Read) 'Read-only
         Catch ex As Exception
-            fsItIsCfs1.Close()
+            inpFileStream1.Close()
             Throw
         End Try
         byteCount = 1280 * 100
@@ -2448,32 +2448,32 @@ Module modFileAPI
         ReDim byteArray2(byteCount - 1)
         filePos = 0
 
-        If fsItIsCfs1.Length <> fsItIsCfs2.Length Then
-            fsItIsCfs1.Close()
-            fsItIsCfs1.Dispose()
-            fsItIsCfs2.Close()
-            fsItIsCfs2.Dispose()
+        If inpFileStream1.Length <> inpFileStream2.Length Then
+            inpFileStream1.Close()
+            inpFileStream1.Dispose()
+            inpFileStream2.Close()
+            inpFileStream2.Dispose()
             retVal = False
         Else
-            Dim demoCount As Int32 = 0
+            Dim chunksSinceDoEvents As Int32 = 0
             retVal = True
             Do
-                demoCount = demoCount + 1
+                chunksSinceDoEvents = chunksSinceDoEvents + 1
                 ' UI messages are processed every 1,000 chunks.
-                If demoCount > 1000 Then
-                    demoCount = 0
+                If chunksSinceDoEvents > 1000 Then
+                    chunksSinceDoEvents = 0
                     System.Windows.Forms.Application.DoEvents()
                 End If
-                If fsItIsCfs1.Position >= fsItIsCfs1.Length Then Exit Do
+                If inpFileStream1.Position >= inpFileStream1.Length Then Exit Do
                 ' The last chunk shrinks to what is left: a 300,000-byte file reads 128,000,
                 ' 128,000, then 44,000.
-                If fsItIsCfs1.Position + byteCount >= fsItIsCfs1.Length Then
-                    byteCount = CType((fsItIsCfs1.Length - fsItIsCfs1.Position), Int32)
+                If inpFileStream1.Position + byteCount >= inpFileStream1.Length Then
+                    byteCount = CType((inpFileStream1.Length - inpFileStream1.Position), Int32)
                     ReDim byteArray(byteCount - 1)
                     ReDim byteArray2(byteCount - 1)
                 End If
-                fsItIsCfs1.Read(byteArray, 0, byteCount)
-                fsItIsCfs2.Read(byteArray2, 0, byteCount)
+                inpFileStream1.Read(byteArray, 0, byteCount)
+                inpFileStream2.Read(byteArray2, 0, byteCount)
                 For chunkTestNextIndex = 0 To byteCount - 1
                     If byteArray(chunkTestNextIndex) <> byteArray2(chunkTestNextIndex) Then
                         retVal = False
@@ -2482,10 +2482,10 @@ Module modFileAPI
                 Next chunkTestNextIndex
             Loop
 
-            fsItIsCfs1.Close()
-            fsItIsCfs1.Dispose()
-            fsItIsCfs2.Close()
-            fsItIsCfs2.Dispose()
+            inpFileStream1.Close()
+            inpFileStream1.Dispose()
+            inpFileStream2.Close()
+            inpFileStream2.Dispose()
         End If
 
         File_CompareWithFile = retVal
@@ -2494,14 +2494,14 @@ Module modFileAPI
     Public Function File_GetDateModified(ByVal theFileName As String) As String
         Dim dateModified As String
         Dim tempDT As DateTime
-        Dim openFile As System.IO.FileInfo
+        Dim theFileInfo As System.IO.FileInfo
         dateModified = ""
 
         Try
-            openFile = New System.IO.FileInfo(theFileName)
+            theFileInfo = New System.IO.FileInfo(theFileName)
             ' Uses UTC, unlike FileAPI_GetFileModDate, which formats local time. The format is
             ' MM-DD-YYYY and does not depend on the culture.
-            tempDT = openFile.LastWriteTimeUtc
+            tempDT = theFileInfo.LastWriteTimeUtc
             dateModified = Format(tempDT.Month, "00") & "-" & Format(tempDT.Day, "00") & "-" & tempDT.Year
         Catch ex As Exception
 
@@ -2513,13 +2513,13 @@ Module modFileAPI
     Public Function File_GetTimeModified(ByVal theFileName As String) As String
         Dim timeModified As String
         Dim tempDT As DateTime
-        Dim openFile As System.IO.FileInfo
+        Dim theFileInfo As System.IO.FileInfo
         timeModified = ""
 
         Try
-            openFile = New System.IO.FileInfo(theFileName)
+            theFileInfo = New System.IO.FileInfo(theFileName)
             ' Uses UTC, as 24-hour HH:MM:SS.
-            tempDT = openFile.LastWriteTimeUtc
+            tempDT = theFileInfo.LastWriteTimeUtc
             timeModified = Format(tempDT.Hour, "00") & ":" & Format(tempDT.Minute, "00") & ":" & Format(tempDT.Second, "00")
         Catch ex As Exception
 
@@ -2531,11 +2531,11 @@ Module modFileAPI
 
     Public Function File_GetAttributes(ByVal theFileName As String, ByRef attrArchive As Boolean, ByRef attrReadOnly As Boolean, ByRef attrSystem As Boolean, ByRef attrHidden As Boolean, ByRef attrDirectory As Boolean) As Boolean
 
-        Dim dirInfo As System.IO.FileInfo
+        Dim theFileInfo As System.IO.FileInfo
         Dim tempAttrib As System.IO.FileAttributes
 
-        dirInfo = New System.IO.FileInfo(theFileName)
-        tempAttrib = dirInfo.Attributes
+        theFileInfo = New System.IO.FileInfo(theFileName)
+        tempAttrib = theFileInfo.Attributes
 
         attrArchive = ((tempAttrib And System.IO.FileAttributes.Archive) = System.IO.FileAttributes.Archive)
         attrReadOnly = ((tempAttrib And System.IO.FileAttributes.ReadOnly) = System.IO.FileAttributes.ReadOnly)
@@ -2546,13 +2546,13 @@ Module modFileAPI
     End Function
 
     Public Function File_GetLongFileName(ByVal theFileName As String) As String
-        Dim dirInfo As System.IO.FileInfo
+        Dim theFileInfo As System.IO.FileInfo
         Dim tempLongName As String
 
         If System.IO.File.Exists(theFileName) Then
-            dirInfo = New System.IO.FileInfo(theFileName)
-            tempLongName = dirInfo.FullName
-            dirInfo = Nothing
+            theFileInfo = New System.IO.FileInfo(theFileName)
+            tempLongName = theFileInfo.FullName
+            theFileInfo = Nothing
         Else
             tempLongName = ""
         End If
@@ -2596,17 +2596,17 @@ Module modFileAPI
     End Function
 
     Public Function File_SetAttributes(ByVal theFileName As String, ByVal attrArchive As Boolean, ByVal attrReadOnly As Boolean, ByVal attrSystem As Boolean, ByVal attrHidden As Boolean) As Boolean
-        Dim dirInfo As System.IO.FileInfo
+        Dim theFileInfo As System.IO.FileInfo
         Dim tempAttrib As System.IO.FileAttributes
 
-        dirInfo = New System.IO.FileInfo(theFileName)
-        tempAttrib = dirInfo.Attributes
+        theFileInfo = New System.IO.FileInfo(theFileName)
+        tempAttrib = theFileInfo.Attributes
 
         If attrArchive Then tempAttrib = tempAttrib Or System.IO.FileAttributes.Archive
         If attrReadOnly Then tempAttrib = tempAttrib Or System.IO.FileAttributes.ReadOnly
         If attrHidden Then tempAttrib = tempAttrib Or System.IO.FileAttributes.Hidden
         If attrSystem Then tempAttrib = tempAttrib Or System.IO.FileAttributes.System
-        dirInfo.Attributes = tempAttrib
+        theFileInfo.Attributes = tempAttrib
         File_SetAttributes = True
     End Function
 
@@ -2662,7 +2662,7 @@ Module modFileAPI
         Dim fPath As String
         Dim fNames() As String
         Dim fCount As Int32
-        Dim keepGoing As Boolean = True
+        Dim allDeleted As Boolean = True
         Dim delOK As Boolean
 
         rv = InStrRev(theFileName, "\")
@@ -2675,7 +2675,7 @@ Module modFileAPI
             Dim fName As String = Mid(theFileName, rv + 1)
             ReDim fNames(0)
             fCount = Dir_GetFileArray(fPath, fName, fNames)
-            keepGoing = True
+            allDeleted = True
             For rv = 0 To fCount - 1
                 delOK = FileAPI_DeleteFile(fPath & "\" & fNames(rv))
                 If delOK Then
@@ -2686,11 +2686,11 @@ Module modFileAPI
                 Else
                     ' A failure does not stop the loop. The remaining matches are still deleted,
                     ' and False is returned.
-                    keepGoing = False
+                    allDeleted = False
                 End If
             Next rv
 
-            File_Delete = keepGoing
+            File_Delete = allDeleted
         End If
 
     End Function
