@@ -73,7 +73,6 @@ Module modCmDlgDLL
                                                   ByRef ownerForm As System.Windows.Forms.Form, _
                                                   ByVal sDefaultPath As String) As String
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim fileSelected As String
@@ -118,7 +117,6 @@ Module modCmDlgDLL
         Dim i As Integer
         Dim lastIndex As Integer
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim selOK As Boolean
@@ -187,7 +185,6 @@ Module modCmDlgDLL
                                                     ByVal sDefaultPath As String) As String
         Dim i As Integer
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim lastIndex As Integer
@@ -253,7 +250,6 @@ Module modCmDlgDLL
         Dim i As Integer
         Dim lastIndex As Integer
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim selOK As Boolean
@@ -357,7 +353,6 @@ Module modCmDlgDLL
                                        ByVal sDefaultFileName As String, _
                                        ByVal showOverwritePrompt As Boolean) As String
         Dim cmnSave As System.Windows.Forms.SaveFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim fileSelected As String

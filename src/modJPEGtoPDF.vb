@@ -161,15 +161,11 @@ Module modJPEGtoPDF
         ' "C:\img" becomes "C:\img\", and "/home/img" "/home/img/".
         If Right(theFilePath, 1) <> IO.Path.DirectorySeparatorChar Then theFilePath = theFilePath & IO.Path.DirectorySeparatorChar
 
-        Dim imgPDFpageHeight As Double
         Dim imgHeight As Integer
         Dim imgWidth As Integer
         Dim imgDPI_X As Integer
         Dim imgDPI_Y As Integer
-        Dim imgBitsPerPixel As Integer
-        Dim imgColorComponents As Integer
         Dim imgDifXres As Boolean = False
-        Dim imgGray As Boolean
 
         Dim tmpFileExt As String
 
@@ -234,7 +230,6 @@ Module modJPEGtoPDF
         Dim imgCnt As Integer
         Dim imgFpath As String
         Dim imgFname As String
-        Dim tmpFext As String
         Dim imgFext As String
         Dim imgPpath As String
         Dim imgSrcPath As String
@@ -252,7 +247,6 @@ Module modJPEGtoPDF
         Dim imgDifXres As Boolean = False
         Dim imgGray As Boolean
         Dim imgRead As Boolean
-        Dim imgIndexPDF As Integer
         Dim imgRenderedWidth As Integer
         Dim imgRenderedHeight As Integer
 
@@ -262,24 +256,16 @@ Module modJPEGtoPDF
         Dim tmpDirPath As String
 
         Dim tmpSpacer0 As String
-        Dim tmpSpacer2 As String
-        Dim tmpSpacer4 As String
 
         Dim tmpPrintableWidth As Integer
         Dim tmpPrintableHeight As Integer
 
-        Dim resName As String
-
         Dim tClass As clsPDF
         Dim tStr As String
-        Dim tStr2 As String
-        Dim tStr3 As String
-        Dim tStr4 As String
         Dim fileCreated As Boolean
         Dim tmpPdfFileHandle As Integer
 
         Dim marginLeft As Double, marginRight As Double, marginTop As Double, marginBottom As Double
-        Dim initPage As Boolean
 
         Dim DoneMessage As MsgBoxResult
         Dim tmpFPos As Integer
@@ -288,11 +274,7 @@ Module modJPEGtoPDF
 
         Dim tmpImageCount As Integer
 
-        Dim Ipage As Integer
-
         Dim tmpDocWidth As Integer, tmpDocHeight As Integer
-        Dim tmpPageHandle As Integer
-        Dim drawFumble As Boolean
 
         ' An empty list is a success and leaves the output folder untouched.
         If frmMulti.ListView1.Items.Count = 0 Then Return True
@@ -588,11 +570,9 @@ Module modJPEGtoPDF
         Dim imgCnt As Integer
         Dim imgFpath As String
         Dim imgFname As String
-        Dim tmpFext As String
         Dim imgFext As String
         Dim imgPpath As String
         Dim imgSrcPath As String
-        Dim tmpPath As String
         Dim imgPDFpageHeight As Double
         Dim imgPDFpageWidth As Double
 
@@ -605,7 +585,6 @@ Module modJPEGtoPDF
         Dim imgDifXres As Boolean = False
         Dim imgGray As Boolean
         Dim imgRead As Boolean
-        Dim imgIndexPDF As Integer
         Dim imgRenderedWidth As Integer
         Dim imgRenderedHeight As Integer
 
@@ -615,23 +594,17 @@ Module modJPEGtoPDF
         Dim tmpDirPath As String
 
         Dim tmpSpacer0 As String
-        Dim tmpSpacer2 As String
-        Dim tmpSpacer4 As String
 
         Dim tmpPrintableWidth As Integer
         Dim tmpPrintableHeight As Integer
 
-        Dim resName As String
-
         Dim tClass As clsPDF
-        Dim tStr2 As String
         Dim fileCreated As Boolean
         Dim tmpPDFfilePath As String
         Dim tmpPdfFileHandle As Integer
         Dim tmpPDFfileName As String
 
         Dim marginLeft As Double, marginRight As Double, marginTop As Double, marginBottom As Double
-        Dim initPage As Boolean
 
         Dim DoneMessage As MsgBoxResult
         Dim tmpFPos As Integer
@@ -640,11 +613,7 @@ Module modJPEGtoPDF
 
         Dim tmpImageCount As Integer
 
-        Dim Ipage As Integer
-
         Dim tmpDocWidth As Integer, tmpDocHeight As Integer
-        Dim tmpPageHandle As Integer
-        Dim drawFumble As Boolean
 
         If frmMulti.ListView1.Items.Count = 0 Then Return True
 
@@ -919,7 +888,7 @@ Module modJPEGtoPDF
     Public Sub JPEGtoPDF_ShowMenu(ByVal selCount As Integer, ByVal itemCount As Integer)
         If itemCount = 0 Then Exit Sub
 
-        Dim i As Integer, j As Integer, cmID As Integer
+        Dim i As Integer, j As Integer
         Dim moveUpMenuID As Integer
         Dim moveDNmenuID As Integer
         Dim clearListMenuID As Integer
@@ -1048,12 +1017,10 @@ Module modJPEGtoPDF
     ''' </summary>
     Public Function JPEGtoPDF_GetValueFromDelimitedString(ByVal StringToScan As String, ByVal DelimiterString As String, ByVal ValueNumber As Integer, Optional ByVal IgnoreDelimiterWithinQuotes As Boolean = False) As String
         Dim I As Integer
-        Dim lLen As Integer
         Dim tmpDelimiterLength As Integer
         Dim tmpDelimiterPos As Integer
         Dim tmpDelimiterPosForEach As Boolean
 
-        Dim tmpNullString As String
         Dim tmpPrevDelimiterPos As Integer
         Dim CloseGap As Integer
         Dim tmpResult As String
@@ -1118,7 +1085,6 @@ Module modJPEGtoPDF
     ''' </summary>
     Public Function JPEGtoPDF_ConvertImage(ByVal inpImageFileName As String, ByVal outImageFileName As String, ByVal pageIndex As Integer) As Boolean
 
-        Dim CtrlID As Integer
         Dim jgpEncoder As System.Drawing.Imaging.ImageCodecInfo
         Dim jgpEncoders() As System.Drawing.Imaging.ImageCodecInfo
         Dim myEncoderParameters As System.Drawing.Imaging.EncoderParameters
@@ -1131,9 +1097,6 @@ Module modJPEGtoPDF
         Dim bytesInt As Integer
         Dim bytesArr As Byte()
 
-        Dim resx As Integer
-        Dim resy As Integer
-
         Dim img As System.Drawing.Image = Nothing
         ' The whole file is copied into memory first. GDI+ needs the source stream open for as
         ' long as the image is used, and this keeps the file itself closed to writers only while
@@ -1141,10 +1104,6 @@ Module modJPEGtoPDF
         Dim oPDFStream As New System.IO.MemoryStream(CInt(fs1.Length))
         Dim iPageCount As Integer
 
-        Dim tmpDoneMsg As MsgBoxResult
-        Dim c As Integer
-
-        Dim iPoint As System.Drawing.Point
         Dim nBmp As System.Drawing.Bitmap
         Dim grpImage As System.Drawing.Graphics
 
@@ -1211,7 +1170,6 @@ Module modJPEGtoPDF
         outImageType = ""
         Dim tmpValPos As Integer
         tmpValPos = 0
-        Dim JP2attempt As Integer
 
         tmpValPos = InStrRev(outImageFileName, ".")
         outImageType = UCase(Mid(outImageFileName, tmpValPos + 1))
@@ -1539,7 +1497,6 @@ Module modJPEGtoPDF
         End If
         K = K - 1
 
-        Dim outArrayCount As Integer
         Dim tmpModulus As Integer
 
         J = inpItemCount
@@ -1551,7 +1508,6 @@ Module modJPEGtoPDF
 
         ReDim outArray(J - 1)
 
-        Dim tmpTargetIndex As Integer
         Dim tmpResultIndex As Integer
         tmpResultIndex = 0
 
