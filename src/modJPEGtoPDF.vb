@@ -61,11 +61,9 @@ Module modJPEGtoPDF
         Dim imgWidth As Integer, imgHeight As Integer, imgDPI_X As Integer, imgDPI_Y As Integer
         Dim imgBitsPp As Integer
         Dim imgDifXres As Boolean = False
-        Dim imgGray As Boolean
         Dim imgRead As Boolean
 
         Dim addfile As Boolean = False
-        Dim i3 As Integer
         Dim wasCMDmode As Boolean
 
         For I = 0 To droppedFileCount - 1
@@ -92,8 +90,6 @@ Module modJPEGtoPDF
             If addfile = False Then
                 If FileAPI_FolderExists(tmpFile) Then
                     Dim strArray(0) As String
-                    Dim strArrayCnt As Integer
-                    strArrayCnt = 0
                     ' The flag is set so that unreadable files inside the folder raise no message
                     ' box; it is set back to what it was afterwards.
                     wasCMDmode = JPEGtoPDF_InCMDmode
@@ -153,7 +149,6 @@ Module modJPEGtoPDF
     ''' ignored silently, and unreadable files always show a message.
     ''' </summary>
     Public Sub JPEGtoPDF_AddFiles(ByVal theFilePath As String, ByRef theFileArray() As String, ByVal theFileCount As Integer)
-        Dim addfilemsg As String
         Dim addfile As Boolean
         Dim I As Integer, J As Integer, CHK As Integer
 
@@ -196,7 +191,6 @@ Module modJPEGtoPDF
                 End Select
 
                 If imgRead Then
-                    addfilemsg = ""
                     If imgDPI_X = 0 Then imgDPI_X = 72
                     If imgDPI_Y = 0 Then imgDPI_Y = 72
 
@@ -245,7 +239,6 @@ Module modJPEGtoPDF
         Dim imgBitsPerPixel As Integer
         Dim imgColorComponents As Integer
         Dim imgDifXres As Boolean = False
-        Dim imgGray As Boolean
         Dim imgRead As Boolean
         Dim imgRenderedWidth As Integer
         Dim imgRenderedHeight As Integer
@@ -254,8 +247,6 @@ Module modJPEGtoPDF
         Dim imgdrawY As Double
 
         Dim tmpDirPath As String
-
-        Dim tmpSpacer0 As String
 
         Dim tmpPrintableWidth As Integer
         Dim tmpPrintableHeight As Integer
@@ -324,10 +315,6 @@ Module modJPEGtoPDF
             marginLeft = JPEGtoPDF_mm2In(marginLeft)
             marginRight = JPEGtoPDF_mm2In(marginRight)
         End If
-
-        imgGray = False
-
-        tmpSpacer0 = ""
 
         tmpFPos = 0
         ' The form's window handle goes into the temporary file names, so different windows do not
@@ -583,7 +570,6 @@ Module modJPEGtoPDF
         Dim imgBitsPerPixel As Integer
         Dim imgColorComponents As Integer
         Dim imgDifXres As Boolean = False
-        Dim imgGray As Boolean
         Dim imgRead As Boolean
         Dim imgRenderedWidth As Integer
         Dim imgRenderedHeight As Integer
@@ -592,8 +578,6 @@ Module modJPEGtoPDF
         Dim imgdrawY As Double
 
         Dim tmpDirPath As String
-
-        Dim tmpSpacer0 As String
 
         Dim tmpPrintableWidth As Integer
         Dim tmpPrintableHeight As Integer
@@ -655,10 +639,6 @@ Module modJPEGtoPDF
             marginLeft = JPEGtoPDF_mm2In(marginLeft)
             marginRight = JPEGtoPDF_mm2In(marginRight)
         End If
-
-        imgGray = False
-
-        tmpSpacer0 = vbTab & vbTab & vbTab & vbTab & vbTab
 
         imgPpath = My.Application.Info.DirectoryPath
         If Right(imgPpath, 1) <> IO.Path.DirectorySeparatorChar Then imgPpath = imgPpath & IO.Path.DirectorySeparatorChar
@@ -900,8 +880,6 @@ Module modJPEGtoPDF
         Dim tmpPath As String
         Dim tmpIsSelected As Boolean
 
-        Dim tmpRslt As Boolean
-
         hMnu = modMenu.hMenu_Create(True)
 
         modMenu.hMenu_AddMenuItem(hMnu, "Move Selection Up", moveUpMenuID, 0)
@@ -921,7 +899,7 @@ Module modJPEGtoPDF
             modMenu.hMenu_ModifyMenuItem_ByID(hMnu, moveDNmenuID, True, True, False, False, False)
         End If
 
-        tmpRslt = modMenu.hPopUpMenu_Show(frmMulti.Handle.ToInt32, hMnu, hMnuSelID, "", -1, -1)
+        modMenu.hPopUpMenu_Show(frmMulti.Handle.ToInt32, hMnu, hMnuSelID, "", -1, -1)
 
         ' The menu is destroyed before the choice is acted on; the chosen ID has already been
         ' returned in hMnuSelID.
@@ -1085,11 +1063,6 @@ Module modJPEGtoPDF
     ''' </summary>
     Public Function JPEGtoPDF_ConvertImage(ByVal inpImageFileName As String, ByVal outImageFileName As String, ByVal pageIndex As Integer) As Boolean
 
-        Dim jgpEncoder As System.Drawing.Imaging.ImageCodecInfo
-        Dim jgpEncoders() As System.Drawing.Imaging.ImageCodecInfo
-        Dim myEncoderParameters As System.Drawing.Imaging.EncoderParameters
-        Dim Encoders As Integer
-
         ' This open is outside any Try, so a missing or locked file throws out of this function
         ' instead of returning False.
         Dim fs1 As System.IO.FileStream = New System.IO.FileStream(inpImageFileName, System.IO.FileMode.Open, System.IO.FileAccess.Read, IO.FileShare.Read)
@@ -1173,12 +1146,6 @@ Module modJPEGtoPDF
 
         tmpValPos = InStrRev(outImageFileName, ".")
         outImageType = UCase(Mid(outImageFileName, tmpValPos + 1))
-
-        jgpEncoders = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
-        jgpEncoder = Nothing
-
-        myEncoderParameters = New System.Drawing.Imaging.EncoderParameters()
-        Encoders = 0
 
         Try
             Select Case outImageType
