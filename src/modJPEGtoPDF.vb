@@ -284,8 +284,8 @@ Module modJPEGtoPDF
 
         ' Val reads the leading number with "." as the decimal separator whatever the culture, so
         ' "8.5in" gives 8.5 and "abc" gives 0.
-        imgPDFpageWidth = Val((frmMulti.Text2.Text))
-        imgPDFpageHeight = Val((frmMulti.Text4.Text))
+        imgPDFpageWidth = Val(frmMulti.Text2.Text)
+        imgPDFpageHeight = Val(frmMulti.Text4.Text)
 
         ' Margins are held in points from here on, e.g. 0.5 becomes 36.
         marginTop = Val(frmMulti.Text5.Text) * 72
@@ -613,8 +613,8 @@ Module modJPEGtoPDF
         tmpDirPath = frmMulti.Text1.Text
         If Right(tmpDirPath, 1) <> "\" Then tmpDirPath = tmpDirPath & "\"
 
-        imgPDFpageWidth = Val((frmMulti.Text2.Text))
-        imgPDFpageHeight = Val((frmMulti.Text4.Text))
+        imgPDFpageWidth = Val(frmMulti.Text2.Text)
+        imgPDFpageHeight = Val(frmMulti.Text4.Text)
 
         marginTop = Val(frmMulti.Text5.Text) * 72
         marginBottom = Val(frmMulti.Text6.Text) * 72
