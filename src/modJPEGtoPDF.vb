@@ -63,7 +63,7 @@ Module modJPEGtoPDF
         Dim imgDifXres As Boolean = False
         Dim imgRead As Boolean
 
-        Dim addfile As Boolean = False
+        Dim alreadyListed As Boolean = False
         Dim wasCMDmode As Boolean
 
         For I = 0 To droppedFileCount - 1
@@ -75,19 +75,19 @@ Module modJPEGtoPDF
             tmpPath = Left(tmpFile, J)
             tmpFName = Mid(tmpFile, J + 1)
 
-            addfile = False
+            alreadyListed = False
             ' An entry counts as a duplicate only when both the Tag folder and the Text name are
             ' equal.
             For CHK = 0 To frmMulti.ListView1.Items.Count - 1
                 If frmMulti.ListView1.Items.Item(CHK).Tag.ToString = tmpPath Then
                     If frmMulti.ListView1.Items.Item(CHK).Text = tmpFName Then
-                        addfile = True
+                        alreadyListed = True
                         Exit For
                     End If
                 End If
             Next
 
-            If addfile = False Then
+            If alreadyListed = False Then
                 If FileAPI_FolderExists(tmpFile) Then
                     Dim strArray(0) As String
                     ' The flag is set so that unreadable files inside the folder raise no message
@@ -149,7 +149,7 @@ Module modJPEGtoPDF
     ''' ignored silently, and unreadable files always show a message.
     ''' </summary>
     Public Sub JPEGtoPDF_AddFiles(ByVal theFilePath As String, ByRef theFileArray() As String, ByVal theFileCount As Integer)
-        Dim addfile As Boolean
+        Dim alreadyListed As Boolean
         Dim I As Integer, J As Integer, CHK As Integer
 
         ' The trailing separator keeps Tags comparable with those written by AddDroppedFiles:
@@ -167,7 +167,7 @@ Module modJPEGtoPDF
         Dim imgRead As Boolean
         Dim itmX As ListViewItem
 
-        addfile = False
+        alreadyListed = False
         For I = 0 To theFileCount - 1
 
             J = InStrRev(theFileArray(I), ".")
@@ -194,16 +194,16 @@ Module modJPEGtoPDF
                     If imgDPI_X = 0 Then imgDPI_X = 72
                     If imgDPI_Y = 0 Then imgDPI_Y = 72
 
-                    addfile = False
+                    alreadyListed = False
                     For CHK = 0 To frmMulti.ListView1.Items.Count - 1
                         If frmMulti.ListView1.Items.Item(CHK).Tag.ToString = theFilePath Then
                             If frmMulti.ListView1.Items.Item(CHK).Text = theFileArray(I) Then
-                                addfile = True
+                                alreadyListed = True
                                 Exit For
                             End If
                         End If
                     Next
-                    If addfile = False Then
+                    If alreadyListed = False Then
                         itmX = frmMulti.ListView1.Items.Add(theFileArray(I))
                         itmX.Tag = theFilePath
                     End If
@@ -221,8 +221,8 @@ Module modJPEGtoPDF
     ''' </summary>
     Public Function JPEGtoPDF_Convert_SinglePDF() As Boolean
         Dim imgIndex As Integer
-        Dim imgCnt As Integer
-        Dim imgFpath As String
+        Dim imgDotPos As Integer
+        Dim imgBaseName As String
         Dim imgFname As String
         Dim imgFext As String
         Dim imgPpath As String
@@ -259,9 +259,9 @@ Module modJPEGtoPDF
         Dim marginLeft As Double, marginRight As Double, marginTop As Double, marginBottom As Double
 
         Dim DoneMessage As MsgBoxResult
-        Dim tmpFPos As Integer
+        Dim tmpFormHandle As Integer
 
-        Dim ffOnTop As Integer
+        Dim imgPageIndex As Integer
 
         Dim tmpImageCount As Integer
 
@@ -316,10 +316,10 @@ Module modJPEGtoPDF
             marginRight = JPEGtoPDF_mm2In(marginRight)
         End If
 
-        tmpFPos = 0
+        tmpFormHandle = 0
         ' The form's window handle goes into the temporary file names, so different windows do not
         ' write to the same temporary file.
-        tmpFPos = frmMulti.Handle.ToInt32
+        tmpFormHandle = frmMulti.Handle.ToInt32
 
         ' Temporary JPEGs are written next to the executable, so that folder must be writable.
         imgPpath = My.Application.Info.DirectoryPath
@@ -364,15 +364,15 @@ Module modJPEGtoPDF
             imgSrcPath = frmMulti.ListView1.Items.Item(imgIndex).Tag.ToString
             If Right(imgSrcPath, 1) <> "\" Then imgSrcPath = imgSrcPath & "\"
 
-            ' The extension is taken from the last dot and imgFpath from the first dot: "a.b.tif"
+            ' The extension is taken from the last dot and imgBaseName from the first dot: "a.b.tif"
             ' gives ".TIF" and "a". Items added by the adders in this module always contain a dot.
-            imgCnt = InStrRev(imgFname, ".")
+            imgDotPos = InStrRev(imgFname, ".")
 
-            imgFext = UCase(Mid(imgFname, imgCnt))
+            imgFext = UCase(Mid(imgFname, imgDotPos))
 
-            imgFpath = imgFname
-            imgCnt = InStr(imgFpath, ".")
-            If imgCnt > 0 Then imgFpath = Left(imgFpath, imgCnt - 1)
+            imgBaseName = imgFname
+            imgDotPos = InStr(imgBaseName, ".")
+            If imgDotPos > 0 Then imgBaseName = Left(imgBaseName, imgDotPos - 1)
 
             ' The count is 1 for JPEG, JPEG 2000 and GIF, and 0 when the file cannot be opened or
             ' decoded. A count of 0 falls through to the error prompt.
@@ -382,14 +382,14 @@ Module modJPEGtoPDF
                 ' Each page gets its own PDF page and resource name "I<item>_<page>", e.g. item 3
                 ' page 1 is "I3_1". The same name must reach both AddRes and
                 ' AddPageObject_ImageRef, and it stays unique within the one file.
-                For ffOnTop = 0 To tmpImageCount - 1
+                For imgPageIndex = 0 To tmpImageCount - 1
 
                     Select Case imgFext
                         Case ".JPG", ".JPEG", ".JPE"
 
                             imgRead = JPGread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(ffOnTop), tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 ' This Exit For leaves only the page loop. The DoneMessage check
@@ -401,7 +401,7 @@ Module modJPEGtoPDF
 
                             imgRead = JP2read_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, 1)
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(ffOnTop), tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
@@ -410,27 +410,27 @@ Module modJPEGtoPDF
                         Case ".J2K"
                             imgRead = J2Kread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, 1)
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(ffOnTop), tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
                             End If
 
-                        ' GDI+ formats: page ffOnTop is re-encoded to a temporary JPEG in the
+                        ' GDI+ formats: page imgPageIndex is re-encoded to a temporary JPEG in the
                         ' application folder and embedded from there. Any stale file of that name
                         ' is deleted first. Example name: "2_0_Temp<handle>.JPG".
                         Case Else 'Case ".BMP", ".PNG", ".GIF", ".TIF", ".TIFF", ".WMF", ".EMF"
-                            tmpPath = imgPpath & CStr(imgIndex) & "_" & CStr(ffOnTop) & "_Temp" & CStr(tmpFPos) & ".JPG"
+                            tmpPath = imgPpath & CStr(imgIndex) & "_" & CStr(imgPageIndex) & "_Temp" & CStr(tmpFormHandle) & ".JPG"
                             FileAPI_DeleteFile(tmpPath)
 
-                            imgRead = JPEGtoPDF_ConvertImage(imgSrcPath & imgFname, tmpPath, ffOnTop)
+                            imgRead = JPEGtoPDF_ConvertImage(imgSrcPath & imgFname, tmpPath, imgPageIndex)
                             If imgRead = False Then
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
                             Else
                                 imgRead = JPGread_GetImageInfo(tmpPath, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
                                 If imgRead Then
-                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, tmpPath, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(ffOnTop), tmpPdfFileHandle)
+                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, tmpPath, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                                 Else
                                     DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                     If DoneMessage <> vbYes Then Exit For
@@ -522,7 +522,7 @@ Module modJPEGtoPDF
                             imgdrawY = tmpDocHeight - imgdrawY
                         End If
 
-                        imgRead = tClass.PDFwrite_AddPageObject_ImageRef(tStr, imgdrawX, imgdrawY, imgRenderedWidth, imgRenderedHeight, 0, "I" & CStr(imgIndex) & "_" & CStr(ffOnTop), imgColorComponents, tmpPdfFileHandle)
+                        imgRead = tClass.PDFwrite_AddPageObject_ImageRef(tStr, imgdrawX, imgdrawY, imgRenderedWidth, imgRenderedHeight, 0, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), imgColorComponents, tmpPdfFileHandle)
 
                         imgRead = tClass.PDFwrite_EndPage(tStr, tmpPdfFileHandle)
                     End If
@@ -554,8 +554,8 @@ Module modJPEGtoPDF
     ''' </summary>
     Public Function JPEGtoPDF_Convert_MultiPDF() As Boolean
         Dim imgIndex As Integer
-        Dim imgCnt As Integer
-        Dim imgFpath As String
+        Dim imgDotPos As Integer
+        Dim imgBaseName As String
         Dim imgFname As String
         Dim imgFext As String
         Dim imgPpath As String
@@ -591,9 +591,9 @@ Module modJPEGtoPDF
         Dim marginLeft As Double, marginRight As Double, marginTop As Double, marginBottom As Double
 
         Dim DoneMessage As MsgBoxResult
-        Dim tmpFPos As Integer
+        Dim tmpFormHandle As Integer
 
-        Dim ffOnTop As Integer
+        Dim imgPageIndex As Integer
 
         Dim tmpImageCount As Integer
 
@@ -653,19 +653,19 @@ Module modJPEGtoPDF
             imgSrcPath = frmMulti.ListView1.Items.Item(imgIndex).Tag.ToString
             If Right(imgSrcPath, 1) <> "\" Then imgSrcPath = imgSrcPath & "\"
 
-            imgCnt = InStrRev(imgFname, ".")
+            imgDotPos = InStrRev(imgFname, ".")
 
-            imgFext = UCase(Mid(imgFname, imgCnt))
+            imgFext = UCase(Mid(imgFname, imgDotPos))
 
-            imgFpath = imgFname
-            imgCnt = InStr(imgFpath, ".")
-            If imgCnt > 0 Then imgFpath = Left(imgFpath, imgCnt - 1)
-            tmpPDFfileName = imgFpath
+            imgBaseName = imgFname
+            imgDotPos = InStr(imgBaseName, ".")
+            If imgDotPos > 0 Then imgBaseName = Left(imgBaseName, imgDotPos - 1)
+            tmpPDFfileName = imgBaseName
 
             tmpImageCount = JPEGtoPDF_GetImageNumPages(imgSrcPath & imgFname)
 
             If tmpImageCount > 0 Then
-                For ffOnTop = 0 To tmpImageCount - 1
+                For imgPageIndex = 0 To tmpImageCount - 1
 
                     'CREATE PDF FILE
                     If tmpImageCount > 1 Then
@@ -674,7 +674,7 @@ Module modJPEGtoPDF
                         ' "photo_JPG.PDF". The base name stops at the first dot, so "a.b.jpg" and
                         ' "a.c.jpg" map to the same output. Existing files are replaced without a
                         ' prompt.
-                        tmpPDFfilePath = tmpDirPath & tmpPDFfileName & "_" & CStr(ffOnTop + 1) & "of" & CStr(tmpImageCount) & "_" & Mid(imgFext, 2) & ".PDF"
+                        tmpPDFfilePath = tmpDirPath & tmpPDFfileName & "_" & CStr(imgPageIndex + 1) & "of" & CStr(tmpImageCount) & "_" & Mid(imgFext, 2) & ".PDF"
                     Else
                         tmpPDFfilePath = tmpDirPath & tmpPDFfileName & "_" & Mid(imgFext, 2) & ".PDF"
                     End If
@@ -725,11 +725,11 @@ Module modJPEGtoPDF
                             End If
 
                         Case Else 'Case ".BMP", ".PNG", ".GIF", ".TIF", ".TIFF", ".WMF", ".EMF"
-                            ' tmpFPos is never assigned in this function and stays 0, so every
+                            ' tmpFormHandle is never assigned in this function and stays 0, so every
                             ' page uses "<app folder>0_Temp.JPG".
-                            FileAPI_DeleteFile(imgPpath & CStr(tmpFPos) & "_Temp.JPG")
+                            FileAPI_DeleteFile(imgPpath & CStr(tmpFormHandle) & "_Temp.JPG")
 
-                            imgRead = JPEGtoPDF_ConvertImage(imgSrcPath & imgFname, imgPpath & CStr(tmpFPos) & "_Temp.JPG", ffOnTop)
+                            imgRead = JPEGtoPDF_ConvertImage(imgSrcPath & imgFname, imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgPageIndex)
 
                             If imgRead = False Then
                                 ' On "No", the partly written PDF is finished here and, after the
@@ -738,19 +738,19 @@ Module modJPEGtoPDF
                                 If DoneMessage <> vbYes Then
                                     imgRead = tClass.PDFwrite_EndPage(tmpPDFfilePath, tmpPdfFileHandle)
                                     imgRead = tClass.PDFwrite_CloseFile(tmpPDFfilePath, tmpPdfFileHandle)
-                                    FileAPI_DeleteFile(imgPpath & CStr(tmpFPos) & "_Temp.JPG")
+                                    FileAPI_DeleteFile(imgPpath & CStr(tmpFormHandle) & "_Temp.JPG")
                                     FileAPI_DeleteFile(tmpPDFfilePath)
                                     Exit For
                                 End If
                             Else
-                                imgRead = JPGread_GetImageInfo(imgPpath & CStr(tmpFPos) & "_Temp.JPG", imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
+                                imgRead = JPGread_GetImageInfo(imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
                                 If imgRead Then
-                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tmpPDFfilePath, imgPpath & CStr(tmpFPos) & "_Temp.JPG", imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I1", tmpPdfFileHandle)
+                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tmpPDFfilePath, imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I1", tmpPdfFileHandle)
                                 Else
                                     DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                     If DoneMessage <> vbYes Then Exit For
                                 End If
-                                FileAPI_DeleteFile(imgPpath & CStr(tmpFPos) & "_Temp.JPG")
+                                FileAPI_DeleteFile(imgPpath & CStr(tmpFormHandle) & "_Temp.JPG")
                             End If
 
                     End Select
@@ -997,10 +997,10 @@ Module modJPEGtoPDF
         Dim I As Integer
         Dim tmpDelimiterLength As Integer
         Dim tmpDelimiterPos As Integer
-        Dim tmpDelimiterPosForEach As Boolean
+        Dim tmpDelimiterCounts As Boolean
 
         Dim tmpPrevDelimiterPos As Integer
-        Dim CloseGap As Integer
+        Dim tmpFieldCount As Integer
         Dim tmpResult As String
 
         Dim tmpScanChar As String
@@ -1009,7 +1009,7 @@ Module modJPEGtoPDF
 
         tmpResult = ""
 
-        CloseGap = 0
+        tmpFieldCount = 0
         tmpPrevDelimiterPos = 0
 
         tmpDelimiterLength = Len(DelimiterString)
@@ -1023,10 +1023,10 @@ Module modJPEGtoPDF
             tmpDelimiterPos = InStr(tmpDelimiterPos + 1, StringToScan, DelimiterString, CompareMethod.Binary)
             If tmpDelimiterPos < 1 Then Exit Do
 
-            tmpDelimiterPosForEach = True
+            tmpDelimiterCounts = True
 
             If IgnoreDelimiterWithinQuotes = False Then
-                CloseGap = CloseGap + 1
+                tmpFieldCount = tmpFieldCount + 1
             Else
                 tmpQuoteCount = 0
                 For I = 1 To tmpDelimiterPos
@@ -1036,18 +1036,18 @@ Module modJPEGtoPDF
                     End If
                 Next
                 If (tmpQuoteCount Mod 2) = 0 Then
-                    CloseGap = CloseGap + 1
+                    tmpFieldCount = tmpFieldCount + 1
                 Else
-                    tmpDelimiterPosForEach = False
+                    tmpDelimiterCounts = False
                 End If
             End If
 
-            If CloseGap = ValueNumber Then
+            If tmpFieldCount = ValueNumber Then
                 tmpResult = Mid(StringToScan, tmpPrevDelimiterPos + 1, tmpDelimiterPos - (tmpPrevDelimiterPos + 1))
                 Exit Do
             End If
 
-            If tmpDelimiterPosForEach = True Then
+            If tmpDelimiterCounts = True Then
                 ' The previous position moves past the whole delimiter, so with "::" field 2 of
                 ' "a::b" is "b". A delimiter skipped inside quotes does not move it.
                 tmpPrevDelimiterPos = tmpDelimiterPos + (tmpDelimiterLength - 1)
@@ -1074,7 +1074,7 @@ Module modJPEGtoPDF
         ' The whole file is copied into memory first. GDI+ needs the source stream open for as
         ' long as the image is used, and this keeps the file itself closed to writers only while
         ' it is being read.
-        Dim oPDFStream As New System.IO.MemoryStream(CInt(fs1.Length))
+        Dim imgStream As New System.IO.MemoryStream(CInt(fs1.Length))
         Dim iPageCount As Integer
 
         Dim nBmp As System.Drawing.Bitmap
@@ -1093,24 +1093,24 @@ Module modJPEGtoPDF
             If bytesInt = 0 Then
                 Exit Do
             End If
-            oPDFStream.Write(bytesArr, 0, bytesInt)
+            imgStream.Write(bytesArr, 0, bytesInt)
         Loop
 
-        oPDFStream.Position = 0
+        imgStream.Position = 0
 
 
         Try
-            img = System.Drawing.Image.FromStream(oPDFStream)
+            img = System.Drawing.Image.FromStream(imgStream)
         Catch ex As Exception
             ReadOk = False
         End Try
 
         If ReadOk = False Then
             fs1.Close()
-            oPDFStream.Close()
+            imgStream.Close()
 
             fs1.Dispose()
-            oPDFStream.Dispose()
+            imgStream.Dispose()
             Return False
         End If
 
@@ -1126,10 +1126,10 @@ Module modJPEGtoPDF
             img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageIndex)
         Else
             fs1.Close()
-            oPDFStream.Close()
+            imgStream.Close()
 
             fs1.Dispose()
-            oPDFStream.Dispose()
+            imgStream.Dispose()
             Return False
         End If
 
@@ -1181,9 +1181,9 @@ Module modJPEGtoPDF
         grpImage.Dispose()
         img.Dispose()
         fs1.Close()
-        oPDFStream.Close()
+        imgStream.Close()
         fs1.Dispose()
-        oPDFStream.Dispose()
+        imgStream.Dispose()
 
         Return ReadOk
 
@@ -1199,7 +1199,7 @@ Module modJPEGtoPDF
         Dim fs1 As IO.FileStream
         Dim bytesInt As Integer
         Dim bytesArr As Byte()
-        Dim oPDFStream As IO.MemoryStream
+        Dim imgStream As IO.MemoryStream
         Dim ReadGood As Boolean
         Dim img As Image
         Dim iPageCount As Integer
@@ -1220,7 +1220,7 @@ Module modJPEGtoPDF
 
         If fs1 Is Nothing Then Return 0
 
-        oPDFStream = New System.IO.MemoryStream(CInt(fs1.Length))
+        imgStream = New System.IO.MemoryStream(CInt(fs1.Length))
 
         bytesInt = 32000
         ReDim bytesArr(bytesInt - 1)
@@ -1232,25 +1232,25 @@ Module modJPEGtoPDF
             If bytesInt = 0 Then
                 Exit Do
             End If
-            oPDFStream.Write(bytesArr, 0, bytesInt)
+            imgStream.Write(bytesArr, 0, bytesInt)
         Loop
 
-        oPDFStream.Position = 0
+        imgStream.Position = 0
 
         img = Nothing
 
         Try
-            img = System.Drawing.Image.FromStream(oPDFStream)
+            img = System.Drawing.Image.FromStream(imgStream)
         Catch ex As Exception
             ReadGood = False
         End Try
 
         If ReadGood = False Then
             fs1.Close()
-            oPDFStream.Close()
+            imgStream.Close()
 
             fs1.Dispose()
-            oPDFStream.Dispose()
+            imgStream.Dispose()
             Return 0
         End If
 
@@ -1258,9 +1258,9 @@ Module modJPEGtoPDF
 
         img.Dispose()
         fs1.Close()
-        oPDFStream.Close()
+        imgStream.Close()
         fs1.Dispose()
-        oPDFStream.Dispose()
+        imgStream.Dispose()
         Return iPageCount
 
     End Function
