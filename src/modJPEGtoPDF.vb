@@ -60,7 +60,7 @@ Module modJPEGtoPDF
 
         Dim imgWidth As Integer, imgHeight As Integer, imgDPI_X As Integer, imgDPI_Y As Integer
         Dim imgBitsPp As Integer
-        Dim imgDifXres As Boolean = False
+        Dim imgHasICCprofile As Boolean = False
         Dim imgRead As Boolean
 
         Dim alreadyListed As Boolean = False
@@ -110,7 +110,7 @@ Module modJPEGtoPDF
 
                         Select Case tmpExt
                             Case ".JPG", ".JPEG", ".JPE"
-                                imgRead = JPGread_GetImageInfo(tmpFile, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPp, 0, imgDifXres, 1)
+                                imgRead = JPGread_GetImageInfo(tmpFile, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPp, 0, imgHasICCprofile, 1)
 
                             Case ".JP2", ".JPF"
                                 imgRead = JP2read_GetImageInfo(tmpFile, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPp, 0, 1)
@@ -160,7 +160,7 @@ Module modJPEGtoPDF
         Dim imgWidth As Integer
         Dim imgDPI_X As Integer
         Dim imgDPI_Y As Integer
-        Dim imgDifXres As Boolean = False
+        Dim imgHasICCprofile As Boolean = False
 
         Dim tmpFileExt As String
 
@@ -177,7 +177,7 @@ Module modJPEGtoPDF
 
                 Select Case tmpFileExt
                     Case ".JPG", ".JPEG", ".JPE"
-                        imgRead = JPGread_GetImageInfo(theFilePath & theFileArray(I), imgWidth, imgHeight, imgDPI_X, imgDPI_Y, 0, 0, imgDifXres, 1)
+                        imgRead = JPGread_GetImageInfo(theFilePath & theFileArray(I), imgWidth, imgHeight, imgDPI_X, imgDPI_Y, 0, 0, imgHasICCprofile, 1)
 
                     Case ".JP2", ".JPF"
                         imgRead = JP2read_GetImageInfo(theFilePath & theFileArray(I), imgWidth, imgHeight, imgDPI_X, imgDPI_Y, 0, 0, 1)
@@ -236,9 +236,9 @@ Module modJPEGtoPDF
         Dim imgWidth As Integer
         Dim imgDPI_X As Integer
         Dim imgDPI_Y As Integer
+        Dim imgBitsPerComponent As Integer
         Dim imgBitsPerPixel As Integer
-        Dim imgColorComponents As Integer
-        Dim imgDifXres As Boolean = False
+        Dim imgHasICCprofile As Boolean = False
         Dim imgRead As Boolean
         Dim imgRenderedWidth As Integer
         Dim imgRenderedHeight As Integer
@@ -387,9 +387,9 @@ Module modJPEGtoPDF
                     Select Case imgFext
                         Case ".JPG", ".JPEG", ".JPE"
 
-                            imgRead = JPGread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
+                            imgRead = JPGread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, imgHasICCprofile, 1)
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 ' This Exit For leaves only the page loop. The DoneMessage check
@@ -399,18 +399,18 @@ Module modJPEGtoPDF
 
                         Case ".JP2", ".JPF"
 
-                            imgRead = JP2read_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, 1)
+                            imgRead = JP2read_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, 1)
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
                             End If
 
                         Case ".J2K"
-                            imgRead = J2Kread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, 1)
+                            imgRead = J2Kread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, 1)
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tStr, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
@@ -428,9 +428,9 @@ Module modJPEGtoPDF
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
                             Else
-                                imgRead = JPGread_GetImageInfo(tmpPath, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
+                                imgRead = JPGread_GetImageInfo(tmpPath, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, imgHasICCprofile, 1)
                                 If imgRead Then
-                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, tmpPath, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
+                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tStr, tmpPath, imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), tmpPdfFileHandle)
                                 Else
                                     DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                     If DoneMessage <> vbYes Then Exit For
@@ -522,7 +522,7 @@ Module modJPEGtoPDF
                             imgdrawY = tmpDocHeight - imgdrawY
                         End If
 
-                        imgRead = tClass.PDFwrite_AddPageObject_ImageRef(tStr, imgdrawX, imgdrawY, imgRenderedWidth, imgRenderedHeight, 0, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), imgColorComponents, tmpPdfFileHandle)
+                        imgRead = tClass.PDFwrite_AddPageObject_ImageRef(tStr, imgdrawX, imgdrawY, imgRenderedWidth, imgRenderedHeight, 0, "I" & CStr(imgIndex) & "_" & CStr(imgPageIndex), imgBitsPerPixel, tmpPdfFileHandle)
 
                         imgRead = tClass.PDFwrite_EndPage(tStr, tmpPdfFileHandle)
                     End If
@@ -567,9 +567,9 @@ Module modJPEGtoPDF
         Dim imgWidth As Integer
         Dim imgDPI_X As Integer
         Dim imgDPI_Y As Integer
+        Dim imgBitsPerComponent As Integer
         Dim imgBitsPerPixel As Integer
-        Dim imgColorComponents As Integer
-        Dim imgDifXres As Boolean = False
+        Dim imgHasICCprofile As Boolean = False
         Dim imgRead As Boolean
         Dim imgRenderedWidth As Integer
         Dim imgRenderedHeight As Integer
@@ -694,11 +694,11 @@ Module modJPEGtoPDF
                     Select Case imgFext
                         Case ".JPG", ".JPEG", ".JPE"
 
-                            imgRead = JPGread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
+                            imgRead = JPGread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, imgHasICCprofile, 1)
                             If imgRead Then
                                 ' Each file holds one image, so the fixed resource name "I1" is
                                 ' enough.
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg(tmpPDFfilePath, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I1", tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg(tmpPDFfilePath, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I1", tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
@@ -706,19 +706,19 @@ Module modJPEGtoPDF
 
                         Case ".JP2", ".JPF"
 
-                            imgRead = JP2read_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, 1)
+                            imgRead = JP2read_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, 1)
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tmpPDFfilePath, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I1", tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tmpPDFfilePath, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I1", tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
                             End If
 
                         Case ".J2K"
-                            imgRead = J2Kread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, 1)
+                            imgRead = J2Kread_GetImageInfo(imgSrcPath & imgFname, imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, 1)
 
                             If imgRead Then
-                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tmpPDFfilePath, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I1", tmpPdfFileHandle)
+                                imgRead = tClass.PDFwrite_AddRes_Jpeg2000(tmpPDFfilePath, imgSrcPath & imgFname, imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I1", tmpPdfFileHandle)
                             Else
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then Exit For
@@ -743,9 +743,9 @@ Module modJPEGtoPDF
                                     Exit For
                                 End If
                             Else
-                                imgRead = JPGread_GetImageInfo(imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgColorComponents, imgBitsPerPixel, imgDifXres, 1)
+                                imgRead = JPGread_GetImageInfo(imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgWidth, imgHeight, imgDPI_X, imgDPI_Y, imgBitsPerPixel, imgBitsPerComponent, imgHasICCprofile, 1)
                                 If imgRead Then
-                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tmpPDFfilePath, imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgWidth, imgHeight, imgBitsPerPixel, imgColorComponents, "I1", tmpPdfFileHandle)
+                                    imgRead = tClass.PDFwrite_AddRes_Jpeg(tmpPDFfilePath, imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgWidth, imgHeight, imgBitsPerComponent, imgBitsPerPixel, "I1", tmpPdfFileHandle)
                                 Else
                                     DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                     If DoneMessage <> vbYes Then Exit For
@@ -833,7 +833,7 @@ Module modJPEGtoPDF
                         imgdrawY = tmpDocHeight - imgdrawY
                     End If
 
-                    imgRead = tClass.PDFwrite_AddPageObject_ImageRef(tmpPDFfilePath, imgdrawX, imgdrawY, imgRenderedWidth, imgRenderedHeight, 0, "I1", imgColorComponents, tmpPdfFileHandle)
+                    imgRead = tClass.PDFwrite_AddPageObject_ImageRef(tmpPDFfilePath, imgdrawX, imgdrawY, imgRenderedWidth, imgRenderedHeight, 0, "I1", imgBitsPerPixel, tmpPdfFileHandle)
 
                     imgRead = tClass.PDFwrite_EndPage(tmpPDFfilePath, tmpPdfFileHandle)
 
