@@ -4,7 +4,7 @@ Module modCmDlgDLL
     'presents a Color dialog to the user, returns the selected color (or -1 for canceled)
     Public Function CmDlgDLL_ShowColor(ByRef ownerForm As System.Windows.Forms.Form, _
                                         Optional ByVal Just256 As Boolean = False, _
-                                        Optional ByVal defaultColorSection As Integer = -1) As Integer
+                                        Optional ByVal defaultColor As Integer = -1) As Integer
         Dim cmnColor As System.Windows.Forms.ColorDialog
         Dim formResult As System.Windows.Forms.DialogResult
         Dim tmpForeColor As Integer
@@ -13,7 +13,7 @@ Module modCmDlgDLL
         cmnColor.SolidColorOnly = Just256
         ' FromArgb of the default -1 sets all 32 bits, so the dialog opens on opaque white (A, R,
         ' G and B all 255).
-        cmnColor.Color = System.Drawing.Color.FromArgb(defaultColorSection)
+        cmnColor.Color = System.Drawing.Color.FromArgb(defaultColor)
         formResult = cmnColor.ShowDialog(ownerForm)
 
         ' Any result other than Cancel counts as a choice, so the colour is read back as a signed
