@@ -4,7 +4,7 @@ Module modCmDlgDLL
     'presents a Color dialog to the user, returns the selected color (or -1 for canceled)
     Public Function CmDlgDLL_ShowColor(ByRef ownerForm As System.Windows.Forms.Form, _
                                         Optional ByVal Just256 As Boolean = False, _
-                                        Optional ByVal defaultColorSection As Integer = -1) As Integer
+                                        Optional ByVal defaultColor As Integer = -1) As Integer
         Dim cmnColor As System.Windows.Forms.ColorDialog
         Dim formResult As System.Windows.Forms.DialogResult
         Dim tmpForeColor As Integer
@@ -13,7 +13,7 @@ Module modCmDlgDLL
         cmnColor.SolidColorOnly = Just256
         ' FromArgb of the default -1 sets all 32 bits, so the dialog opens on opaque white (A, R,
         ' G and B all 255).
-        cmnColor.Color = System.Drawing.Color.FromArgb(defaultColorSection)
+        cmnColor.Color = System.Drawing.Color.FromArgb(defaultColor)
         formResult = cmnColor.ShowDialog(ownerForm)
 
         ' Any result other than Cancel counts as a choice, so the colour is read back as a signed
@@ -73,7 +73,6 @@ Module modCmDlgDLL
                                                   ByRef ownerForm As System.Windows.Forms.Form, _
                                                   ByVal sDefaultPath As String) As String
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim fileSelected As String
@@ -118,7 +117,6 @@ Module modCmDlgDLL
         Dim i As Integer
         Dim lastIndex As Integer
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim selOK As Boolean
@@ -187,7 +185,6 @@ Module modCmDlgDLL
                                                     ByVal sDefaultPath As String) As String
         Dim i As Integer
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim lastIndex As Integer
@@ -253,7 +250,6 @@ Module modCmDlgDLL
         Dim i As Integer
         Dim lastIndex As Integer
         Dim cmnOpen As System.Windows.Forms.OpenFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim selOK As Boolean
@@ -357,7 +353,6 @@ Module modCmDlgDLL
                                        ByVal sDefaultFileName As String, _
                                        ByVal showOverwritePrompt As Boolean) As String
         Dim cmnSave As System.Windows.Forms.SaveFileDialog
-        Dim sFileFull As String
         Dim formResult As System.Windows.Forms.DialogResult
         Dim sPattern As String
         Dim fileSelected As String
