@@ -746,9 +746,6 @@ Partial Friend Class clsPDF
         Dim withinPage As Boolean
 
         Dim cResCount As Integer
-        Dim cObjResCount As Integer
-        Dim cObjResReqCount As Integer
-        Dim cGroupResCount As Integer
         Dim cResIdentifiers() As String
         Dim cResTypes() As String
         Dim cIDMap As pdfResourceIDMap

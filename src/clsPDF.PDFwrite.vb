@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports VB = Microsoft.VisualBasic
-Imports Microsoft.VisualBasic.Compatibility
 Partial Friend Class clsPDF
 
 #Region "Write PDF objects, primarily raster image XObjects and PDF structure objects and resources"

@@ -51,8 +51,6 @@ Partial Friend Class clsPDF
 
         Dim strGrpContent As String
         Dim intGrpContentLen As Integer
-        Dim intObjID As Integer
-        Dim intObjGen As Integer
         Dim intResObjID As Integer
         Dim intResObjGen As Integer
         Dim pdfResReqName As String
@@ -93,12 +91,8 @@ Partial Friend Class clsPDF
         arrResTypes(0) = "/ExtGState"
         intArrayCount = 1
         Dim ri As Integer
-        Dim rx As Integer
         Dim rxmap As pdfResourceIDMap
-        Dim blnFound As Boolean
-        Dim ria As Integer
         Dim ric As Integer
-        Dim ric_max As Integer
 
 
         '' Setup variables for the group content stream
@@ -600,10 +594,8 @@ Partial Friend Class clsPDF
         Dim lngImgResOffset As Long
         Dim blnReturnValue As Boolean
         Dim pdfResObjHeader As String
-        Dim pdfColorSpace As String
         Dim arrResNames(0) As String
         Dim arrResTypes(0) As String
-        Dim rxmap As pdfResourceIDMap
 
         ''''''''''''''''''''''
 
@@ -712,8 +704,6 @@ Partial Friend Class clsPDF
         Dim lngImgResOffset As Long
         Dim blnReturnValue As Boolean
         Dim pdfResObjHeader As String
-        Dim pdfColorSpace As String
-        Dim rxmap As pdfResourceIDMap
 
         ''''''''''''''''''''''
 
@@ -945,8 +935,6 @@ Partial Friend Class clsPDF
         ' '  endobj
 
 
-        Dim intThisResObjID As Integer
-        Dim intThisResObjGen As Integer
         Dim strResReqName As String
         Dim lngResOffset As Long
         Dim blnReturnValue As Boolean
@@ -983,7 +971,6 @@ Partial Friend Class clsPDF
         Dim intIndirectProfileCSpaceObjID As Integer
         Dim intIndirectProfileCSpaceObjGen As Integer
         Dim strColorSpace As String
-        Dim strAlternateColorSpace As String
 
         ' Uses two object numbers: the profile takes NextID and the colour space takes the next
         ' one. For example, NextID 20 gives profile 20 and colour space 21, and NextID ends at 22.

@@ -3,7 +3,7 @@ Partial Friend Class clsPDF
     ' To be called just after end page stream
     Public Function PDFwrite_EndPage(ByVal pdfFileName As String, Optional ByVal openFileNumber As Integer = -1) As Boolean
         Dim locPos As Long, writeOK As Boolean
-        Dim LenPage As Long, LenStream As Long
+        Dim LenStream As Long
         Dim resString As String
         Dim resID As Integer, resGen As Integer
         Dim nextStartPos As Long
@@ -144,7 +144,7 @@ Partial Friend Class clsPDF
     ' To be called just after end form xobject stream
     Public Function PDFwrite_AddRes_EndFormXObject(ByVal pdfFileName As String, Optional ByVal openFileNumber As Integer = -1) As Boolean
         Dim locPos As Long, writeOK As Boolean
-        Dim LenPage As Long, LenStream As Long
+        Dim LenStream As Long
         Dim resString As String
         Dim resID As Integer, resGen As Integer
         Dim nextStartPos As Long
@@ -272,7 +272,7 @@ NextIteration:
     End Function
 
     Private Function PDFwrite_GetStringWidth(ByVal theString As String, ByRef CharWidths() As Integer, ByRef charWidthCount As Integer) As Integer
-        Dim i As Integer, j As Integer, charCode As Integer
+        Dim i As Integer, charCode As Integer
         Dim thisWidth As Integer, totWidth As Integer
         Dim slen As Integer
 

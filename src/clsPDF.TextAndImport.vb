@@ -64,7 +64,6 @@ Partial Friend Class clsPDF
 
     Public Function PDFread_GetRootID(ByVal pdfFileName As String, ByRef rootObjID As Integer, ByRef rootObjGen As Integer) As Boolean
         Dim fn As Integer
-        Dim i As Integer
         Dim lOffset As Long
         Dim sTest As String
         Dim num As Integer
@@ -144,7 +143,6 @@ Partial Friend Class clsPDF
     Private Function PDFread_GetRootInfo(ByVal pdfFileName As String, ByVal pdfRootOffset As Long, ByRef pagetreeID As Integer, ByRef pagetreeGen As Integer, ByRef namesdictID As Integer, ByRef namesdictGen As Integer) As Boolean
 
         Dim fn As Integer
-        Dim i As Integer
         Dim lOffset As Long
         Dim sTest As String
 
@@ -194,7 +192,6 @@ Partial Friend Class clsPDF
 
     Public Sub PDFtest_ParseRootRecursive(ByVal pdfFileName As String)
 
-        Dim i As Integer
         Dim iRes() As Integer
         Dim igenRes() As Integer
         Dim num As Integer
@@ -563,8 +560,6 @@ Partial Friend Class clsPDF
             PDFwrite_AddRes_EndFormXObject(pdfFileName, pdfOpenFileNumber)
         End If
 
-        Dim exID As Integer
-        Dim exGen As Integer
         Dim objID As Integer
         Dim objGen As Integer
         Dim ok As Boolean
