@@ -72,10 +72,7 @@ Partial Friend Class clsPDF
     End Function
 
     Private Function PDF_BuildValueResourceString(ByVal objID As Integer, ByVal objGen As Integer, ByVal resValue As String) As String
-        Dim valueString As String
-
-        valueString = objID & " " & objGen & " obj" & VB.Chr(10) & resValue & VB.Chr(10) & "endobj" & VB.Chr(10)
-        PDF_BuildValueResourceString = valueString
+        PDF_BuildValueResourceString = objID & " " & objGen & " obj" & VB.Chr(10) & resValue & VB.Chr(10) & "endobj" & VB.Chr(10)
     End Function
 
     Private Function PDF_BuildStreamEntry_XObject(ByVal xobjectName As String, ByVal pdfObjX As Double, ByVal pdfObjY As Double, ByVal pdfObjDrawWidth As Double, ByVal pdfObjDrawHeight As Double, ByVal pdfObjRotation As Integer, ByVal pdfObjBlendWithBackground As Boolean) As String

@@ -113,17 +113,12 @@ Partial Friend Class clsPDF
     Public Function PDFread_GetFontInfo_Subtype(ByVal pdfFileName As String, ByVal pdfFontOffset As Long, _
                             Optional ByVal openFileNumber As Integer = -1) As String
 
-        Dim strSubtype As String
-
-        strSubtype = PDFread_GetResourceItemValue(pdfFileName, pdfFontOffset, "/Subtype", openFileNumber)
-        PDFread_GetFontInfo_Subtype = strSubtype
+        PDFread_GetFontInfo_Subtype = PDFread_GetResourceItemValue(pdfFileName, pdfFontOffset, "/Subtype", openFileNumber)
 
     End Function
 
     Public Function PDFread_GetFontInfo_MissingWidth_FontUnits(ByVal pdfFileName As String, ByVal pdfFontOffset As Long, _
                             Optional ByVal openFileNumber As Integer = -1) As Integer
-
-        Dim fontMissingWidth As Integer
 
         Dim strResValue As String
         Dim n As Integer
@@ -147,8 +142,7 @@ Partial Friend Class clsPDF
         End If
         ' Val of an empty string is 0, so a missing descriptor or a missing /MissingWidth both
         ' give 0.
-        fontMissingWidth = Val(strValue)
-        PDFread_GetFontInfo_MissingWidth_FontUnits = fontMissingWidth
+        PDFread_GetFontInfo_MissingWidth_FontUnits = Val(strValue)
 
     End Function
 
@@ -347,7 +341,6 @@ Partial Friend Class clsPDF
 
         Dim strResValue As String
         Dim n As Integer
-        Dim lngValue As Long
 
         strResValue = PDFread_GetResourceItemValue(pdfFileName, pdfResourceOffset, "/Length", openFileNumber)
         ' /Length may be given as a reference to a separate object that holds the number.
@@ -358,8 +351,7 @@ Partial Friend Class clsPDF
             tRESoffset = PDFread_FindResource(pdfFileName, tRESobjID, tRESobjGen, openFileNumber).resOffset
             strResValue = PDFread_GetResourceValue(pdfFileName, tRESoffset, openFileNumber)
         End If
-        lngValue = Val(strResValue)
-        PDFread_GetResourceStreamLength = lngValue
+        PDFread_GetResourceStreamLength = Val(strResValue)
 
     End Function
 

@@ -16,16 +16,14 @@ Partial Friend Class clsPDF
     ''' Builds a Type1 font object that uses WinAnsiEncoding.
     ''' </summary>
     Private Function PDF_BuildFontString_Type1(ByVal objID As Integer, ByVal objGen As Integer, ByVal pdfBaseFontName As String) As String
-        Dim tempFontString As String
         ' The base font name is written after a "/", so callers pass it without one.
-        tempFontString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildFontString_Type1 = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                          "<</Type /Font" & vbLf & _
                          "/Subtype /Type1" & vbLf & _
                          "/BaseFont /" & pdfBaseFontName & vbLf & _
                          "/Encoding /WinAnsiEncoding  " & vbLf & _
                          ">>" & vbLf & _
                          "endobj" & vbLf
-        PDF_BuildFontString_Type1 = tempFontString
     End Function
 
     Private Function PDF_BuildExtGStateString(objID As Integer, objGen As Integer, overprintStroking As Boolean, overprintNonStroking As Boolean, overprintWhiteIsClear As Boolean, overprintBlendMode As String, opacityStroking0to100 As Single, opacityNonStroking0to100 As Single) As String
@@ -55,13 +53,11 @@ Partial Friend Class clsPDF
             tempstring = tempstring & "/ca " & numString & vbLf
         End If
 
-        Dim tempExtGStateString As String
-        tempExtGStateString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildExtGStateString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                               "<</Type /ExtGState" & vbLf & _
                               tempstring & _
                               ">>" & vbLf & _
                               "endobj" & vbLf
-        PDF_BuildExtGStateString = tempExtGStateString
     End Function
     Private Function PDF_BuildPageString(ByVal objID As Integer, ByVal objGen As Integer, ByVal pdfPageW As Integer, ByVal pdfPageH As Integer, ByVal pdfPageParentID As Integer, ByVal pdfPageParentGen As Integer, ByVal pageContentsString As String, ByVal pageResourcesString As String, ByVal pageAnnotsString As String) As String
         Dim tempMBstring As String
@@ -76,8 +72,7 @@ Partial Friend Class clsPDF
         ' The /Annots key is added only when the caller supplies an array or reference.
         If pageAnnotsString <> "" Then pageAnnotsString = "/Annots " & pageAnnotsString & vbLf
 
-        Dim tempPageString As String
-        tempPageString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildPageString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                          "<</Type /Page" & vbLf & _
                          "/Parent " & CStr(pdfPageParentID) & " " & CStr(pdfPageParentGen) & " R" & vbLf & _
                          tempMBstring & _
@@ -86,7 +81,6 @@ Partial Friend Class clsPDF
                          pageAnnotsString & _
                          ">>" & vbLf & _
                          "endobj" & vbLf
-        PDF_BuildPageString = tempPageString
     End Function
 
     ''' <summary>
@@ -108,8 +102,7 @@ Partial Friend Class clsPDF
             tempGroupString = "/Group " & CStr(groupID) & " " & CStr(groupGen) & " R" & vbLf
         End If
 
-        Dim tempFormString As String
-        tempFormString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildFormXObjectString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                          "<</Type /XObject" & vbLf & _
                          "/Subtype /Form" & vbLf & _
                          tempGroupString & _
@@ -119,7 +112,6 @@ Partial Friend Class clsPDF
                          "/Resources " & formResourcesString & vbLf & _
                          "/Length " & formStreamLengthString & " >>" & vbLf & _
                          "stream" & vbLf
-        PDF_BuildFormXObjectString = tempFormString
     End Function
 
     ''' <summary>
@@ -128,8 +120,7 @@ Partial Friend Class clsPDF
     ''' xref offset.
     ''' </summary>
     Private Function PDF_BuildLinearizationDictionaryString(ByVal objID As Integer, ByVal objGen As Integer, ByVal pdfFileLength As Integer, ByVal hintstreamOffset As Long, ByVal hintstreamLength As Integer, ByVal firstpageObjID As Integer, ByVal firstpageEndingOffset As Integer, ByVal pdfFileNumPages As Integer, ByVal pdfFileXrefFirstEntryOffset As Integer) As String
-        Dim tempLDstring As String
-        tempLDstring = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildLinearizationDictionaryString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                        "<</Linearized 1.0" & vbLf & _
                        "/L " & CStr(pdfFileLength) & vbLf & _
                        "/H [" & CStr(hintstreamOffset) & " " & CStr(hintstreamLength) & "]" & vbLf & _
@@ -139,7 +130,6 @@ Partial Friend Class clsPDF
                        "/T " & CStr(pdfFileXrefFirstEntryOffset) & vbLf & _
                        ">>" & vbLf & _
                        "endobj" & vbLf
-        PDF_BuildLinearizationDictionaryString = tempLDstring
     End Function
     Private Function PDFread_LoadFileResources_GetFileStartOffset(ByVal pdfFNum As Integer) As Integer
         'Starts reading at BOF to locate "%PDF", which may not be at byte 0 in some files, and reflects offset adjustment needed when calculating file size

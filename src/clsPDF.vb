@@ -276,7 +276,7 @@ Partial Friend Class clsPDF
         ' PaintType 1 makes this a coloured tiling pattern, so the colour is set inside the tile
         ' content. XStep and YStep space adjacent tiles, and Matrix shifts the whole tile grid by
         ' tileOriginX, tileOriginY on the page.
-        Dim patColorStr As String, patDefaultCSstr As String, patternHeightStr As String, patternWidthStr As String, patInlineStrL1 As String, patInlineStrL3 As String, patLen As Integer, patStr As String, strPdfString As String
+        Dim patColorStr As String, patDefaultCSstr As String, patternHeightStr As String, patternWidthStr As String, patInlineStrL1 As String, patInlineStrL3 As String, patLen As Integer, patStr As String
 
         patColorStr = ""
         patDefaultCSstr = ""
@@ -311,7 +311,7 @@ Partial Friend Class clsPDF
         patStr = ArrayB_GetString(rasterBytes, 0, rasterByteCount)
 
         'Compile the object
-        strPdfString = objID & " " & objGen & " obj" & vbLf & _
+        PDF_BuildColoredTilePatternString_1bit = objID & " " & objGen & " obj" & vbLf & _
                         "<</Type /Pattern" & vbLf & _
                         "/PatternType 1" & vbLf & _
                         "/PaintType 1" & vbLf & _
@@ -328,8 +328,6 @@ Partial Friend Class clsPDF
                         patInlineStrL3 & _
                         "endstream" & vbLf & _
                         "endobj" & vbLf
-
-        PDF_BuildColoredTilePatternString_1bit = strPdfString
     End Function
 
     '*** Creates basic colored tile pattern string, using a grayscale 8-bit/color grey raster image
@@ -348,7 +346,7 @@ Partial Friend Class clsPDF
     ' *** Returns: string of PDF object (full string)
     Private Function PDF_BuildColoredTilePatternString_8bitGrey(ByVal objID As Integer, ByVal objGen As Integer, ByRef rasterBytes() As Byte, ByVal rasterByteCount As Integer, ByVal rasterColumns As Integer, ByVal rasterRows As Integer, ByRef patternWidth As Double, ByVal patternHeight As Double, ByVal patternXinc As Double, ByVal patternYinc As Double, Optional ByVal tileOriginX As Double = 0.0#, Optional ByVal tileOriginY As Double = 0.0#) As String
 
-        Dim patternWidthStr As String, patternHeightStr As String, patInlineStrL1 As String, patInlineStrL3 As String, patLen As Integer, patStr As String, strPdfString As String
+        Dim patternWidthStr As String, patternHeightStr As String, patInlineStrL1 As String, patInlineStrL3 As String, patLen As Integer, patStr As String
 
         ' There are no colour parameters here because the grey samples carry the tile's colour,
         ' using /CS G with 8 bits per component. The empty Resources dictionary is enough because
@@ -371,7 +369,7 @@ Partial Friend Class clsPDF
         patStr = ArrayB_GetString(rasterBytes, 0, rasterByteCount)
 
         'Compile the object
-        strPdfString = objID & " " & objGen & " obj" & vbLf & _
+        PDF_BuildColoredTilePatternString_8bitGrey = objID & " " & objGen & " obj" & vbLf & _
                         "<</Type /Pattern" & vbLf & _
                         "/PatternType 1" & vbLf & _
                         "/PaintType 1" & vbLf & _
@@ -388,8 +386,6 @@ Partial Friend Class clsPDF
                         patInlineStrL3 & _
                         "endstream" & vbLf & _
                         "endobj" & vbLf
-
-        PDF_BuildColoredTilePatternString_8bitGrey = strPdfString
     End Function
 
     '*** Creates PDF instructions to draw a line on the page
@@ -466,20 +462,16 @@ Partial Friend Class clsPDF
     '*** Returns: string of PDF instructions
     Private Function PDF_BuildStreamEntry_ColoredPatternRect(ByVal rectColorPatternID As String, ByVal rectX1 As Double, ByVal rectY1 As Double, ByVal rectWidth As Double, ByVal rectHeight As Double) As String
 
-        Dim strPdfString As String
-
         ' Unlike PDF_BuildStreamEntry_Rect, rectY1 here is the lower edge and is passed to re
         ' unchanged. The pattern name must appear in the page's /Pattern resources, and the q/Q
         ' pair restores the fill colour space and colour afterwards.
-        strPdfString = "q" & vbLf & _
+        PDF_BuildStreamEntry_ColoredPatternRect = "q" & vbLf & _
                     "/Pattern cs" & vbLf & _
                     "/" & rectColorPatternID & " scn" & vbLf & _
                     PDF_FormatNumber(rectX1) & " " & PDF_FormatNumber(rectY1) & " " & PDF_FormatNumber(rectWidth) & " " & PDF_FormatNumber(rectHeight) & " re" & vbLf & _
                     "f" & vbLf & _
                     "/DeviceRGB cs" & vbLf & _
                     "Q" & vbLf
-
-        PDF_BuildStreamEntry_ColoredPatternRect = strPdfString
     End Function
 
     '*** Creates PDF instructions to set a Graphical State for subsequent operators
@@ -598,7 +590,7 @@ Partial Friend Class clsPDF
     '*** Returns: string of PDF instructions
     Private Function PDF_BuildStreamEntry_Text(ByVal pdfText As String, ByVal pdfTextLength As Integer, ByVal pdfTextX As Double, ByVal pdfTextY As Double, ByVal pdfFontID As String, ByVal pdfFontSize As Double, ByVal pdfFontRotation As Integer, Optional ByVal txtRed As Integer = 0, Optional ByVal txtGreen As Integer = 0, Optional ByVal txtBlue As Integer = 0, Optional ByVal txtHscale As Double = 100.0#, Optional ByVal txtAdditionalSpaceWidth_Points As Double = 0.0#) As String
 
-        Dim fontRotationStr As String, fontSizeStr As String, strColorSet As String, strDefaultCS As String, txtHscaleStr As String, txtSpacingStr As String, strPdfString As String
+        Dim fontRotationStr As String, fontSizeStr As String, strColorSet As String, strDefaultCS As String, txtHscaleStr As String, txtSpacingStr As String
 
         ' An empty font ID returns an empty string, so nothing is drawn. Otherwise Tf needs a name
         ' registered in the page's /Font resources.
@@ -644,15 +636,13 @@ Partial Friend Class clsPDF
         ' reversing the two would swing the anchor around the page origin. The q and Q around the
         ' block restore the matrix, colour, font, Tz and Tw afterwards, since text state belongs
         ' to the graphics state.
-        strPdfString = "q" & vbLf & "1 0 0 1 " & PDF_FormatNumber(pdfTextX) & " " & PDF_FormatNumber(pdfTextY) & " cm" & vbLf & _
+        PDF_BuildStreamEntry_Text = "q" & vbLf & "1 0 0 1 " & PDF_FormatNumber(pdfTextX) & " " & PDF_FormatNumber(pdfTextY) & " cm" & vbLf & _
                         fontRotationStr & _
                         "BT" & vbLf & "/" & pdfFontID & " " & fontSizeStr & " Tf" & vbLf & _
                         txtSpacingStr & txtHscaleStr & strColorSet & _
                         "(" & pdfText & ") Tj" & vbLf & _
                         strDefaultCS & _
                         "ET" & vbLf & "Q" & vbLf
-
-        PDF_BuildStreamEntry_Text = strPdfString
     End Function
 
     '*** Creates the first lines of a PDF file
