@@ -337,7 +337,7 @@ PDFread_ParseChunk_02:
                     GoTo PDFread_ParseChunk_Stop
                 End If
                 ' es besteht kein Wspace und kein actDelimChar
-                If CBool(wspLastChar <> -1) Then
+                If wspLastChar <> -1 Then
                     'terminating newline
                     PDFfile_FindNextStopPos = loopPos + j
                     GoTo PDFread_ParseChunk_Stop
@@ -441,11 +441,11 @@ PDFread_ParseChunk_Stop:
 PDFfile_ReadItem_01:
 
         startOff = PDFfile_FindNextStopPos(pdfFileName, itemPos, openedFileNum)
-        If CBool(startOff = itmcp) Then
+        If startOff = itmcp Then
             itmcp = itmcp + 1
             GoTo PDFfile_ReadItem_01
         End If
-        If CBool(startOff < itmcp) Then
+        If startOff < itmcp Then
             If openFileNumber < 1 Then
                 'close file only if it has not yet been opened before
                 FileNum_Close(openedFileNum)

@@ -637,7 +637,7 @@ ErrorHandler:
 					'find the first EOL character
 					'the stream data is written directly from the file, so large files need very little memory
 					newPos = InStr(1, streamHeadStr, vbLf, CompareMethod.Binary)
-					streamDataStart = CLng(curOutputOffset + newPos)
+					streamDataStart = curOutputOffset + newPos
 
 					streamEntryLen = PDFread_GetResourceStreamLength(resPDFfileName, pdfResourceOffset, readFN)
 

@@ -48,7 +48,7 @@ Partial Friend Class clsPDF
         resString = resString & "endstream" & vbLf & "endobj" & vbLf
         ' The offset is read before the write, so it marks where the "n 0 obj" header starts.
         ' Every method here adds 1 in the same way.
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         ' writeBool is overwritten by each call, so the value returned reflects only the last
         ' write.
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
@@ -65,7 +65,7 @@ Partial Friend Class clsPDF
 
 
         Dim csString As String = PDF_BuildColorSpace_Indexed8bitCMYK_String(csID, csGen, resID, resGen)
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, csID, csGen, pdfFilename, resOffset, "ColorSpace")
         ' Recorded twice: once as an object for the file, and once under colorSpaceID so pages can
         ' name it.
@@ -167,7 +167,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & streamBytes & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -233,7 +233,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & tifImageByteCount & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -298,7 +298,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & CStr(resID + 1) & " 0 R >>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -339,7 +339,7 @@ Partial Friend Class clsPDF
         resString = resString & "endobj" & vbLf
         ' Read after "endstream" is written, so the offset points at the length object, not at the
         ' image.
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
         PDFwrite_NextID = PDFwrite_NextID + 1
@@ -371,7 +371,7 @@ Partial Friend Class clsPDF
         resID = PDFwrite_Type3cpObjID
         resGen = 0
         resString = PDF_BuildCharProcsString(PDFwrite_Type3cpObjID, 0, PDFwrite_Type3cpIDs, PDFwrite_Type3cpObjID, fontFirstCharVal, fontLastCharVal)
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
 
@@ -383,7 +383,7 @@ Partial Friend Class clsPDF
         resID = PDFwrite_Type3encObjID
         resGen = 0
         resString = PDF_BuildType3EncodingString(PDFwrite_Type3encObjID, 0, PDFwrite_Type3cpIDs, PDFwrite_Type3encObjID, fontFirstCharVal, fontLastCharVal)
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
 
@@ -443,7 +443,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & bmpImageByteCount & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -538,7 +538,7 @@ Partial Friend Class clsPDF
         resTail = "endstream" & vbLf
         resTail = resTail & "endobj" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resHead & resString & resTail, pdfOpenFileNumber)
@@ -596,7 +596,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & CStr(resID + 1) & " 0 R >>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)

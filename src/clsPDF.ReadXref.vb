@@ -595,7 +595,7 @@ L1:    'Error handler:
 L0:
         'Error Handler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
-        PDFread_GetXrefOffset = CInt(-1)
+        PDFread_GetXrefOffset = -1
         Exit Function
 
     End Function

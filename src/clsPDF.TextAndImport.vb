@@ -480,11 +480,11 @@ Partial Friend Class clsPDF
                 Case "C"
                     'CENTER the line in the box based on the line width
                     strObjDef = PDF_BuildStreamEntry_Text(txtArray(i), Len(txtArray(i)),
-                        CDbl(txtX - CDbl(lineWidth / 2)), txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
+                        txtX - lineWidth / 2, txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
                 Case "R"
                     'RIGHT-ALIGN the line in the box based on the line width
                     strObjDef = PDF_BuildStreamEntry_Text(txtArray(i), Len(txtArray(i)),
-                        CDbl(txtX - lineWidth), txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
+                        txtX - lineWidth, txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
                 Case Else
                     'LEFT-ALIGN the line in the box (no other adjustments needed)...
                     strObjDef = PDF_BuildStreamEntry_Text(txtArray(i), Len(txtArray(i)),
