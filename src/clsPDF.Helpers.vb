@@ -27,10 +27,10 @@ Partial Friend Class clsPDF
             ' With rotation, the position goes into the cm before BT so the text turns about its
             ' own start point. Td is left out, because inside the rotated space it would move
             ' along the rotated axes.
-            transformRotateStr = "1 0 0 1 " & PDF_FormatNumber(pdfTextX) & " " & PDF_FormatNumber(pdfTextY) & " cm" & VB.Chr(10) & PDF_BuildStreamEntryEx_SetTransformRotation(pdfFontRotation)
+            transformRotateStr = "1 0 0 1 " & PDF_FormatNumber(pdfTextX) & " " & PDF_FormatNumber(pdfTextY) & " cm" & vbLf & PDF_BuildStreamEntryEx_SetTransformRotation(pdfFontRotation)
             transformTranslateStr = ""
         Else
-            transformTranslateStr = PDF_FormatNumber(pdfTextX) & " " & PDF_FormatNumber(pdfTextY) & " Td" & VB.Chr(10)
+            transformTranslateStr = PDF_FormatNumber(pdfTextX) & " " & PDF_FormatNumber(pdfTextY) & " Td" & vbLf
         End If
 
         ' PDF_FormatNumber takes its argument ByRef, so only variables or expressions are passed,
@@ -39,18 +39,18 @@ Partial Friend Class clsPDF
         ' A Tz value of 100 is the PDF default and is omitted. Zero or negative scales are
         ' ignored.
         If Not txtHscale = 100 Then
-            If txtHscale > 0 Then horizontalScaleStr = PDF_FormatNumber(txtHscale) & " Tz" & VB.Chr(10)
+            If txtHscale > 0 Then horizontalScaleStr = PDF_FormatNumber(txtHscale) & " Tz" & vbLf
         End If
 
         addSpaceStr = ""
         If Not txtAdditionalSpaceWidth_Points = 0 Then
-            addSpaceStr = PDF_FormatNumber(txtAdditionalSpaceWidth_Points) & " Tw" & VB.Chr(10)
+            addSpaceStr = PDF_FormatNumber(txtAdditionalSpaceWidth_Points) & " Tw" & vbLf
         End If
 
         addCrStr = ""
         If txtAdditionalCharWidth_Points = 0 Then
         Else
-            addCrStr = PDF_FormatNumber(txtAdditionalCharWidth_Points) & " Tc" & VB.Chr(10)
+            addCrStr = PDF_FormatNumber(txtAdditionalCharWidth_Points) & " Tc" & vbLf
         End If
 
         setColorRGBstr = ""
@@ -58,8 +58,8 @@ Partial Friend Class clsPDF
         ' Or here is a bitwise test, true if any channel is nonzero. Black emits no colour
         ' operator. For example 255, 128, 0 gives "1 0.502 0 rg".
         If (txtRed Or txtGreen Or txtBlue) Then
-            setColorRGBstr = PDF_FormatNumber(txtRed / 255) & " " & PDF_FormatNumber(txtGreen / 255) & " " & PDF_FormatNumber(txtBlue / 255) & " rg" & VB.Chr(10)
-            setColorDefaultRGBstr = "0 0 0 rg" & VB.Chr(10)
+            setColorRGBstr = PDF_FormatNumber(txtRed / 255) & " " & PDF_FormatNumber(txtGreen / 255) & " " & PDF_FormatNumber(txtBlue / 255) & " rg" & vbLf
+            setColorDefaultRGBstr = "0 0 0 rg" & vbLf
         End If
 
         pdfFontIDsizeStr = PDF_FormatNumber(pdfFontSize)
@@ -67,12 +67,12 @@ Partial Friend Class clsPDF
         textTextStr = PDF_FormatText_Bytes_ToString(pdfTextBytes, pdfTextLength)
         ' Tf must precede Tj, and Tw, Tz, Tc and rg must come before Tj to take effect. q and Q
         ' undo the cm and any colour for later content.
-        PDF_BuildStreamEntry_Text_Bytes = "q" & VB.Chr(10) & transformRotateStr & "BT" & VB.Chr(10) & transformTranslateStr & "/" & pdfFontID & " " & pdfFontIDsizeStr & " Tf" & VB.Chr(10) & addSpaceStr & horizontalScaleStr & addCrStr & setColorRGBstr & "(" & textTextStr & ") Tj" & VB.Chr(10) & setColorDefaultRGBstr & "ET" & VB.Chr(10) & "Q" & VB.Chr(10)
+        PDF_BuildStreamEntry_Text_Bytes = "q" & vbLf & transformRotateStr & "BT" & vbLf & transformTranslateStr & "/" & pdfFontID & " " & pdfFontIDsizeStr & " Tf" & vbLf & addSpaceStr & horizontalScaleStr & addCrStr & setColorRGBstr & "(" & textTextStr & ") Tj" & vbLf & setColorDefaultRGBstr & "ET" & vbLf & "Q" & vbLf
 
     End Function
 
     Private Function PDF_BuildValueResourceString(ByVal objID As Integer, ByVal objGen As Integer, ByVal resValue As String) As String
-        PDF_BuildValueResourceString = objID & " " & objGen & " obj" & VB.Chr(10) & resValue & VB.Chr(10) & "endobj" & VB.Chr(10)
+        PDF_BuildValueResourceString = objID & " " & objGen & " obj" & vbLf & resValue & vbLf & "endobj" & vbLf
     End Function
 
     Private Function PDF_BuildStreamEntry_XObject(ByVal xobjectName As String, ByVal pdfObjX As Double, ByVal pdfObjY As Double, ByVal pdfObjDrawWidth As Double, ByVal pdfObjDrawHeight As Double, ByVal pdfObjRotation As Integer, ByVal pdfObjBlendWithBackground As Boolean) As String
@@ -106,13 +106,13 @@ Partial Friend Class clsPDF
         transformRotateStr = PDF_BuildStreamEntryEx_SetTransformRotation(pdfObjRotation)
 
         setBlendStr = ""
-        If pdfObjBlendWithBackground = True Then setBlendStr = "/OP true" & VB.Chr(10)
+        If pdfObjBlendWithBackground = True Then setBlendStr = "/OP true" & vbLf
 
-        transformTranslateStr = "q" & VB.Chr(10) & "1 0 0 1 " & PDF_FormatNumber(pdfObjX) & " " & PDF_FormatNumber(pdfObjY) & " cm" & VB.Chr(10)
+        transformTranslateStr = "q" & vbLf & "1 0 0 1 " & PDF_FormatNumber(pdfObjX) & " " & PDF_FormatNumber(pdfObjY) & " cm" & vbLf
         ' An image XObject fills the unit square, so the width and height cm scales it to its
         ' drawn size. The rotation comes after the translate cm, so the image turns about the
         ' translated corner. q and Q keep these matrices local to this draw.
-        PDF_BuildStreamEntry_XObject = transformTranslateStr & transformRotateStr & PDF_FormatNumber(pdfObjDrawWidth) & " 0 0 " & PDF_FormatNumber(pdfObjDrawHeight) & " 0 0 cm" & VB.Chr(10) & setBlendStr & "/" & xobjectName & " Do" & VB.Chr(10) & "Q" & VB.Chr(10)
+        PDF_BuildStreamEntry_XObject = transformTranslateStr & transformRotateStr & PDF_FormatNumber(pdfObjDrawWidth) & " 0 0 " & PDF_FormatNumber(pdfObjDrawHeight) & " 0 0 cm" & vbLf & setBlendStr & "/" & xobjectName & " Do" & vbLf & "Q" & vbLf
     End Function
 
     Private Function PDF_BuildStreamEntry_FormXObject(ByVal xobjectName As String, ByVal pdfObjX As Double, ByVal pdfObjY As Double, ByVal pdfObjDrawWidth As Double, ByVal pdfObjDrawHeight As Double, ByVal pdfObjRotation As Integer, ByVal pdfObjBlendWithBackground As Boolean) As String
@@ -142,12 +142,12 @@ Partial Friend Class clsPDF
         transformRotateStr = PDF_BuildStreamEntryEx_SetTransformRotation(pdfObjRotation)
 
         setBlendStr = ""
-        If pdfObjBlendWithBackground = True Then setBlendStr = "/OP true" & VB.Chr(10)
+        If pdfObjBlendWithBackground = True Then setBlendStr = "/OP true" & vbLf
 
-        transformTranslateStr = "q" & VB.Chr(10) & "1 0 0 1 " & PDF_FormatNumber(pdfObjX) & " " & PDF_FormatNumber(pdfObjY) & " cm" & VB.Chr(10)
+        transformTranslateStr = "q" & vbLf & "1 0 0 1 " & PDF_FormatNumber(pdfObjX) & " " & PDF_FormatNumber(pdfObjY) & " cm" & vbLf
         ' A form XObject is drawn at scale 1, because its own box and matrix set its size. Width
         ' and height only affect the position offset computed above.
-        PDF_BuildStreamEntry_FormXObject = transformTranslateStr & transformRotateStr & PDF_FormatNumber(1) & " 0 0 " & PDF_FormatNumber(1) & " 0 0 cm" & VB.Chr(10) & setBlendStr & "/" & xobjectName & " Do" & VB.Chr(10) & "Q" & VB.Chr(10)
+        PDF_BuildStreamEntry_FormXObject = transformTranslateStr & transformRotateStr & PDF_FormatNumber(1) & " 0 0 " & PDF_FormatNumber(1) & " 0 0 cm" & vbLf & setBlendStr & "/" & xobjectName & " Do" & vbLf & "Q" & vbLf
     End Function
 
     Private Function PDF_BuildGroupDictionaryString(ByVal objID As Integer, ByVal objGen As Integer, ByVal groupColorSpace As String) As String
@@ -156,8 +156,8 @@ Partial Friend Class clsPDF
         ' The leading slash is dropped because the dictionary text adds its own.
         If VB.Left(groupColorSpace, 1) = "/" Then groupColorSpace = VB.Mid(groupColorSpace, 2)
 
-        theStr = objID & " " & objGen & " obj" & VB.Chr(10) & "<</Type /Group" & VB.Chr(10) & "/S /Transparency" & VB.Chr(10) & "/CS /" & groupColorSpace & VB.Chr(10)
-        theStr = theStr & "/I true" & VB.Chr(10) & ">>" & VB.Chr(10) & "endobj" & VB.Chr(10)
+        theStr = objID & " " & objGen & " obj" & vbLf & "<</Type /Group" & vbLf & "/S /Transparency" & vbLf & "/CS /" & groupColorSpace & vbLf
+        theStr = theStr & "/I true" & vbLf & ">>" & vbLf & "endobj" & vbLf
 
         PDF_BuildGroupDictionaryString = theStr
     End Function

@@ -384,12 +384,12 @@ Partial Friend Class clsPDF
 
         ' These are the six characters PDF treats as white space: NUL, tab, form feed, space, LF
         ' and CR.
-        PDFread_SpaceChars(Asc(Chr(0))) = True
-        PDFread_SpaceChars(Asc(Chr(9))) = True
-        PDFread_SpaceChars(Asc(Chr(12))) = True
+        PDFread_SpaceChars(Asc(vbNullChar)) = True
+        PDFread_SpaceChars(Asc(vbTab)) = True
+        PDFread_SpaceChars(Asc(vbFormFeed)) = True
         PDFread_SpaceChars(Asc(Chr(32))) = True
-        PDFread_SpaceChars(Asc(Chr(10))) = True
-        PDFread_SpaceChars(Asc(Chr(13))) = True
+        PDFread_SpaceChars(Asc(vbLf)) = True
+        PDFread_SpaceChars(Asc(vbCr)) = True
 
         PDFread_InitComplete = True
 

@@ -605,7 +605,7 @@ L0:
     ''' </summary>
     Public Function PDFwrite_AddComment(ByVal pdfFileName As String, ByVal strComment As String, Optional ByVal openFileNumber As Integer = -1) As Boolean
         'Adds <LF> + "%" + strComment + <LF> to file
-        Return PDFwrite_WriteString(pdfFileName, ChrW(10) & "%" & strComment & ChrW(10), openFileNumber)
+        Return PDFwrite_WriteString(pdfFileName, vbLf & "%" & strComment & vbLf, openFileNumber)
     End Function
 
     Public Function PDFwrite_CreateFile(ByVal pdfFileName As String, Optional ByVal pdfVersion As String = "1.2") As Boolean
