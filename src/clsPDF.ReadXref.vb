@@ -155,7 +155,7 @@ Partial Friend Class clsPDF
         'Fills PDFread_RES_Array() with resource info for all resources referenced in trailer and xref tables (PDFread_RES_Count set with qty found)
         'Populates Resources in order of resource occurance in file
         '
-        '"L3:" is used when file error occurs.
+        '"ErrorHandler:" is used when file error occurs.
 
 
         If StrComp(PDFread_RES_CurrentFN, pdfFileName, CompareMethod.Text) = 0 Then Return True
@@ -174,9 +174,9 @@ Partial Friend Class clsPDF
         Dim pdfFNum As Integer
         Dim pdfFLen As Long
 
-        ' Failures while opening or sizing jump to L3, which closes the file only if this function
+        ' Failures while opening or sizing jump to ErrorHandler, which closes the file only if this function
         ' opened it.
-        On Error GoTo L3
+        On Error GoTo ErrorHandler
         If openFileNumber < 1 Then
             modFileAPI.FileNum_OpenBINARY_ReadOnly(pdfFileName, pdfFNum)
         Else
@@ -216,7 +216,7 @@ Partial Friend Class clsPDF
 
 ' Reached again after each /Prev link, so the outer Do parses one xref section per pass; the Exit
 ' Do below ends it once no /Prev is found.
-Asdf:
+NextXrefSection:
 
         Do
             System.Windows.Forms.Application.DoEvents()
@@ -254,7 +254,7 @@ Asdf:
                         pResourceType = PDFread_GetResourceItemValue(pdfFileName, xrefOffset, "/type", pdfFNum)
                         PDFread_AddResToArray(pdfFileName, PDFread_RES_Array, PDFread_RES_Count, xrefnum, xrefGen, pdfFileName, xrefOffset, pResourceType)
                     Else
-                        GoTo L3
+                        GoTo ErrorHandler
                     End If
 
                 ElseIf StrComp(xrefLetter, "f", CompareMethod.Text) = 0 Then
@@ -287,7 +287,7 @@ Asdf:
                     ' Same zero-based to one-based step as for the entries: /Prev 5000 becomes
                     ' position 5001.
                     currentPos = pprev + 1
-                    GoTo Asdf
+                    GoTo NextXrefSection
                 ElseIf pstr = ">>" Then
                     Exit Do
                 ElseIf StrComp(pstr, ">", CompareMethod.Binary) = 0 Then
@@ -320,7 +320,7 @@ Asdf:
         Next
         Return True
 
-L3:
+ErrorHandler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
         PDFread_RES_CurrentFN = ""
         Return False
@@ -346,7 +346,7 @@ L3:
         Dim pdfFNum As Integer
         Dim pdfFLen As Long
 
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
         If openFileNumber < 1 Then
             modFileAPI.FileNum_OpenBINARY_ReadOnly(pdfFileName, pdfFNum)
         Else
@@ -370,7 +370,7 @@ L3:
         Dim currentPos As Integer
         currentPos = xrefOffset
 
-Asdf:
+NextXrefSection:
 
         Do
             ' This is reassigned on every /Prev hop, so the value returned is the offset of the
@@ -446,7 +446,7 @@ Asdf:
                     pstr = PDFfile_ReadItem(pdfFileName, ppos, pdfFNum)
                     pprev = CInt(Val(pstr))
                     currentPos = pprev + 1
-                    GoTo Asdf
+                    GoTo NextXrefSection
 
                 ElseIf StrComp(pstr, ">", CompareMethod.Binary) = 0 Then
                     Exit Do
@@ -466,7 +466,7 @@ Asdf:
         End If
         Return True
 
-L1:    'Error handler:
+ErrorHandler:    'Error handler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
         ' On error every array is reset to one element and objCount is -1, so callers must check
         ' objCount or the return value.
@@ -528,7 +528,7 @@ L1:    'Error handler:
 
         Dim pdfFNum As Integer
         Dim pdfFLen As Long
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If openFileNumber < 1 Then
             modFileAPI.FileNum_OpenBINARY_ReadOnly(pdfFileName, pdfFNum)
         Else
@@ -592,7 +592,7 @@ L1:    'Error handler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
         Exit Function
 
-L0:
+ErrorHandler:
         'Error Handler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
         PDFread_GetXrefOffset = -1
@@ -624,7 +624,7 @@ L0:
 
         Dim pdfFNum As Integer
         pdfFNum = 0
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Opening for output and closing at once leaves the file empty before the header is
         ' written, as the note above this function says.
         modFileAPI.FileNum_OpenOUTPUT(pdfFileName, pdfFNum)
@@ -687,7 +687,7 @@ L0:
         Return tempReturn
 
         'Error Handler:
-L0:
+ErrorHandler:
         modFileAPI.FileNum_Close(pdfFNum)
         Return False
 
