@@ -484,18 +484,18 @@ Partial Class clsPDF
         Dim FN As Int32
         Dim TestString As New String(Chr(0), 512)
         Dim ndx As Int32
-        Dim ndx1 As Int32 = -1
+        Dim xrefOffset As Int32 = -1
         FileNum_OpenBINARY_ReadOnly(pdfFileName, FN)
         FileNum_Binary_GetString(FN, 1, -1, TestString)
         ndx = InStr(1, TestString, "%PDF-")
         If (ndx > 0) Then
-            ndx1 = PDFread_GetXrefOffset(pdfFileName, FN)
+            xrefOffset = PDFread_GetXrefOffset(pdfFileName, FN)
         End If
         FileNum_Close(FN)
         ' Complete means the header was found and an xref offset above 0 was read. The file is
         ' closed before deciding.
         If (ndx > 0) Then
-            If (ndx1 > 0) Then
+            If (xrefOffset > 0) Then
                 PDFfile_IsPDFcomplete = True
             Else
                 PDFfile_IsPDFcomplete = False
@@ -504,7 +504,7 @@ Partial Class clsPDF
             PDFfile_IsPDFcomplete = False
         End If
     End Function
-    Public Function PDFwrite_GetCurrentPageImages(ByVal odfFileName As String, ByRef pgImageIDs() As String, ByRef pgImageCount As Int32) As Boolean
+    Public Function PDFwrite_GetCurrentPageImages(ByVal pdfFileName As String, ByRef pgImageIDs() As String, ByRef pgImageCount As Int32) As Boolean
         'this functions returns all the image object ID numbers used by the current
         'page content streams
         Dim i As Int32

@@ -72,15 +72,15 @@ Partial Friend Class clsPDF
 
         thisResObjStr = thisResObjId & " " & thisResObjGen & " obj" & vbLf & "<</Type /XObject" & vbLf & "/Subtype /Image" & vbLf & "/ImageMask true" & vbLf & "/Filter /CCITTFaxDecode" & vbLf & "/DecodeParms <</K -1 /Columns " & imgWidth & ">>" & vbLf & "/BitsPerComponent 1" & vbLf & "/Width " & imgWidth & vbLf & "/Height " & imgHeight & vbLf & "/Length " & imgDataLen & ">>" & vbLf & "stream" & vbLf
         thisResObjOff = PDF_FileLen(pdfFileName, pdfOpenFileNumber) + 1
-        Dim flag As Boolean
-        flag = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
-        flag = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
-        flag = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
-        flag = flag And PDFwrite_WriteString(pdfFileName, imgData, pdfOpenFileNumber)
-        flag = flag And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
+        Dim writeOK As Boolean
+        writeOK = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
+        writeOK = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
+        writeOK = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
+        writeOK = writeOK And PDFwrite_WriteString(pdfFileName, imgData, pdfOpenFileNumber)
+        writeOK = writeOK And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1
-        Return flag
+        Return writeOK
 
     End Function
 
@@ -130,17 +130,17 @@ Partial Friend Class clsPDF
 
         thisResObjStr = thisResObjId & " " & thisResObjGen & " obj" & vbLf & "<</Type /XObject" & vbLf & "/Subtype /Image" & vbLf & "/Filter /RunLengthDecode" & vbLf & "/BitsPerComponent " & tifBitsPerPixel & vbLf & "/ColorSpace /DeviceGray" & vbLf & "/Width " & tifWidth & vbLf & "/Height " & tifHeight & vbLf & "/Length " & chunkLen & ">>" & vbLf & "stream" & vbLf
         thisResObjOff = PDF_FileLen(pdfFileName, pdfOpenFileNumber) + 1
-        Dim flag As Boolean
-        flag = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
-        flag = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
-        flag = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
+        Dim writeOK As Boolean
+        writeOK = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
+        writeOK = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
+        writeOK = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
         For j = 0 To tifChunkCount - 1
-            flag = flag And PDFwrite_WriteBytesFromFile(pdfFileName, tifFileName, tifChunkOffsetArray(j), tifChunkSizeArray(j), pdfOpenFileNumber, -1)
+            writeOK = writeOK And PDFwrite_WriteBytesFromFile(pdfFileName, tifFileName, tifChunkOffsetArray(j), tifChunkSizeArray(j), pdfOpenFileNumber, -1)
         Next j
-        flag = flag And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
+        writeOK = writeOK And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1
-        Return flag
+        Return writeOK
 
     End Function
 

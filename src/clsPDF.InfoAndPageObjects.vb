@@ -217,8 +217,8 @@ Partial Friend Class clsPDF
             Dim i As Integer
             Dim j As Integer
             Dim tItem As String
-            Dim aSpare As Double
-            Dim bSpare As Double
+            Dim lowerLeftX As Double
+            Dim lowerLeftY As Double
 
             i = 0
             Do
@@ -231,13 +231,13 @@ Partial Friend Class clsPDF
                 ' 792.
                 If Asc(Left(tItem, 1)) > 47 And Asc(Left(tItem, 1)) < 58 Then
                     If itemIndex = 0 Then
-                        aSpare = Val(tItem)
+                        lowerLeftX = Val(tItem)
                     ElseIf itemIndex = 1 Then
-                        bSpare = Val(tItem)
+                        lowerLeftY = Val(tItem)
                     ElseIf itemIndex = 2 Then
-                        pdfPageWidth = Val(tItem) - aSpare
+                        pdfPageWidth = Val(tItem) - lowerLeftX
                     ElseIf itemIndex = 3 Then
-                        pdfPageHeight = Val(tItem) - bSpare
+                        pdfPageHeight = Val(tItem) - lowerLeftY
                     End If
                     itemIndex = itemIndex + 1
                 End If
@@ -841,18 +841,18 @@ Partial Friend Class clsPDF
     Private Function ArraySsorted_FindItemPos(ByRef strArray() As String, _
                             ByVal strArrayItemCount As Integer, ByVal strToFindPos As String) As Integer
 
-        Dim f1 As Integer
-        Dim f2 As Integer
+        Dim lowerBound As Integer
+        Dim upperBound As Integer
         Dim m As Integer
 
-        f1 = 0
-        f2 = -1
+        lowerBound = 0
+        upperBound = -1
         On Error Resume Next
-        f1 = LBound(strArray)
-        f2 = UBound(strArray)
+        lowerBound = LBound(strArray)
+        upperBound = UBound(strArray)
         On Error GoTo 0
 
-        If f2 < f1 Then
+        If upperBound < lowerBound Then
             ArraySsorted_FindItemPos = 0
             Exit Function
         End If
@@ -862,30 +862,30 @@ Partial Friend Class clsPDF
             Exit Function
         End If
 
-        f2 = strArrayItemCount - 1 + f1
+        upperBound = strArrayItemCount - 1 + lowerBound
         Do
             ' Binary search over the first strArrayItemCount items. It returns the index of an
             ' equal item, or else the index where the item would be inserted to keep the order.
             ' For ["B","D"], "C" gives 1 and "E" gives 2, which equals the count and means append.
-            m = Fix((f2 + f1) / 2)
+            m = Fix((upperBound + lowerBound) / 2)
             ' Binary comparison makes the order ordinal and case-sensitive, so "ImageB" and
             ' "imageb" are separate entries. The add routine must use the same comparison as this
             ' search.
             Select Case StrComp(strToFindPos, strArray(m), CompareMethod.Binary)
                 Case 1
-                    f1 = m + 1
-                    If f1 > f2 Then
-                        'Item does not appear in array between f1 and f2...
-                        m = f1
+                    lowerBound = m + 1
+                    If lowerBound > upperBound Then
+                        'Item does not appear in array between lowerBound and upperBound...
+                        m = lowerBound
                         Exit Do
                     End If
                 Case -1
-                    ' f2 moves to m, not m - 1, because m stays a candidate insertion point while
-                    ' the item sorts before strArray(m). Since m < f2 whenever f1 < f2, the range
+                    ' upperBound moves to m, not m - 1, because m stays a candidate insertion point while
+                    ' the item sorts before strArray(m). Since m < upperBound whenever lowerBound < upperBound, the range
                     ' always shrinks and the loop ends.
-                    f2 = m
-                    If f2 = f1 Then
-                        'Item does not appear in array between f1 and f2...
+                    upperBound = m
+                    If upperBound = lowerBound Then
+                        'Item does not appear in array between lowerBound and upperBound...
                         Exit Do
                     End If
                 Case 0

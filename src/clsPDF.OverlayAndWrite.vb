@@ -434,7 +434,7 @@ ErrorHandler:
 
 		Dim FileOffset As Integer
 		Dim fn As Integer
-		Dim num As Integer
+		Dim blockLen As Integer
 		Dim TSoffset As Long
 		Dim pdfFN As Integer
 		Dim pdfFileOffset As Long
@@ -470,22 +470,22 @@ ErrorHandler:
 		' 70000 bytes are copied as 32000, 32000 and 6000.
 		NUMBYTES = 32000
 		ReDim TSbytes(NUMBYTES - 1)
-		num = NUMBYTES
+		blockLen = NUMBYTES
 
 		Do
 			If (inputNumBytes - FileOffset) > NUMBYTES Then
 				'a full block is read
 			Else
-				num = inputNumBytes - FileOffset
+				blockLen = inputNumBytes - FileOffset
 				'resize the array
-				ReDim TSbytes(num - 1)
+				ReDim TSbytes(blockLen - 1)
 			End If
 			FileNum_Binary_GetBytes(fn, TSoffset, -1, TSbytes)
 			FileNum_Binary_PutBytes(pdfFN, pdfFileOffset, TSbytes)
 
-			FileOffset = FileOffset + num
-			TSoffset = TSoffset + num
-			pdfFileOffset = pdfFileOffset + num
+			FileOffset = FileOffset + blockLen
+			TSoffset = TSoffset + blockLen
+			pdfFileOffset = pdfFileOffset + blockLen
 
 			If (FileOffset >= inputNumBytes) Then
 				Exit Do
@@ -546,7 +546,7 @@ ErrorHandler:
 		Dim TSid As Integer
 		Dim arrayIndex As Integer
 
-		Dim wallyCount As Integer
+		Dim tokenCount As Integer
 
 
 		outFN = openOutputFileNumber
@@ -684,10 +684,10 @@ ErrorHandler:
 			End If
 
 			' Keeps the window responsive on large objects by pumping messages every 1000 tokens.
-			wallyCount = wallyCount + 1
-			If wallyCount > 1000 Then
+			tokenCount = tokenCount + 1
+			If tokenCount > 1000 Then
 				Application.DoEvents()
-				wallyCount = 0
+				tokenCount = 0
 			End If
 
 			' Shifts offsets, lengths and strings by one token together. The three windows must

@@ -12,7 +12,7 @@ Partial Friend Class clsPDF
     ''' color space that refers to it. For example, with PDFwrite_NextID = 10 the palette is object
     ''' 10, the color space is object 11, and PDFwrite_NextID ends at 12.
     ''' </summary>
-    Function PDFwrite_AddRes_ColorSpace_IndexedCMYK(ByVal pdfFilename As String, ByVal colorSpaceID As String, ByRef cmkyValueArray_0to1023() As Byte, Optional ByVal pdfOpenFileNumber As Integer = -1) As Boolean
+    Function PDFwrite_AddRes_ColorSpace_IndexedCMYK(ByVal pdfFilename As String, ByVal colorSpaceID As String, ByRef cmykValueArray_0to1023() As Byte, Optional ByVal pdfOpenFileNumber As Integer = -1) As Boolean
 
         'Check conditions
         If PDFwrite_PageStreamStartOffset > 0 Then Return False
@@ -42,7 +42,7 @@ Partial Friend Class clsPDF
         resID = PDFwrite_NextID
         resGen = 0
         ' /Length is fixed at 1024, so the array must hold at least 1024 bytes.
-        Dim paletteString As String = ArrayB_GetString(cmkyValueArray_0to1023, 0, 1024)
+        Dim paletteString As String = ArrayB_GetString(cmykValueArray_0to1023, 0, 1024)
         resString = resID & " " & resGen & " obj" & vbLf & "<< /Length 1024 >>" & vbLf & "stream" & vbLf
         resString = resString & paletteString & vbLf
         resString = resString & "endstream" & vbLf & "endobj" & vbLf

@@ -66,7 +66,7 @@ Partial Friend Class clsPDF
         Dim fn As Integer
         Dim lOffset As Long
         Dim sTest As String
-        Dim num As Integer
+        Dim xrefEntryCount As Integer
         Dim iLoops As Integer
 
         'Step 1: Find xref offset...
@@ -85,11 +85,11 @@ Partial Friend Class clsPDF
         lOffset = PDFfile_FindNextStopPos(pdfFileName, lOffset, fn)
         lOffset = PDFfile_FindNextStopPos(pdfFileName, lOffset, fn)
         sTest = PDFfile_ReadItem(pdfFileName, lOffset, fn)
-        num = CInt(Val(sTest))
+        xrefEntryCount = CInt(Val(sTest))
         ' Each xref entry is exactly 20 bytes, so the count read from the subsection header jumps
         ' straight past the entries. For example, 15 entries skip 300 bytes. Only this first
         ' subsection is skipped before the scan for "trailer" begins.
-        lOffset = lOffset + CLng(num * 20)
+        lOffset = lOffset + CLng(xrefEntryCount * 20)
 
         '...find "trailer" statement...
         Do
@@ -194,7 +194,7 @@ Partial Friend Class clsPDF
 
         Dim iRes() As Integer
         Dim igenRes() As Integer
-        Dim num As Integer
+        Dim resCount As Integer
         Dim startTime As String
         Dim rootID As Integer
         Dim rootGen As Integer
@@ -215,12 +215,12 @@ Partial Friend Class clsPDF
         startTime = TimeString
 
         ' The arrays start with one slot, and PDFread_GetResourceRequirements fills them along
-        ' with num.
+        ' with resCount.
         ReDim iRes(0)
         ReDim igenRes(0)
-        PDFread_GetResourceRequirements(pdfFileName, offset, iRes, igenRes, num, -1, True, 0)
+        PDFread_GetResourceRequirements(pdfFileName, offset, iRes, igenRes, resCount, -1, True, 0)
 
-        MsgBox("Enumerated " & num & " resources.   " & startTime & " - " & TimeString)
+        MsgBox("Enumerated " & resCount & " resources.   " & startTime & " - " & TimeString)
 
     End Sub
 

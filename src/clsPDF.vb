@@ -490,15 +490,15 @@ Partial Friend Class clsPDF
     ' *** Returns: string of PDF instructions
     Public Function PDF_BuildStreamEntryEx_SetTransformRotation(ByVal ccwRotation As Integer) As String
 
-        Dim Degs As Double
+        Dim rotationRadians As Double
 
         ' The angle is converted to radians, so 90 degrees gives about 1.5708. The matrix is then
         ' [cos sin -sin cos 0 0], so 90 gives roughly 0 1 -1 0.
-        Degs = ccwRotation * PDF_Degrees2Radians
+        rotationRadians = ccwRotation * PDF_Degrees2Radians
 
         ' cm multiplies into the current matrix rather than replacing it, so callers bracket it
         ' with q and Q, as the text builder does.
-        PDF_BuildStreamEntryEx_SetTransformRotation = PDF_FormatNumber(Math.Cos(Degs)) & " " & PDF_FormatNumber(Math.Sin(Degs)) & " " & PDF_FormatNumber(-Math.Sin(Degs)) & " " & PDF_FormatNumber(Math.Cos(Degs)) & " 0 0 cm" & vbLf
+        PDF_BuildStreamEntryEx_SetTransformRotation = PDF_FormatNumber(Math.Cos(rotationRadians)) & " " & PDF_FormatNumber(Math.Sin(rotationRadians)) & " " & PDF_FormatNumber(-Math.Sin(rotationRadians)) & " " & PDF_FormatNumber(Math.Cos(rotationRadians)) & " 0 0 cm" & vbLf
     End Function
 
     '*** Creates PDF instructions to apply a simple offset in the Current Transformation Matrix.
