@@ -938,11 +938,11 @@ AddRes_FontFromPDFFile_Err:
 
         For i = 0 To preResCount - 1
             'get resource "type" string from source file...
-            Dim pdfres3 As PDFResource
-            pdfres3 = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
-            Dim tOffset As Long = pdfres3.resOffset
-            pdfres3 = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
-            Dim tType As String = pdfres3.resType
+            Dim pdfres As PDFResource
+            pdfres = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
+            Dim tOffset As Long = pdfres.resOffset
+            pdfres = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
+            Dim tType As String = pdfres.resType
 
             'get the offset in the future output file so that we can store it
             'in the main res list we are to add here...
