@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports VB = Microsoft.VisualBasic
-Imports Microsoft.VisualBasic.Compatibility
 Partial Friend Class clsPDF
 
 #Region "Write PDF objects, primarily raster image XObjects and PDF structure objects and resources"
@@ -13,7 +12,7 @@ Partial Friend Class clsPDF
     ''' color space that refers to it. For example, with PDFwrite_NextID = 10 the palette is object
     ''' 10, the color space is object 11, and PDFwrite_NextID ends at 12.
     ''' </summary>
-    Function PDFwrite_AddRes_ColorSpace_IndexedCMYK(ByVal pdfFilename As String, ByVal colorSpaceID As String, ByRef cmkyValueArray_0to1023() As Byte, Optional ByVal pdfOpenFileNumber As Integer = -1) As Boolean
+    Function PDFwrite_AddRes_ColorSpace_IndexedCMYK(ByVal pdfFilename As String, ByVal colorSpaceID As String, ByRef cmykValueArray_0to1023() As Byte, Optional ByVal pdfOpenFileNumber As Integer = -1) As Boolean
 
         'Check conditions
         If PDFwrite_PageStreamStartOffset > 0 Then Return False
@@ -43,13 +42,13 @@ Partial Friend Class clsPDF
         resID = PDFwrite_NextID
         resGen = 0
         ' /Length is fixed at 1024, so the array must hold at least 1024 bytes.
-        Dim paletteString As String = ArrayB_GetString(cmkyValueArray_0to1023, 0, 1024)
+        Dim paletteString As String = ArrayB_GetString(cmykValueArray_0to1023, 0, 1024)
         resString = resID & " " & resGen & " obj" & vbLf & "<< /Length 1024 >>" & vbLf & "stream" & vbLf
         resString = resString & paletteString & vbLf
         resString = resString & "endstream" & vbLf & "endobj" & vbLf
         ' The offset is read before the write, so it marks where the "n 0 obj" header starts.
         ' Every method here adds 1 in the same way.
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         ' writeBool is overwritten by each call, so the value returned reflects only the last
         ' write.
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
@@ -66,7 +65,7 @@ Partial Friend Class clsPDF
 
 
         Dim csString As String = PDF_BuildColorSpace_Indexed8bitCMYK_String(csID, csGen, resID, resGen)
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, csID, csGen, pdfFilename, resOffset, "ColorSpace")
         ' Recorded twice: once as an object for the file, and once under colorSpaceID so pages can
         ' name it.
@@ -168,7 +167,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & streamBytes & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -234,7 +233,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & tifImageByteCount & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -299,7 +298,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & CStr(resID + 1) & " 0 R >>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -340,7 +339,7 @@ Partial Friend Class clsPDF
         resString = resString & "endobj" & vbLf
         ' Read after "endstream" is written, so the offset points at the length object, not at the
         ' image.
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
         PDFwrite_NextID = PDFwrite_NextID + 1
@@ -372,7 +371,7 @@ Partial Friend Class clsPDF
         resID = PDFwrite_Type3cpObjID
         resGen = 0
         resString = PDF_BuildCharProcsString(PDFwrite_Type3cpObjID, 0, PDFwrite_Type3cpIDs, PDFwrite_Type3cpObjID, fontFirstCharVal, fontLastCharVal)
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
 
@@ -384,7 +383,7 @@ Partial Friend Class clsPDF
         resID = PDFwrite_Type3encObjID
         resGen = 0
         resString = PDF_BuildType3EncodingString(PDFwrite_Type3encObjID, 0, PDFwrite_Type3cpIDs, PDFwrite_Type3encObjID, fontFirstCharVal, fontLastCharVal)
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resString, pdfOpenFileNumber)
 
@@ -444,7 +443,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & bmpImageByteCount & ">>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)
@@ -539,7 +538,7 @@ Partial Friend Class clsPDF
         resTail = "endstream" & vbLf
         resTail = resTail & "endobj" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "")
         writeBool = PDFwrite_WriteString(pdfFilename, resHead & resString & resTail, pdfOpenFileNumber)
@@ -597,7 +596,7 @@ Partial Friend Class clsPDF
         resString = resString & "/Length " & CStr(resID + 1) & " 0 R >>" & vbLf
         resString = resString & "stream" & vbLf
 
-        resOffset = CLng(PDF_FileLen(pdfFilename, pdfOpenFileNumber)) + 1
+        resOffset = PDF_FileLen(pdfFilename, pdfOpenFileNumber) + 1
 
         writeBool = PDFwrite_AddResToArray(pdfFilename, resID, resGen, pdfFilename, resOffset, "/XObject")
         writeBool = PDFwrite_AddImageResToArray(resID, resGen, resOffset, pdfImageID, resName)

@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports VB = Microsoft.VisualBasic
-Imports VB6 = Microsoft.VisualBasic.Compatibility
 Imports System.IO
 
 Partial Friend Class clsPDF
@@ -73,15 +72,15 @@ Partial Friend Class clsPDF
 
         thisResObjStr = thisResObjId & " " & thisResObjGen & " obj" & vbLf & "<</Type /XObject" & vbLf & "/Subtype /Image" & vbLf & "/ImageMask true" & vbLf & "/Filter /CCITTFaxDecode" & vbLf & "/DecodeParms <</K -1 /Columns " & imgWidth & ">>" & vbLf & "/BitsPerComponent 1" & vbLf & "/Width " & imgWidth & vbLf & "/Height " & imgHeight & vbLf & "/Length " & imgDataLen & ">>" & vbLf & "stream" & vbLf
         thisResObjOff = PDF_FileLen(pdfFileName, pdfOpenFileNumber) + 1
-        Dim flag As Boolean
-        flag = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
-        flag = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
-        flag = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
-        flag = flag And PDFwrite_WriteString(pdfFileName, imgData, pdfOpenFileNumber)
-        flag = flag And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
+        Dim writeOK As Boolean
+        writeOK = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
+        writeOK = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
+        writeOK = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
+        writeOK = writeOK And PDFwrite_WriteString(pdfFileName, imgData, pdfOpenFileNumber)
+        writeOK = writeOK And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1
-        Return flag
+        Return writeOK
 
     End Function
 
@@ -131,17 +130,17 @@ Partial Friend Class clsPDF
 
         thisResObjStr = thisResObjId & " " & thisResObjGen & " obj" & vbLf & "<</Type /XObject" & vbLf & "/Subtype /Image" & vbLf & "/Filter /RunLengthDecode" & vbLf & "/BitsPerComponent " & tifBitsPerPixel & vbLf & "/ColorSpace /DeviceGray" & vbLf & "/Width " & tifWidth & vbLf & "/Height " & tifHeight & vbLf & "/Length " & chunkLen & ">>" & vbLf & "stream" & vbLf
         thisResObjOff = PDF_FileLen(pdfFileName, pdfOpenFileNumber) + 1
-        Dim flag As Boolean
-        flag = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
-        flag = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
-        flag = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
+        Dim writeOK As Boolean
+        writeOK = PDFwrite_AddResToArray(pdfFileName, thisResObjId, thisResObjGen, pdfFileName, thisResObjOff, "/XObject")
+        writeOK = PDFwrite_AddImageResToArray(thisResObjId, thisResObjGen, thisResObjOff, pdfImageID, thisResOrigName)
+        writeOK = PDFwrite_WriteString(pdfFileName, thisResObjStr, pdfOpenFileNumber)
         For j = 0 To tifChunkCount - 1
-            flag = flag And PDFwrite_WriteBytesFromFile(pdfFileName, tifFileName, tifChunkOffsetArray(j), tifChunkSizeArray(j), pdfOpenFileNumber, -1)
+            writeOK = writeOK And PDFwrite_WriteBytesFromFile(pdfFileName, tifFileName, tifChunkOffsetArray(j), tifChunkSizeArray(j), pdfOpenFileNumber, -1)
         Next j
-        flag = flag And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
+        writeOK = writeOK And PDFwrite_WriteString(pdfFileName, vbLf & "endstream" & vbLf & "endobj" & vbLf, pdfOpenFileNumber)
 
         PDFwrite_NextID = PDFwrite_NextID + 1
-        Return flag
+        Return writeOK
 
     End Function
 
@@ -338,7 +337,7 @@ PDFread_ParseChunk_02:
                     GoTo PDFread_ParseChunk_Stop
                 End If
                 ' es besteht kein Wspace und kein actDelimChar
-                If CBool(wspLastChar <> -1) Then
+                If wspLastChar <> -1 Then
                     'terminating newline
                     PDFfile_FindNextStopPos = loopPos + j
                     GoTo PDFread_ParseChunk_Stop
@@ -442,11 +441,11 @@ PDFread_ParseChunk_Stop:
 PDFfile_ReadItem_01:
 
         startOff = PDFfile_FindNextStopPos(pdfFileName, itemPos, openedFileNum)
-        If CBool(startOff = itmcp) Then
+        If startOff = itmcp Then
             itmcp = itmcp + 1
             GoTo PDFfile_ReadItem_01
         End If
-        If CBool(startOff < itmcp) Then
+        If startOff < itmcp Then
             If openFileNumber < 1 Then
                 'close file only if it has not yet been opened before
                 FileNum_Close(openedFileNum)

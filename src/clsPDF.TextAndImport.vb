@@ -64,10 +64,9 @@ Partial Friend Class clsPDF
 
     Public Function PDFread_GetRootID(ByVal pdfFileName As String, ByRef rootObjID As Integer, ByRef rootObjGen As Integer) As Boolean
         Dim fn As Integer
-        Dim i As Integer
         Dim lOffset As Long
         Dim sTest As String
-        Dim num As Integer
+        Dim xrefEntryCount As Integer
         Dim iLoops As Integer
 
         'Step 1: Find xref offset...
@@ -86,11 +85,11 @@ Partial Friend Class clsPDF
         lOffset = PDFfile_FindNextStopPos(pdfFileName, lOffset, fn)
         lOffset = PDFfile_FindNextStopPos(pdfFileName, lOffset, fn)
         sTest = PDFfile_ReadItem(pdfFileName, lOffset, fn)
-        num = CInt(Val(sTest))
+        xrefEntryCount = CInt(Val(sTest))
         ' Each xref entry is exactly 20 bytes, so the count read from the subsection header jumps
         ' straight past the entries. For example, 15 entries skip 300 bytes. Only this first
         ' subsection is skipped before the scan for "trailer" begins.
-        lOffset = lOffset + CLng(num * 20)
+        lOffset = lOffset + CLng(xrefEntryCount * 20)
 
         '...find "trailer" statement...
         Do
@@ -144,7 +143,6 @@ Partial Friend Class clsPDF
     Private Function PDFread_GetRootInfo(ByVal pdfFileName As String, ByVal pdfRootOffset As Long, ByRef pagetreeID As Integer, ByRef pagetreeGen As Integer, ByRef namesdictID As Integer, ByRef namesdictGen As Integer) As Boolean
 
         Dim fn As Integer
-        Dim i As Integer
         Dim lOffset As Long
         Dim sTest As String
 
@@ -194,10 +192,9 @@ Partial Friend Class clsPDF
 
     Public Sub PDFtest_ParseRootRecursive(ByVal pdfFileName As String)
 
-        Dim i As Integer
         Dim iRes() As Integer
         Dim igenRes() As Integer
-        Dim num As Integer
+        Dim resCount As Integer
         Dim startTime As String
         Dim rootID As Integer
         Dim rootGen As Integer
@@ -218,12 +215,12 @@ Partial Friend Class clsPDF
         startTime = TimeString
 
         ' The arrays start with one slot, and PDFread_GetResourceRequirements fills them along
-        ' with num.
+        ' with resCount.
         ReDim iRes(0)
         ReDim igenRes(0)
-        PDFread_GetResourceRequirements(pdfFileName, offset, iRes, igenRes, num, -1, True, 0)
+        PDFread_GetResourceRequirements(pdfFileName, offset, iRes, igenRes, resCount, -1, True, 0)
 
-        MsgBox("Enumerated " & num & " resources.   " & startTime & " - " & TimeString)
+        MsgBox("Enumerated " & resCount & " resources.   " & startTime & " - " & TimeString)
 
     End Sub
 
@@ -483,11 +480,11 @@ Partial Friend Class clsPDF
                 Case "C"
                     'CENTER the line in the box based on the line width
                     strObjDef = PDF_BuildStreamEntry_Text(txtArray(i), Len(txtArray(i)),
-                        CDbl(txtX - CDbl(lineWidth / 2)), txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
+                        txtX - lineWidth / 2, txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
                 Case "R"
                     'RIGHT-ALIGN the line in the box based on the line width
                     strObjDef = PDF_BuildStreamEntry_Text(txtArray(i), Len(txtArray(i)),
-                        CDbl(txtX - lineWidth), txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
+                        txtX - lineWidth, txtY, pdfFontID, pdfFontSize, txtRotation, txtRed, txtGreen, txtBlue, 100, 0)
                 Case Else
                     'LEFT-ALIGN the line in the box (no other adjustments needed)...
                     strObjDef = PDF_BuildStreamEntry_Text(txtArray(i), Len(txtArray(i)),
@@ -563,8 +560,6 @@ Partial Friend Class clsPDF
             PDFwrite_AddRes_EndFormXObject(pdfFileName, pdfOpenFileNumber)
         End If
 
-        Dim exID As Integer
-        Dim exGen As Integer
         Dim objID As Integer
         Dim objGen As Integer
         Dim ok As Boolean
@@ -943,11 +938,11 @@ AddRes_FontFromPDFFile_Err:
 
         For i = 0 To preResCount - 1
             'get resource "type" string from source file...
-            Dim pdfres3 As PDFResource
-            pdfres3 = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
-            Dim tOffset As Long = pdfres3.resOffset
-            pdfres3 = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
-            Dim tType As String = pdfres3.resType
+            Dim pdfres As PDFResource
+            pdfres = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
+            Dim tOffset As Long = pdfres.resOffset
+            pdfres = PDFread_FindResource(pdfPageFileName, uPreResID(i), uPreResGen(i), fnIn)
+            Dim tType As String = pdfres.resType
 
             'get the offset in the future output file so that we can store it
             'in the main res list we are to add here...

@@ -113,17 +113,12 @@ Partial Friend Class clsPDF
     Public Function PDFread_GetFontInfo_Subtype(ByVal pdfFileName As String, ByVal pdfFontOffset As Long, _
                             Optional ByVal openFileNumber As Integer = -1) As String
 
-        Dim strSubtype As String
-
-        strSubtype = PDFread_GetResourceItemValue(pdfFileName, pdfFontOffset, "/Subtype", openFileNumber)
-        PDFread_GetFontInfo_Subtype = strSubtype
+        PDFread_GetFontInfo_Subtype = PDFread_GetResourceItemValue(pdfFileName, pdfFontOffset, "/Subtype", openFileNumber)
 
     End Function
 
     Public Function PDFread_GetFontInfo_MissingWidth_FontUnits(ByVal pdfFileName As String, ByVal pdfFontOffset As Long, _
                             Optional ByVal openFileNumber As Integer = -1) As Integer
-
-        Dim fontMissingWidth As Integer
 
         Dim strResValue As String
         Dim n As Integer
@@ -147,8 +142,7 @@ Partial Friend Class clsPDF
         End If
         ' Val of an empty string is 0, so a missing descriptor or a missing /MissingWidth both
         ' give 0.
-        fontMissingWidth = Val(strValue)
-        PDFread_GetFontInfo_MissingWidth_FontUnits = fontMissingWidth
+        PDFread_GetFontInfo_MissingWidth_FontUnits = Val(strValue)
 
     End Function
 
@@ -223,8 +217,8 @@ Partial Friend Class clsPDF
             Dim i As Integer
             Dim j As Integer
             Dim tItem As String
-            Dim aSpare As Double
-            Dim bSpare As Double
+            Dim lowerLeftX As Double
+            Dim lowerLeftY As Double
 
             i = 0
             Do
@@ -237,13 +231,13 @@ Partial Friend Class clsPDF
                 ' 792.
                 If Asc(Left(tItem, 1)) > 47 And Asc(Left(tItem, 1)) < 58 Then
                     If itemIndex = 0 Then
-                        aSpare = Val(tItem)
+                        lowerLeftX = Val(tItem)
                     ElseIf itemIndex = 1 Then
-                        bSpare = Val(tItem)
+                        lowerLeftY = Val(tItem)
                     ElseIf itemIndex = 2 Then
-                        pdfPageWidth = Val(tItem) - aSpare
+                        pdfPageWidth = Val(tItem) - lowerLeftX
                     ElseIf itemIndex = 3 Then
-                        pdfPageHeight = Val(tItem) - bSpare
+                        pdfPageHeight = Val(tItem) - lowerLeftY
                     End If
                     itemIndex = itemIndex + 1
                 End If
@@ -347,7 +341,6 @@ Partial Friend Class clsPDF
 
         Dim strResValue As String
         Dim n As Integer
-        Dim lngValue As Long
 
         strResValue = PDFread_GetResourceItemValue(pdfFileName, pdfResourceOffset, "/Length", openFileNumber)
         ' /Length may be given as a reference to a separate object that holds the number.
@@ -358,8 +351,7 @@ Partial Friend Class clsPDF
             tRESoffset = PDFread_FindResource(pdfFileName, tRESobjID, tRESobjGen, openFileNumber).resOffset
             strResValue = PDFread_GetResourceValue(pdfFileName, tRESoffset, openFileNumber)
         End If
-        lngValue = Val(strResValue)
-        PDFread_GetResourceStreamLength = lngValue
+        PDFread_GetResourceStreamLength = Val(strResValue)
 
     End Function
 
@@ -392,12 +384,12 @@ Partial Friend Class clsPDF
 
         ' These are the six characters PDF treats as white space: NUL, tab, form feed, space, LF
         ' and CR.
-        PDFread_SpaceChars(Asc(Chr(0))) = True
-        PDFread_SpaceChars(Asc(Chr(9))) = True
-        PDFread_SpaceChars(Asc(Chr(12))) = True
+        PDFread_SpaceChars(Asc(vbNullChar)) = True
+        PDFread_SpaceChars(Asc(vbTab)) = True
+        PDFread_SpaceChars(Asc(vbFormFeed)) = True
         PDFread_SpaceChars(Asc(Chr(32))) = True
-        PDFread_SpaceChars(Asc(Chr(10))) = True
-        PDFread_SpaceChars(Asc(Chr(13))) = True
+        PDFread_SpaceChars(Asc(vbLf)) = True
+        PDFread_SpaceChars(Asc(vbCr)) = True
 
         PDFread_InitComplete = True
 
@@ -849,18 +841,18 @@ Partial Friend Class clsPDF
     Private Function ArraySsorted_FindItemPos(ByRef strArray() As String, _
                             ByVal strArrayItemCount As Integer, ByVal strToFindPos As String) As Integer
 
-        Dim f1 As Integer
-        Dim f2 As Integer
+        Dim lowerBound As Integer
+        Dim upperBound As Integer
         Dim m As Integer
 
-        f1 = 0
-        f2 = -1
+        lowerBound = 0
+        upperBound = -1
         On Error Resume Next
-        f1 = LBound(strArray)
-        f2 = UBound(strArray)
+        lowerBound = LBound(strArray)
+        upperBound = UBound(strArray)
         On Error GoTo 0
 
-        If f2 < f1 Then
+        If upperBound < lowerBound Then
             ArraySsorted_FindItemPos = 0
             Exit Function
         End If
@@ -870,30 +862,30 @@ Partial Friend Class clsPDF
             Exit Function
         End If
 
-        f2 = strArrayItemCount - 1 + f1
+        upperBound = strArrayItemCount - 1 + lowerBound
         Do
             ' Binary search over the first strArrayItemCount items. It returns the index of an
             ' equal item, or else the index where the item would be inserted to keep the order.
             ' For ["B","D"], "C" gives 1 and "E" gives 2, which equals the count and means append.
-            m = Fix((f2 + f1) / 2)
+            m = Fix((upperBound + lowerBound) / 2)
             ' Binary comparison makes the order ordinal and case-sensitive, so "ImageB" and
             ' "imageb" are separate entries. The add routine must use the same comparison as this
             ' search.
             Select Case StrComp(strToFindPos, strArray(m), CompareMethod.Binary)
                 Case 1
-                    f1 = m + 1
-                    If f1 > f2 Then
-                        'Item does not appear in array between f1 and f2...
-                        m = f1
+                    lowerBound = m + 1
+                    If lowerBound > upperBound Then
+                        'Item does not appear in array between lowerBound and upperBound...
+                        m = lowerBound
                         Exit Do
                     End If
                 Case -1
-                    ' f2 moves to m, not m - 1, because m stays a candidate insertion point while
-                    ' the item sorts before strArray(m). Since m < f2 whenever f1 < f2, the range
+                    ' upperBound moves to m, not m - 1, because m stays a candidate insertion point while
+                    ' the item sorts before strArray(m). Since m < upperBound whenever lowerBound < upperBound, the range
                     ' always shrinks and the loop ends.
-                    f2 = m
-                    If f2 = f1 Then
-                        'Item does not appear in array between f1 and f2...
+                    upperBound = m
+                    If upperBound = lowerBound Then
+                        'Item does not appear in array between lowerBound and upperBound...
                         Exit Do
                     End If
                 Case 0

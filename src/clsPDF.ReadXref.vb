@@ -16,16 +16,14 @@ Partial Friend Class clsPDF
     ''' Builds a Type1 font object that uses WinAnsiEncoding.
     ''' </summary>
     Private Function PDF_BuildFontString_Type1(ByVal objID As Integer, ByVal objGen As Integer, ByVal pdfBaseFontName As String) As String
-        Dim tempFontString As String
         ' The base font name is written after a "/", so callers pass it without one.
-        tempFontString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildFontString_Type1 = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                          "<</Type /Font" & vbLf & _
                          "/Subtype /Type1" & vbLf & _
                          "/BaseFont /" & pdfBaseFontName & vbLf & _
                          "/Encoding /WinAnsiEncoding  " & vbLf & _
                          ">>" & vbLf & _
                          "endobj" & vbLf
-        PDF_BuildFontString_Type1 = tempFontString
     End Function
 
     Private Function PDF_BuildExtGStateString(objID As Integer, objGen As Integer, overprintStroking As Boolean, overprintNonStroking As Boolean, overprintWhiteIsClear As Boolean, overprintBlendMode As String, opacityStroking0to100 As Single, opacityNonStroking0to100 As Single) As String
@@ -55,13 +53,11 @@ Partial Friend Class clsPDF
             tempstring = tempstring & "/ca " & numString & vbLf
         End If
 
-        Dim tempExtGStateString As String
-        tempExtGStateString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildExtGStateString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                               "<</Type /ExtGState" & vbLf & _
                               tempstring & _
                               ">>" & vbLf & _
                               "endobj" & vbLf
-        PDF_BuildExtGStateString = tempExtGStateString
     End Function
     Private Function PDF_BuildPageString(ByVal objID As Integer, ByVal objGen As Integer, ByVal pdfPageW As Integer, ByVal pdfPageH As Integer, ByVal pdfPageParentID As Integer, ByVal pdfPageParentGen As Integer, ByVal pageContentsString As String, ByVal pageResourcesString As String, ByVal pageAnnotsString As String) As String
         Dim tempMBstring As String
@@ -76,8 +72,7 @@ Partial Friend Class clsPDF
         ' The /Annots key is added only when the caller supplies an array or reference.
         If pageAnnotsString <> "" Then pageAnnotsString = "/Annots " & pageAnnotsString & vbLf
 
-        Dim tempPageString As String
-        tempPageString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildPageString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                          "<</Type /Page" & vbLf & _
                          "/Parent " & CStr(pdfPageParentID) & " " & CStr(pdfPageParentGen) & " R" & vbLf & _
                          tempMBstring & _
@@ -86,7 +81,6 @@ Partial Friend Class clsPDF
                          pageAnnotsString & _
                          ">>" & vbLf & _
                          "endobj" & vbLf
-        PDF_BuildPageString = tempPageString
     End Function
 
     ''' <summary>
@@ -108,8 +102,7 @@ Partial Friend Class clsPDF
             tempGroupString = "/Group " & CStr(groupID) & " " & CStr(groupGen) & " R" & vbLf
         End If
 
-        Dim tempFormString As String
-        tempFormString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildFormXObjectString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                          "<</Type /XObject" & vbLf & _
                          "/Subtype /Form" & vbLf & _
                          tempGroupString & _
@@ -119,7 +112,6 @@ Partial Friend Class clsPDF
                          "/Resources " & formResourcesString & vbLf & _
                          "/Length " & formStreamLengthString & " >>" & vbLf & _
                          "stream" & vbLf
-        PDF_BuildFormXObjectString = tempFormString
     End Function
 
     ''' <summary>
@@ -128,8 +120,7 @@ Partial Friend Class clsPDF
     ''' xref offset.
     ''' </summary>
     Private Function PDF_BuildLinearizationDictionaryString(ByVal objID As Integer, ByVal objGen As Integer, ByVal pdfFileLength As Integer, ByVal hintstreamOffset As Long, ByVal hintstreamLength As Integer, ByVal firstpageObjID As Integer, ByVal firstpageEndingOffset As Integer, ByVal pdfFileNumPages As Integer, ByVal pdfFileXrefFirstEntryOffset As Integer) As String
-        Dim tempLDstring As String
-        tempLDstring = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
+        PDF_BuildLinearizationDictionaryString = CStr(objID) & " " & CStr(objGen) & " obj" & vbLf & _
                        "<</Linearized 1.0" & vbLf & _
                        "/L " & CStr(pdfFileLength) & vbLf & _
                        "/H [" & CStr(hintstreamOffset) & " " & CStr(hintstreamLength) & "]" & vbLf & _
@@ -139,7 +130,6 @@ Partial Friend Class clsPDF
                        "/T " & CStr(pdfFileXrefFirstEntryOffset) & vbLf & _
                        ">>" & vbLf & _
                        "endobj" & vbLf
-        PDF_BuildLinearizationDictionaryString = tempLDstring
     End Function
     Private Function PDFread_LoadFileResources_GetFileStartOffset(ByVal pdfFNum As Integer) As Integer
         'Starts reading at BOF to locate "%PDF", which may not be at byte 0 in some files, and reflects offset adjustment needed when calculating file size
@@ -165,7 +155,7 @@ Partial Friend Class clsPDF
         'Fills PDFread_RES_Array() with resource info for all resources referenced in trailer and xref tables (PDFread_RES_Count set with qty found)
         'Populates Resources in order of resource occurance in file
         '
-        '"L3:" is used when file error occurs.
+        '"ErrorHandler:" is used when file error occurs.
 
 
         If StrComp(PDFread_RES_CurrentFN, pdfFileName, CompareMethod.Text) = 0 Then Return True
@@ -184,9 +174,9 @@ Partial Friend Class clsPDF
         Dim pdfFNum As Integer
         Dim pdfFLen As Long
 
-        ' Failures while opening or sizing jump to L3, which closes the file only if this function
+        ' Failures while opening or sizing jump to ErrorHandler, which closes the file only if this function
         ' opened it.
-        On Error GoTo L3
+        On Error GoTo ErrorHandler
         If openFileNumber < 1 Then
             modFileAPI.FileNum_OpenBINARY_ReadOnly(pdfFileName, pdfFNum)
         Else
@@ -226,7 +216,7 @@ Partial Friend Class clsPDF
 
 ' Reached again after each /Prev link, so the outer Do parses one xref section per pass; the Exit
 ' Do below ends it once no /Prev is found.
-Asdf:
+NextXrefSection:
 
         Do
             System.Windows.Forms.Application.DoEvents()
@@ -264,7 +254,7 @@ Asdf:
                         pResourceType = PDFread_GetResourceItemValue(pdfFileName, xrefOffset, "/type", pdfFNum)
                         PDFread_AddResToArray(pdfFileName, PDFread_RES_Array, PDFread_RES_Count, xrefnum, xrefGen, pdfFileName, xrefOffset, pResourceType)
                     Else
-                        GoTo L3
+                        GoTo ErrorHandler
                     End If
 
                 ElseIf StrComp(xrefLetter, "f", CompareMethod.Text) = 0 Then
@@ -297,7 +287,7 @@ Asdf:
                     ' Same zero-based to one-based step as for the entries: /Prev 5000 becomes
                     ' position 5001.
                     currentPos = pprev + 1
-                    GoTo Asdf
+                    GoTo NextXrefSection
                 ElseIf pstr = ">>" Then
                     Exit Do
                 ElseIf StrComp(pstr, ">", CompareMethod.Binary) = 0 Then
@@ -330,7 +320,7 @@ Asdf:
         Next
         Return True
 
-L3:
+ErrorHandler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
         PDFread_RES_CurrentFN = ""
         Return False
@@ -356,7 +346,7 @@ L3:
         Dim pdfFNum As Integer
         Dim pdfFLen As Long
 
-        On Error GoTo L1
+        On Error GoTo ErrorHandler
         If openFileNumber < 1 Then
             modFileAPI.FileNum_OpenBINARY_ReadOnly(pdfFileName, pdfFNum)
         Else
@@ -380,7 +370,7 @@ L3:
         Dim currentPos As Integer
         currentPos = xrefOffset
 
-Asdf:
+NextXrefSection:
 
         Do
             ' This is reassigned on every /Prev hop, so the value returned is the offset of the
@@ -456,7 +446,7 @@ Asdf:
                     pstr = PDFfile_ReadItem(pdfFileName, ppos, pdfFNum)
                     pprev = CInt(Val(pstr))
                     currentPos = pprev + 1
-                    GoTo Asdf
+                    GoTo NextXrefSection
 
                 ElseIf StrComp(pstr, ">", CompareMethod.Binary) = 0 Then
                     Exit Do
@@ -476,7 +466,7 @@ Asdf:
         End If
         Return True
 
-L1:    'Error handler:
+ErrorHandler:    'Error handler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
         ' On error every array is reset to one element and objCount is -1, so callers must check
         ' objCount or the return value.
@@ -538,7 +528,7 @@ L1:    'Error handler:
 
         Dim pdfFNum As Integer
         Dim pdfFLen As Long
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If openFileNumber < 1 Then
             modFileAPI.FileNum_OpenBINARY_ReadOnly(pdfFileName, pdfFNum)
         Else
@@ -602,10 +592,10 @@ L1:    'Error handler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
         Exit Function
 
-L0:
+ErrorHandler:
         'Error Handler:
         If openFileNumber < 1 Then modFileAPI.FileNum_Close(pdfFNum)
-        PDFread_GetXrefOffset = CInt(-1)
+        PDFread_GetXrefOffset = -1
         Exit Function
 
     End Function
@@ -615,7 +605,7 @@ L0:
     ''' </summary>
     Public Function PDFwrite_AddComment(ByVal pdfFileName As String, ByVal strComment As String, Optional ByVal openFileNumber As Integer = -1) As Boolean
         'Adds <LF> + "%" + strComment + <LF> to file
-        Return PDFwrite_WriteString(pdfFileName, ChrW(10) & "%" & strComment & ChrW(10), openFileNumber)
+        Return PDFwrite_WriteString(pdfFileName, vbLf & "%" & strComment & vbLf, openFileNumber)
     End Function
 
     Public Function PDFwrite_CreateFile(ByVal pdfFileName As String, Optional ByVal pdfVersion As String = "1.2") As Boolean
@@ -634,7 +624,7 @@ L0:
 
         Dim pdfFNum As Integer
         pdfFNum = 0
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Opening for output and closing at once leaves the file empty before the header is
         ' written, as the note above this function says.
         modFileAPI.FileNum_OpenOUTPUT(pdfFileName, pdfFNum)
@@ -697,7 +687,7 @@ L0:
         Return tempReturn
 
         'Error Handler:
-L0:
+ErrorHandler:
         modFileAPI.FileNum_Close(pdfFNum)
         Return False
 
