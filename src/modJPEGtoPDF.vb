@@ -876,10 +876,6 @@ Module modJPEGtoPDF
         Dim hMnu As Integer
         Dim hMnuSelID As Integer
 
-        Dim tmpFile As String
-        Dim tmpPath As String
-        Dim tmpIsSelected As Boolean
-
         hMnu = modMenu.hMenu_Create(True)
 
         modMenu.hMenu_AddMenuItem(hMnu, "Move Selection Up", moveUpMenuID, 0)
@@ -905,9 +901,6 @@ Module modJPEGtoPDF
         ' returned in hMnuSelID.
         modMenu.hMenu_Destroy(hMnu)
 
-        tmpFile = ""
-        tmpPath = ""
-        tmpIsSelected = False
         ' Scanning top-down swaps each selected item with an unselected item above it, so a
         ' selected block moves up as one. For example, rows 2 and 3 become rows 1 and 2. The first
         ' row cannot move.
@@ -916,19 +909,7 @@ Module modJPEGtoPDF
                 If frmMulti.ListView1.Items.Item(i).Selected = True Then
                     If frmMulti.ListView1.Items.Item(i - 1).Selected = False Then
                         'do not move group up if item above selected
-                        tmpFile = frmMulti.ListView1.Items.Item(i - 1).Text
-                        tmpPath = frmMulti.ListView1.Items.Item(i - 1).Tag.ToString
-                        tmpIsSelected = frmMulti.ListView1.Items.Item(i - 1).Selected
-
-                        ' Only Text, Tag and Selected are swapped; the ListViewItem objects stay
-                        ' in place.
-                        frmMulti.ListView1.Items.Item(i - 1).Text = frmMulti.ListView1.Items.Item(i).Text
-                        frmMulti.ListView1.Items.Item(i - 1).Tag = frmMulti.ListView1.Items.Item(i).Tag
-                        frmMulti.ListView1.Items.Item(i - 1).Selected = True
-
-                        frmMulti.ListView1.Items.Item(i).Text = tmpFile
-                        frmMulti.ListView1.Items.Item(i).Tag = tmpPath
-                        frmMulti.ListView1.Items.Item(i).Selected = tmpIsSelected
+                        JPEGtoPDF_SwapListItems(i - 1, i)
                     End If
                 End If
             Next
@@ -941,39 +922,19 @@ Module modJPEGtoPDF
                 If frmMulti.ListView1.Items.Item(i).Selected = True Then
                     If frmMulti.ListView1.Items.Item(i + 1).Selected = False Then
                         'do not move group down if item below selected
-                        tmpFile = frmMulti.ListView1.Items.Item(i + 1).Text
-                        tmpPath = frmMulti.ListView1.Items.Item(i + 1).Tag.ToString
-                        tmpIsSelected = frmMulti.ListView1.Items.Item(i + 1).Selected
-
-                        frmMulti.ListView1.Items.Item(i + 1).Text = frmMulti.ListView1.Items.Item(i).Text
-                        frmMulti.ListView1.Items.Item(i + 1).Tag = frmMulti.ListView1.Items.Item(i).Tag
-                        frmMulti.ListView1.Items.Item(i + 1).Selected = True
-
-                        frmMulti.ListView1.Items.Item(i).Text = tmpFile
-                        frmMulti.ListView1.Items.Item(i).Tag = tmpPath
-                        frmMulti.ListView1.Items.Item(i).Selected = tmpIsSelected
+                        JPEGtoPDF_SwapListItems(i + 1, i)
                     End If
                 End If
             Next
         End If
 
-        ' Bubbles each name down to its place, A to Z ignoring case, swapping Text, Tag and
-        ' Selected as the moves above do, so each file keeps its folder.
+        ' Bubbles each name down to its place, A to Z ignoring case, through the same swap as
+        ' the moves above.
         If hMnuSelID = sortListAZmenu Then
             For i = 0 To frmMulti.ListView1.Items.Count - 2
                 For j = frmMulti.ListView1.Items.Count - 1 To i + 1 Step -1
                     If StrComp(frmMulti.ListView1.Items.Item(j).Text, frmMulti.ListView1.Items.Item(j - 1).Text, CompareMethod.Text) < 0 Then
-                        tmpFile = frmMulti.ListView1.Items.Item(j - 1).Text
-                        tmpPath = frmMulti.ListView1.Items.Item(j - 1).Tag.ToString
-                        tmpIsSelected = frmMulti.ListView1.Items.Item(j - 1).Selected
-
-                        frmMulti.ListView1.Items.Item(j - 1).Text = frmMulti.ListView1.Items.Item(j).Text
-                        frmMulti.ListView1.Items.Item(j - 1).Tag = frmMulti.ListView1.Items.Item(j).Tag
-                        frmMulti.ListView1.Items.Item(j - 1).Selected = frmMulti.ListView1.Items.Item(j).Selected
-
-                        frmMulti.ListView1.Items.Item(j).Text = tmpFile
-                        frmMulti.ListView1.Items.Item(j).Tag = tmpPath
-                        frmMulti.ListView1.Items.Item(j).Selected = tmpIsSelected
+                        JPEGtoPDF_SwapListItems(j - 1, j)
                     End If
                 Next
             Next
@@ -985,6 +946,24 @@ Module modJPEGtoPDF
         End If
 
 
+    End Sub
+
+    ''' <summary>
+    ''' Swaps the Text, Tag and Selected of two list rows, in that order; the ListViewItem objects
+    ''' stay in place, so each file keeps its folder.
+    ''' </summary>
+    Private Sub JPEGtoPDF_SwapListItems(ByVal index1 As Integer, ByVal index2 As Integer)
+        Dim tmpFile As String = frmMulti.ListView1.Items.Item(index1).Text
+        Dim tmpPath As String = frmMulti.ListView1.Items.Item(index1).Tag.ToString
+        Dim tmpIsSelected As Boolean = frmMulti.ListView1.Items.Item(index1).Selected
+
+        frmMulti.ListView1.Items.Item(index1).Text = frmMulti.ListView1.Items.Item(index2).Text
+        frmMulti.ListView1.Items.Item(index1).Tag = frmMulti.ListView1.Items.Item(index2).Tag
+        frmMulti.ListView1.Items.Item(index1).Selected = frmMulti.ListView1.Items.Item(index2).Selected
+
+        frmMulti.ListView1.Items.Item(index2).Text = tmpFile
+        frmMulti.ListView1.Items.Item(index2).Tag = tmpPath
+        frmMulti.ListView1.Items.Item(index2).Selected = tmpIsSelected
     End Sub
 
 
