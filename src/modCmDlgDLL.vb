@@ -145,7 +145,7 @@ Module modCmDlgDLL
         If formResult <> System.Windows.Forms.DialogResult.Cancel Then
             ' With multiple selection all files share one folder, so the folder of FileName
             ' applies to every entry.
-            lastIndex = Math.Max(InStrRev(cmnOpen.FileName, "\"), InStrRev(cmnOpen.FileName, IO.Path.DirectorySeparatorChar))
+            lastIndex = File_GetLastSeparatorPos(cmnOpen.FileName)
             ' For "C:\img\a.jpg" lastIndex is 7, giving "C:\img". For "C:\a.jpg" it is 3, giving
             ' "C:". For "/home/img/a.jpg" it is 10, giving "/home/img".
             retSelPath = Left(cmnOpen.FileName, lastIndex - 1)
@@ -162,7 +162,7 @@ Module modCmDlgDLL
 
             'keep only the file names in the array, not the path
             For i = 0 To retSelFileCount - 1
-                lastIndex = Math.Max(InStrRev(retSelFileNames(i), "\"), InStrRev(retSelFileNames(i), IO.Path.DirectorySeparatorChar))
+                lastIndex = File_GetLastSeparatorPos(retSelFileNames(i))
                 ' If a name has no backslash, InStrRev returns 0 and Mid from 1 keeps the whole
                 ' name.
                 retSelFileNames(i) = Mid(retSelFileNames(i), lastIndex + 1)
@@ -292,7 +292,7 @@ Module modCmDlgDLL
         If formResult <> System.Windows.Forms.DialogResult.Cancel Then
             ' The folder comes from the first file, with the same drive-root handling as in
             ' CmDlgDLL_ShowOpen, e.g. "D:\x.png" gives "D:\".
-            lastIndex = Math.Max(InStrRev(cmnOpen.FileName, "\"), InStrRev(cmnOpen.FileName, IO.Path.DirectorySeparatorChar))
+            lastIndex = File_GetLastSeparatorPos(cmnOpen.FileName)
             retSelPath = Left(cmnOpen.FileName, lastIndex - 1)
             If Right(retSelPath, 1) = ":" Then
                 retSelPath = retSelPath & "\"
@@ -303,7 +303,7 @@ Module modCmDlgDLL
 
             'keep only the file names in the array, not the path
             For i = 0 To retSelFileCount - 1
-                lastIndex = Math.Max(InStrRev(retSelFileNames(i), "\"), InStrRev(retSelFileNames(i), IO.Path.DirectorySeparatorChar))
+                lastIndex = File_GetLastSeparatorPos(retSelFileNames(i))
                 retSelFileNames(i) = Mid(retSelFileNames(i), lastIndex + 1)
             Next
 

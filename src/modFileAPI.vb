@@ -547,6 +547,13 @@ Module modFileAPI
         Return (System.IO.Directory.Exists(theDirName))
     End Function
 
+    ''' <summary>
+    ''' Position of the last "\" or platform separator in thePath, or 0 when it has neither:
+    ''' "C:\img\a.jpg" gives 7, and "/home/img/a.jpg" gives 10 where the separator is "/".
+    ''' </summary>
+    Public Function File_GetLastSeparatorPos(ByVal thePath As String) As Int32
+        Return (Math.Max(InStrRev(thePath, "\"), InStrRev(thePath, IO.Path.DirectorySeparatorChar)))
+    End Function
     Public Function FileAPI_FindFirstFileInDir(ByVal fullPathAndPattern As String) As String
         '=======================================================================
         ' Purpose is to find the First file in a folder.

@@ -71,7 +71,7 @@ Module modJPEGtoPDF
             tmpFile = Replace(tmpFile, Chr(34), "")
             ' Splits at the last backslash or platform separator: "C:\a\b.jpg" gives path "C:\a\"
             ' and name "b.jpg". With neither the path is "" and the name is the whole string.
-            J = Math.Max(InStrRev(tmpFile, "\"), InStrRev(tmpFile, IO.Path.DirectorySeparatorChar))
+            J = File_GetLastSeparatorPos(tmpFile)
             tmpPath = Left(tmpFile, J)
             tmpFName = Mid(tmpFile, J + 1)
 
