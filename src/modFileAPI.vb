@@ -1437,8 +1437,10 @@ Module modFileAPI
 
         If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
             Try
-                PVT_FileAPI_GetFileStream(hFile).Position = fileLength
-                PVT_FileAPI_GetFileStream(hFile).SetLength(fileLength)
+                With PVT_FileAPI_GetFileStream(hFile)
+                    .Position = fileLength
+                    .SetLength(fileLength)
+                End With
                 Return (True)
             Catch ex As Exception
                 Return (False)
