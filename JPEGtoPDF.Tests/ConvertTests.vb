@@ -59,11 +59,16 @@ Public Class ConvertTests
         Dim folder As String = NewFolder()
         WriteImage(Path.Combine(folder, "photo.jpg"), 40, ImageFormat.Jpeg, 72, 30)
         WriteImage(Path.Combine(folder, "scan.tif"), 50, ImageFormat.Tiff, 72, 20, 30, 40)
-        WindowWithImages(folder, "photo.jpg", "scan.tif")
+        ' A GIF of two frames, which GDI+ keeps along Time, not Page, gives one PDF
+        File.WriteAllBytes(Path.Combine(folder, "two.gif"), New Byte() {&H47, &H49, &H46, &H38, &H39, &H61, 2, 0, 2, 0, &HF0, 0, 0, &HFF, 0, 0, 0, 0, 0, &H21, &HF9, 4, 0, 0,
+            0, 0, 0, &H21, &HFF, &HB, &H4E, &H45, &H54, &H53, &H43, &H41, &H50, &H45, &H32, &H2E, &H30, 3, 1, 0, 0, 0, &H2C, 0,
+            0, 0, 0, 2, 0, 2, 0, 0, 2, 2, &H84, &H51, 0, &H21, &HF9, 4, 0, 0, 0, 0, 0, &H2C, 0, 0,
+            0, 0, 2, 0, 2, 0, &H80, 0, 0, &HFF, 0, 0, 0, 2, 2, &H84, &H51, 0, &H3B})
+        WindowWithImages(folder, "photo.jpg", "scan.tif", "two.gif")
 
         Assert.True(JPEGtoPDF_Convert_MultiPDF())
 
-        Assert.Equal(New String() {"photo_JPG.PDF", "scan_1of3_TIF.PDF", "scan_2of3_TIF.PDF", "scan_3of3_TIF.PDF"}, Directory.GetFiles(Path.Combine(folder, "out")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        Assert.Equal(New String() {"photo_JPG.PDF", "scan_1of3_TIF.PDF", "scan_2of3_TIF.PDF", "scan_3of3_TIF.PDF", "two_GIF.PDF"}, Directory.GetFiles(Path.Combine(folder, "out")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
         Assert.Contains("/Height 30" & vbLf, New PdfFile(Path.Combine(folder, "out", "scan_2of3_TIF.PDF")).Images(New PdfFile(Path.Combine(folder, "out", "scan_2of3_TIF.PDF")).Pages.Single()).Single())
     End Sub
 

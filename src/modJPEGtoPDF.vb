@@ -1100,9 +1100,10 @@ Module modJPEGtoPDF
             iPageCount = img.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page)
         End If
 
-        ' A pageIndex past the last frame returns False without writing anything.
+        ' A pageIndex past the last frame returns False without writing anything. A GIF stays on the
+        ' frame it opens on: one of several frames has them along Time, not Page.
         If iPageCount > pageIndex Then
-            img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageIndex)
+            If UCase(Right(inpImageFileName, 4)) <> ".GIF" Then img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageIndex)
         Else
             fs1.Close()
             imgStream.Close()
