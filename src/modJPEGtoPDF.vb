@@ -1100,10 +1100,11 @@ Module modJPEGtoPDF
             iPageCount = img.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page)
         End If
 
-        ' A pageIndex past the last frame returns False without writing anything. A GIF stays on the
-        ' frame it opens on: one of several frames has them along Time, not Page.
+        ' A pageIndex past the last frame returns False without writing anything. Frame 0 is the one
+        ' an image opens on, so only a later page is selected: a GIF of several frames has no Page
+        ' frames to select.
         If iPageCount > pageIndex Then
-            If UCase(Right(inpImageFileName, 4)) <> ".GIF" Then img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageIndex)
+            If pageIndex > 0 Then img.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, pageIndex)
         Else
             fs1.Close()
             imgStream.Close()
