@@ -732,14 +732,11 @@ Module modJPEGtoPDF
                             imgRead = JPEGtoPDF_ConvertImage(imgSrcPath & imgFname, imgPpath & CStr(tmpFormHandle) & "_Temp.JPG", imgPageIndex)
 
                             If imgRead = False Then
-                                ' On "No", the partly written PDF is finished here and, after the
-                                ' page loop, closed and deleted so no half-built file is left behind.
+                                ' On "No", the temporary JPEG is deleted here; the partly written PDF
+                                ' is closed and deleted after the page loop, as for the other formats.
                                 DoneMessage = MsgBox("The image '" & imgSrcPath & imgFname & "' could not be converted.  Try saving this image again in a different format." & vbCrLf & vbCrLf & "Continue processing?", vbYesNo Or vbCritical, "Error Converting Image")
                                 If DoneMessage <> vbYes Then
-                                    imgRead = tClass.PDFwrite_EndPage(tmpPDFfilePath, tmpPdfFileHandle)
-                                    imgRead = tClass.PDFwrite_CloseFile(tmpPDFfilePath, tmpPdfFileHandle)
                                     FileAPI_DeleteFile(imgPpath & CStr(tmpFormHandle) & "_Temp.JPG")
-                                    FileAPI_DeleteFile(tmpPDFfilePath)
                                     Exit For
                                 End If
                             Else
